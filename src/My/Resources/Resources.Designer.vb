@@ -45,5 +45,167 @@ Namespace My.Resources
                 resourceCulture = value
             End Set
         End Property
+        
+        Friend ReadOnly Property ActionLoad() As String
+            Get
+                Return ResourceManager.GetString("ActionLoad", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property ActionLoadFavorites() As String
+            Get
+                Return ResourceManager.GetString("ActionLoadFavorites", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property ActionOpen() As String
+            Get
+                Return ResourceManager.GetString("ActionOpen", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property CSCErrorLoadingMenu() As String
+            Get
+                Return ResourceManager.GetString("CSCErrorLoadingMenu", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property CSCErrorLoadingSearch() As String
+            Get
+                Return ResourceManager.GetString("CSCErrorLoadingSearch", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property CSC_ErrorLoadingPropertyConfig_0() As String
+            Get
+                Return ResourceManager.GetString("CSC_ErrorLoadingPropertyConfig_0", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property DBGetUserPreferences() As String
+            Get
+                Return ResourceManager.GetString("DBGetUserPreferences", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property DBGetWalkthroughList() As String
+            Get
+                Return ResourceManager.GetString("DBGetWalkthroughList", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property EntityObject_vb__19() As String
+            Get
+                Return ResourceManager.GetString("EntityObject_vb__19", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property ErrorGettingFavorites() As String
+            Get
+                Return ResourceManager.GetString("ErrorGettingFavorites", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property ErrorGettingProperty() As String
+            Get
+                Return ResourceManager.GetString("ErrorGettingProperty", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property ErrorGettingTemplateDT() As String
+            Get
+                Return ResourceManager.GetString("ErrorGettingTemplateDT", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property ErrorInsertingFavorites() As String
+            Get
+                Return ResourceManager.GetString("ErrorInsertingFavorites", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property ErrorModuleDataset() As String
+            Get
+                Return ResourceManager.GetString("ErrorModuleDataset", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property InvalidModuleDefinition() As String
+            Get
+                Return ResourceManager.GetString("InvalidModuleDefinition", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property List() As String
+            Get
+                Return ResourceManager.GetString("List", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property List_GetList__1() As String
+            Get
+                Return ResourceManager.GetString("List_GetList__1", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property List_GetPresets() As String
+            Get
+                Return ResourceManager.GetString("List_GetPresets", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property List_GetTemplateDataTable_vb() As String
+            Get
+                Return ResourceManager.GetString("List_GetTemplateDataTable_vb", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property List_LoadSearches() As String
+            Get
+                Return ResourceManager.GetString("List_LoadSearches", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property Menu() As String
+            Get
+                Return ResourceManager.GetString("Menu", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property MenuList() As String
+            Get
+                Return ResourceManager.GetString("MenuList", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property ModuleMustSpecifyConnString() As String
+            Get
+                Return ResourceManager.GetString("ModuleMustSpecifyConnString", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property Page() As String
+            Get
+                Return ResourceManager.GetString("Page", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property PropertyNameSpace() As String
+            Get
+                Return ResourceManager.GetString("PropertyNameSpace", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property SetTableDataKeys() As String
+            Get
+                Return ResourceManager.GetString("SetTableDataKeys", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property Walkthrough() As String
+            Get
+                Return ResourceManager.GetString("Walkthrough", resourceCulture)
+            End Get
+        End Property
     End Module
 End Namespace

@@ -1,0 +1,198 @@
+Imports System.Configuration
+Imports MySqlConnector
+Imports OBRIVIA.Configuration.Tokens
+Imports OBRIVIA.Utilities.General
+
+Namespace OBRIVIA.Data
+
+    Public Enum eDBType
+        SQLServer = 0
+        MySQL = 1
+    End Enum
+
+    ''' <summary>One connection of the application, by id, as web.config names it.</summary>
+    <Serializable()>
+    Public Class ConnectionString
+        Public Id As String
+        Public ConnString As String
+        Public DBType As eDBType
+        Public SQLContext As Object
+    End Class
+
+    ''' <summary>The connections of web.config; an empty or unknown id is the configuration connection.</summary>
+    <Serializable()>
+    Public Class ConnectionStringCollection
+        ' Read once: the configuration file does not change while the application runs.
+        Private Shared ReadOnly _items As New Dictionary(Of String, ConnectionString)(StringComparer.OrdinalIgnoreCase)
+        Public Shared ReadOnly ConfigurationId As String = If(ConfigurationManager.AppSettings("OBRIVIA.ConfConnection"), "OBRIVIA")
+
+        Shared Sub New()
+            For Each cs As ConnectionStringSettings In ConfigurationManager.ConnectionStrings
+                If cs.ProviderName = "MySqlConnector" Then
+                    _items(cs.Name) = New ConnectionString With {.Id = cs.Name, .ConnString = cs.ConnectionString, .DBType = eDBType.MySQL}
+                End If
+            Next
+        End Sub
+
+        Default Public ReadOnly Property Item(id As String) As ConnectionString
+            Get
+                Dim cs As ConnectionString = Nothing
+                If id IsNot Nothing AndAlso _items.TryGetValue(id, cs) Then Return cs
+                Return _items(ConfigurationId)
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>Runs SQL and stored procedures on MariaDB (sql_mode MSSQL) and keeps the last error.</summary>
+    Public Class DataManager
+        Implements IDisposable
+
+        Private ReadOnly _connString As String
+        Private _connection As MySqlConnection
+
+        Public Property DBType As eDBType
+        Public Property LastException As Exception
+
+        Public Sub New(connString As String, dbType As eDBType)
+            _connString = connString
+            Me.DBType = dbType
+        End Sub
+
+        ''' <summary>A connection of the token that a session holds (the configuration one when connId is empty).</summary>
+        Public Sub New(sessionToken As Object, connId As String)
+            Me.New(DirectCast(sessionToken, ConfToken).UserSecurity.ConnectionStrings(connId))
+        End Sub
+
+        Public Sub New(connection As ConnectionString)
+            Me.New(connection.ConnString, connection.DBType)
+        End Sub
+
+        Public Sub New(connId As String)
+            Me.New((New ConnectionStringCollection()).Item(connId))
+        End Sub
+
+        Public Sub New(connId As String, useContext As Boolean, context As Object)
+            Me.New(connId)
+        End Sub
+
+        Public Sub New(connString As String, dbType As eDBType, useContext As Boolean, context As Object)
+            Me.New(connString, dbType)
+        End Sub
+
+        Private Function Connection() As MySqlConnection
+            If _connection Is Nothing Then
+                _connection = New MySqlConnection(_connString)
+                _connection.Open()
+                Using cmd As New MySqlCommand("SET SESSION sql_mode='MSSQL'; SET @UserId = @CurrentUserId", _connection)
+                    cmd.Parameters.AddWithValue("@CurrentUserId", CurrentUserId())
+                    cmd.ExecuteNonQuery()
+                End Using
+            End If
+            Return _connection
+        End Function
+
+        Private Shared Function CurrentUserId() As Object
+            Dim ctx = HttpContext.Current
+            If ctx Is Nothing OrElse ctx.Session Is Nothing Then Return DBNull.Value
+            Dim token = TryCast(ctx.Session(Web.GlobalVars.OBRIVIAGlobalConfig.TokenName), ConfToken)
+            If token Is Nothing Then Return DBNull.Value
+            Return token.UserSecurity.UserId
+        End Function
+
+        Private Function Command(sql As String, parameters As IDictionary(Of String, Object)) As MySqlCommand
+            Dim cmd As New MySqlCommand(sql, Connection())
+            If parameters IsNot Nothing Then
+                For Each p In parameters
+                    cmd.Parameters.AddWithValue("@" & p.Key.TrimStart("@"c), If(p.Value, DBNull.Value))
+                Next
+            End If
+            Return cmd
+        End Function
+
+        Private Function StoredCommand(name As String, parameters As IDictionary(Of String, Object)) As MySqlCommand
+            Dim cmd = Command(name, parameters)
+            cmd.CommandType = CommandType.StoredProcedure
+            Return cmd
+        End Function
+
+        Private Function Run(Of T)(work As Func(Of T), failed As T) As T
+            LastException = Nothing
+            Try
+                Return work()
+            Catch ex As Exception
+                LastException = ex
+                Return failed
+            End Try
+        End Function
+
+        Private Shared Function Fill(cmd As MySqlCommand, ds As DataSet) As DataSet
+            Using reader = cmd.ExecuteReader()
+                Do
+                    Dim table As New DataTable()
+                    table.Load(reader)
+                    ds.Tables.Add(table)
+                Loop While Not reader.IsClosed AndAlso reader.NextResult()
+            End Using
+            Return ds
+        End Function
+
+        Public Function Execute(sql As String, parameters As IDictionary(Of String, Object)) As Boolean
+            Return Run(Function()
+                           Command(sql, parameters).ExecuteNonQuery()
+                           Return True
+                       End Function, False)
+        End Function
+
+        Public Function GetValue(sql As String, Optional parameters As IDictionary(Of String, Object) = Nothing) As Object
+            Return Run(Function() Command(sql, parameters).ExecuteScalar(), Nothing)
+        End Function
+
+        ''' <summary>Runs a query into dt; True when it ran.</summary>
+        Public Function TestSQL(sql As String, ByRef dt As DataTable) As Boolean
+            Dim result As DataTable = Run(Function() DataTable(sql, Nothing, True), Nothing)
+            If result Is Nothing Then Return False
+            dt = result
+            Return True
+        End Function
+
+        Public Function DataTable(sql As String, Optional parameters As IDictionary(Of String, Object) = Nothing) As DataTable
+            Return Run(Function() DataTable(sql, parameters, True), Nothing)
+        End Function
+
+        Private Function DataTable(sql As String, parameters As IDictionary(Of String, Object), throwing As Boolean) As DataTable
+            Return Fill(Command(sql, parameters), New DataSet()).Tables(0)
+        End Function
+
+        Public Function ExecuteStored(name As String, parameters As IDictionary(Of String, Object)) As Boolean
+            Return Run(Function()
+                           StoredCommand(name, parameters).ExecuteNonQuery()
+                           Return True
+                       End Function, False)
+        End Function
+
+        Public Function ExecuteStoredResult(name As String, parameters As IDictionary(Of String, Object), ByRef dt As DataTable) As Boolean
+            Dim ds As DataSet = Nothing
+            If Not ExecuteStoredResult(name, parameters, ds) Then Return False
+            dt = ds.Tables(0)
+            Return True
+        End Function
+
+        Public Function ExecuteStoredResult(name As String, parameters As IDictionary(Of String, Object), ByRef ds As DataSet) As Boolean
+            Dim result As DataSet = Run(Function() Fill(StoredCommand(name, parameters), New DataSet()), Nothing)
+            If result Is Nothing OrElse result.Tables.Count = 0 Then Return False
+            ds = result
+            Return True
+        End Function
+
+        Public Sub Close()
+            If _connection IsNot Nothing Then
+                _connection.Dispose()
+                _connection = Nothing
+            End If
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Close()
+        End Sub
+    End Class
+End Namespace

@@ -1,0 +1,213 @@
+Imports OBRIVIA.Data
+Imports OBRIVIA.Objects
+Imports OBRIVIA.Utilities.General
+
+Namespace OBRIVIA.Environment
+
+    ''' <summary>The application's configuration, read from the configuration tables.</summary>
+    <Serializable()>
+    Public Class EnvironmentSettings
+        Public ReadOnly ConfConnString As String
+        Public ReadOnly ConfDBType As eDBType
+        Public ReadOnly Objects As ObjectsConfiguration
+
+        Public Sub New(confConnString As String, confDBType As eDBType)
+            Me.ConfConnString = confConnString
+            Me.ConfDBType = confDBType
+            Objects = New ObjectsConfiguration(Me)
+        End Sub
+
+        Public ReadOnly Property ObjectsConfiguration As ObjectsConfiguration
+            Get
+                Return Objects
+            End Get
+        End Property
+
+        Public Function NewDataManager() As DataManager
+            Return New DataManager(ConfConnString, ConfDBType)
+        End Function
+
+        ''' <summary>A module by name, with its toolbar; Nothing when there is none.</summary>
+        Public Function GetModule(moduleName As String) As ModuleDefinition
+            Using dm = NewDataManager()
+                Dim args As New BaseCollection From {{"ModuleName", moduleName}}
+                Dim rows = dm.DataTable("select * from [modules] where [modulename] = @ModuleName", args)
+                If rows Is Nothing OrElse rows.Rows.Count = 0 Then Return Nothing
+                Dim row = rows.Rows(0)
+                Dim result As New ModuleDefinition With {
+                    .ModuleName = row("modulename").ToString(), .ObjectName = row("objectname").ToString(),
+                    .ConnStringID = row("connstringid").ToString()}
+                For Each entry As DataRow In dm.DataTable("select * from [moduletoolbars] where [modulename] = @ModuleName order by [ordering]", args).Rows
+                    result.Toolbar.Entries.Add(New ModuleToolbarEntry With {
+                        .Id = entry("buttonid").ToString(), .Caption = entry("caption").ToString(),
+                        .Icon = entry("icon").ToString(), .Action = entry("action").ToString(), .Values = entry("actionvalues").ToString()})
+                Next
+                Return result
+            End Using
+        End Function
+    End Class
+
+    <Serializable()>
+    Public Class ModuleDefinition
+        Public ModuleName As String
+        Public ObjectName As String
+        Public ConnStringID As String
+        Public Toolbar As New ModuleToolbar()
+    End Class
+
+    <Serializable()>
+    Public Class ModuleToolbar
+        Public Entries As New List(Of ModuleToolbarEntry)
+
+        ''' <summary>A copy of the button with that id, for the caller to fill; Nothing when there is none.</summary>
+        Public Function GetButtonEntry(id As String) As ModuleToolbarEntry
+            Dim entry = Entries.FirstOrDefault(Function(e) String.Equals(e.Id, id, StringComparison.OrdinalIgnoreCase))
+            Return If(entry Is Nothing, Nothing, DirectCast(entry.MemberwiseCopy(), ModuleToolbarEntry))
+        End Function
+    End Class
+
+    <Serializable()>
+    Public Class ModuleToolbarEntry
+        Public Id As String
+        Public Caption As String
+        Public Icon As String
+        Public Action As String
+        Public Values As String
+
+        Friend Function MemberwiseCopy() As Object
+            Return MemberwiseClone()
+        End Function
+    End Class
+
+    <Serializable()>
+    Public Class MenuItem
+        Public Id As String
+        Public ParentId As String
+        Public SeId As String
+        Public Caption As String
+        Public ModuleName As String
+        Public Icon As String
+        Public Mobile As Boolean
+        Public Active As Boolean
+        Public Items As New MenuCollection()
+    End Class
+
+    <Serializable()>
+    Public Class MenuCollection
+        Inherits List(Of MenuItem)
+
+        ''' <summary>The menu tree of a profile's menu items: those of the security element seId (all when
+        ''' empty), only the mobile ones when mobile; the item of actualNode and its parents are active.</summary>
+        Public Shared Function FromMenuCollection(source As MenuCollection, mobile As Boolean, seId As String, Optional actualNode As String = Nothing) As MenuCollection
+            Dim items = source.Where(Function(m) (Not mobile OrElse m.Mobile) AndAlso (String.IsNullOrEmpty(seId) OrElse m.SeId = seId)).
+                Select(Function(m) New MenuItem With {.Id = m.Id, .ParentId = m.ParentId, .SeId = m.SeId, .Caption = m.Caption,
+                                                      .ModuleName = m.ModuleName, .Icon = m.Icon, .Mobile = m.Mobile}).ToList()
+            Dim byId = items.ToDictionary(Function(m) m.Id)
+            Dim result As New MenuCollection()
+            For Each entry In items
+                If entry.ParentId IsNot Nothing AndAlso byId.ContainsKey(entry.ParentId) Then byId(entry.ParentId).Items.Add(entry) Else result.Add(entry)
+            Next
+            Dim active = items.FirstOrDefault(Function(m) Not String.IsNullOrEmpty(actualNode) AndAlso (m.ModuleName = actualNode OrElse m.Id = actualNode))
+            While active IsNot Nothing
+                active.Active = True
+                active = If(active.ParentId IsNot Nothing AndAlso byId.ContainsKey(active.ParentId), byId(active.ParentId), Nothing)
+            End While
+            Return result
+        End Function
+    End Class
+
+    ''' <summary>Writes the errors of the controllers to the log table.</summary>
+    Public NotInheritable Class Sentinel
+        Public Enum eErrorSeverity
+            Information = 0
+            Warning = 1
+            [Error] = 2
+        End Enum
+
+        Public Shared Sub logControllerErrors(Exception As Exception, severityType As eErrorSeverity, environment As String, objectName As String, where As String,
+                                              method As String, action As String, userId As String, object_id As Object, description As String)
+            Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
+                dm.Execute("insert into [errorlog] ([severity], [environment], [objectname], [objectwhere], [method], [action], [username], [objectid], [description], [message]) " &
+                           "values (@Severity, @Environment, @ObjectName, @ObjectWhere, @Method, @Action, @UserName, @ObjectId, @Description, @Message)",
+                           New BaseCollection From {{"Severity", severityType.ToString()}, {"Environment", environment}, {"ObjectName", objectName},
+                                                    {"ObjectWhere", where}, {"Method", method}, {"Action", action}, {"UserName", userId},
+                                                    {"ObjectId", If(object_id, String.Empty).ToString()}, {"Description", description},
+                                                    {"Message", If(Exception Is Nothing, String.Empty, Exception.Message)}})
+            End Using
+        End Sub
+    End Class
+End Namespace
+
+Namespace OBRIVIA.Objects
+
+    ''' <summary>An object of the application: its table, key, connection, and for a collection its default child.</summary>
+    <Serializable()>
+    Public Class ObjectSettings
+        Public ObjectName As String
+        Public TableName As String
+        Public UniqueIdentifier As String
+        Public ConnStringId As String
+        Public IsCollection As Boolean
+        Public DefaultChild As String
+        Public ParentName As String
+    End Class
+
+    <Serializable()>
+    Public Class ObjectsConfiguration
+        Private ReadOnly _settings As Environment.EnvironmentSettings
+        Private _objects As Dictionary(Of String, ObjectSettings)
+
+        Public Sub New(settings As Environment.EnvironmentSettings)
+            _settings = settings
+        End Sub
+
+        Public Function AllObjects() As Dictionary(Of String, ObjectSettings)
+            If _objects Is Nothing Then Reload()
+            Return _objects
+        End Function
+
+        Default Public ReadOnly Property Item(objectName As String) As ObjectSettings
+            Get
+                Dim result As ObjectSettings = Nothing
+                If objectName Is Nothing OrElse Not AllObjects().TryGetValue(objectName, result) Then
+                    Throw New Exceptions.LocalizedException("Unknown object " & objectName & ".")
+                End If
+                Return result
+            End Get
+        End Property
+
+        Public ReadOnly Property Objects(objectName As String) As ObjectSettings
+            Get
+                Return Item(objectName)
+            End Get
+        End Property
+
+        Public Sub Reload()
+            Dim loaded As New Dictionary(Of String, ObjectSettings)(StringComparer.OrdinalIgnoreCase)
+            Using dm = _settings.NewDataManager()
+                For Each row As DataRow In dm.DataTable("select * from [objects]").Rows
+                    loaded(row("objectname").ToString()) = New ObjectSettings With {
+                        .ObjectName = row("objectname").ToString(), .TableName = row("tablename").ToString(),
+                        .UniqueIdentifier = row("uniqueidentifier").ToString(), .ConnStringId = row("connstringid").ToString(),
+                        .IsCollection = CBool(row("iscollection")), .DefaultChild = row("defaultchild").ToString(),
+                        .ParentName = row("parentname").ToString()}
+                Next
+            End Using
+            _objects = loaded
+        End Sub
+    End Class
+End Namespace
+
+Namespace OBRIVIA.Objects.Settings
+    <Serializable()>
+    Public Class WalkthroughAction
+        Public Action As String
+        Public IconClass As String
+        Public IconName As String
+    End Class
+
+    <Serializable()>
+    Public Class UserPreferences
+        Public userid As Integer
+    End Class
+End Namespace

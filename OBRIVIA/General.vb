@@ -1,0 +1,107 @@
+Imports System.Security.Cryptography
+Imports System.Text
+
+Namespace OBRIVIA.Utilities.General
+
+    ''' <summary>Named values handed between the platform and the browser (keys compare without case).</summary>
+    <Serializable()>
+    Public Class BaseCollection
+        Inherits Dictionary(Of String, Object)
+
+        Public Sub New()
+            MyBase.New(StringComparer.OrdinalIgnoreCase)
+        End Sub
+
+        Protected Sub New(info As Runtime.Serialization.SerializationInfo, context As Runtime.Serialization.StreamingContext)
+            MyBase.New(info, context)
+        End Sub
+    End Class
+
+    <Serializable()>
+    Public Class KeyValuePairs
+        Public Key As String
+        Public Value As Object
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(key As String, value As Object)
+            Me.Key = key
+            Me.Value = value
+        End Sub
+    End Class
+
+    ''' <summary>The fields of a text cut at a separator: as String() all of them, as String the first.</summary>
+    Public Class CutParts
+        Public ReadOnly Parts As String()
+
+        Public Sub New(parts As String())
+            Me.Parts = parts
+        End Sub
+
+        Public Shared Widening Operator CType(cut As CutParts) As String()
+            Return cut.Parts
+        End Operator
+
+        Public Shared Widening Operator CType(cut As CutParts) As String
+            Return cut.Parts(0)
+        End Operator
+    End Class
+
+    Public NotInheritable Class Util
+
+        Public Shared Function jfcut(text As String, separator As String) As CutParts
+            Return New CutParts(If(text, String.Empty).Split(New String() {separator}, StringSplitOptions.None))
+        End Function
+
+        Public Shared Function IsBlank(value As Object) As Boolean
+            Return value Is Nothing OrElse IsDBNull(value) OrElse value.ToString().Trim() = String.Empty
+        End Function
+
+        Public Shared Function Hash(text As String) As String
+            Using sha As SHA256 = SHA256.Create()
+                Dim bytes As Byte() = sha.ComputeHash(Encoding.UTF8.GetBytes(If(text, String.Empty)))
+                Return String.Concat(bytes.Select(Function(b) b.ToString("x2")))
+            End Using
+        End Function
+    End Class
+
+    ''' <summary>Texts and SQL pieces that the platform shares.</summary>
+    Public NotInheritable Class ConstantData
+        Public Const Empty As String = ""
+        Public Const RequestOpenModule As String = "OpenModule"
+        ' @UserId is the signed-in user's id, set by DataManager on every connection.
+        Public Const SQLDeleteFromFavorites As String = "delete from [favorites] where [userid] = @UserId"
+        Public Const SQLInsertFavorite As String = "insert into [favorites] ([userid], [modulename]) values (@UserId, "
+        Public Const SQLClose As String = ")"
+    End Class
+End Namespace
+
+Namespace OBRIVIA.Utilities.SQL
+    Public NotInheritable Class SQLUtilities
+        ''' <summary>A value as a SQL literal of the given type.</summary>
+        Public Shared Function FormatField(fieldType As Type, value As Object) As String
+            If value Is Nothing OrElse IsDBNull(value) Then Return "null"
+            If fieldType Is GetType(String) OrElse fieldType Is GetType(Char) Then
+                Return "'" & value.ToString().Replace("\", "\\").Replace("'", "''") & "'"
+            End If
+            If fieldType Is GetType(Date) Then Return "'" & CDate(value).ToString("yyyy-MM-dd HH:mm:ss") & "'"
+            If fieldType Is GetType(Boolean) Then Return If(CBool(value), "1", "0")
+            Return Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
+        End Function
+    End Class
+End Namespace
+
+Namespace OBRIVIA.Exceptions
+    Public Class LocalizedException
+        Inherits Exception
+
+        Public Sub New(message As String)
+            MyBase.New(message)
+        End Sub
+
+        Public Sub New(inner As Exception, message As String)
+            MyBase.New(If(String.IsNullOrEmpty(message), inner.Message, message), inner)
+        End Sub
+    End Class
+End Namespace

@@ -1,0 +1,68 @@
+Imports OBRIVIA.Data
+Imports OBRIVIA.Environment
+Imports OBRIVIA.Objects
+Imports OBRIVIA.Security
+
+Namespace OBRIVIA.Configuration.Tokens
+    ''' <summary>What a signed-in session holds: the user, and the application's configuration.</summary>
+    <Serializable()>
+    Public Class ConfToken
+        Public ReadOnly UserSecurity As UserSecurity
+        Public ReadOnly EnvironmentSettings As EnvironmentSettings
+
+        Public Sub New(userSecurity As UserSecurity)
+            Me.UserSecurity = userSecurity
+            EnvironmentSettings = New EnvironmentSettings(ConfConnString, ConfDBType)
+        End Sub
+
+        Public ReadOnly Property ObjectsConfiguration As ObjectsConfiguration
+            Get
+                Return EnvironmentSettings.Objects
+            End Get
+        End Property
+
+        Public ReadOnly Property ConfConnString As String
+            Get
+                Return UserSecurity.ConnectionStrings(ConnectionStringCollection.ConfigurationId).ConnString
+            End Get
+        End Property
+
+        Public ReadOnly Property ConfDBType As eDBType
+            Get
+                Return UserSecurity.ConnectionStrings(ConnectionStringCollection.ConfigurationId).DBType
+            End Get
+        End Property
+
+        Public Shared Widening Operator CType(token As ConfToken) As EnvironmentSettings
+            Return token.EnvironmentSettings
+        End Operator
+    End Class
+End Namespace
+
+Namespace OBRIVIA.Web
+    Public NotInheritable Class GlobalVars
+
+        Public Class GlobalConfig
+            Public ReadOnly TokenName As String = If(Global.System.Configuration.ConfigurationManager.AppSettings("OBRIVIA.TokenName"), "OBRIVIAToken")
+        End Class
+
+        Public Shared ReadOnly OBRIVIAGlobalConfig As New GlobalConfig()
+
+        ''' <summary>The token of the signed-in session; an error when no user has signed in.</summary>
+        Public Shared ReadOnly Property ConfToken As Configuration.Tokens.ConfToken
+            Get
+                Dim session = If(HttpContext.Current Is Nothing, Nothing, HttpContext.Current.Session)
+                Dim token = If(session Is Nothing, Nothing, TryCast(session(OBRIVIAGlobalConfig.TokenName), Configuration.Tokens.ConfToken))
+                If token Is Nothing Then Throw New Exceptions.LocalizedException("The session has no signed-in user.")
+                Return token
+            End Get
+        End Property
+
+        ''' <summary>Signs a user of the database in and keeps the token in the session.</summary>
+        Public Shared Function SignIn(userName As String, password As String) As Configuration.Tokens.ConfToken
+            Dim token As New Configuration.Tokens.ConfToken(UserSecurity.SignIn(userName, password))
+            HttpContext.Current.Session(OBRIVIAGlobalConfig.TokenName) = token
+            Return token
+        End Function
+    End Class
+End Namespace
