@@ -184,6 +184,13 @@ Namespace OBRIVIA.Data
             Return True
         End Function
 
+        ''' <summary>As above, the first table named tableName.</summary>
+        Public Function ExecuteStoredResult(name As String, parameters As IDictionary(Of String, Object), ByRef ds As DataSet, tableName As String) As Boolean
+            If Not ExecuteStoredResult(name, parameters, ds) Then Return False
+            ds.Tables(0).TableName = tableName
+            Return True
+        End Function
+
         Public Sub Close()
             If _connection IsNot Nothing Then
                 _connection.Dispose()

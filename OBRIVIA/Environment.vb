@@ -1,12 +1,13 @@
 Imports OBRIVIA.Data
 Imports OBRIVIA.Objects
+Imports OBRIVIA.Objects.Settings
 Imports OBRIVIA.Utilities.General
 
 Namespace OBRIVIA.Environment
 
     ''' <summary>The application's configuration, read from the configuration tables.</summary>
     <Serializable()>
-    Public Class EnvironmentSettings
+    Partial Public Class EnvironmentSettings
         Public ReadOnly ConfConnString As String
         Public ReadOnly ConfDBType As eDBType
         Public ReadOnly Objects As ObjectsConfiguration
@@ -138,76 +139,3 @@ Namespace OBRIVIA.Environment
     End Class
 End Namespace
 
-Namespace OBRIVIA.Objects
-
-    ''' <summary>An object of the application: its table, key, connection, and for a collection its default child.</summary>
-    <Serializable()>
-    Public Class ObjectSettings
-        Public ObjectName As String
-        Public TableName As String
-        Public UniqueIdentifier As String
-        Public ConnStringId As String
-        Public IsCollection As Boolean
-        Public DefaultChild As String
-        Public ParentName As String
-    End Class
-
-    <Serializable()>
-    Public Class ObjectsConfiguration
-        Private ReadOnly _settings As Environment.EnvironmentSettings
-        Private _objects As Dictionary(Of String, ObjectSettings)
-
-        Public Sub New(settings As Environment.EnvironmentSettings)
-            _settings = settings
-        End Sub
-
-        Public Function AllObjects() As Dictionary(Of String, ObjectSettings)
-            If _objects Is Nothing Then Reload()
-            Return _objects
-        End Function
-
-        Default Public ReadOnly Property Item(objectName As String) As ObjectSettings
-            Get
-                Dim result As ObjectSettings = Nothing
-                If objectName Is Nothing OrElse Not AllObjects().TryGetValue(objectName, result) Then
-                    Throw New Exceptions.LocalizedException("Unknown object " & objectName & ".")
-                End If
-                Return result
-            End Get
-        End Property
-
-        Public ReadOnly Property Objects(objectName As String) As ObjectSettings
-            Get
-                Return Item(objectName)
-            End Get
-        End Property
-
-        Public Sub Reload()
-            Dim loaded As New Dictionary(Of String, ObjectSettings)(StringComparer.OrdinalIgnoreCase)
-            Using dm = _settings.NewDataManager()
-                For Each row As DataRow In dm.DataTable("select * from [objects]").Rows
-                    loaded(row("objectname").ToString()) = New ObjectSettings With {
-                        .ObjectName = row("objectname").ToString(), .TableName = row("tablename").ToString(),
-                        .UniqueIdentifier = row("uniqueidentifier").ToString(), .ConnStringId = row("connstringid").ToString(),
-                        .IsCollection = CBool(row("iscollection")), .DefaultChild = row("defaultchild").ToString(),
-                        .ParentName = row("parentname").ToString()}
-                Next
-            End Using
-            _objects = loaded
-        End Sub
-    End Class
-End Namespace
-
-Namespace OBRIVIA.Objects.Settings
-    <Serializable()>
-    Public Class WalkthroughAction
-        Public Action As String
-        Public IconClass As String
-        Public IconName As String
-    End Class
-
-    <Serializable()>
-    Public Class UserPreferences
-        Public userid As Integer
-    End Class
-End Namespace

@@ -1,5 +1,6 @@
 Imports System.Security.Cryptography
 Imports System.Text
+Imports OBRIVIA.Utilities.General
 
 Namespace OBRIVIA.Utilities.General
 
@@ -58,11 +59,24 @@ Namespace OBRIVIA.Utilities.General
             Return value Is Nothing OrElse IsDBNull(value) OrElse value.ToString().Trim() = String.Empty
         End Function
 
+        ''' <summary>Replaces every occurrence of find in text, without regard to case.</summary>
+        Public Shared Function FormatedReplace(text As String, find As String, replacement As String, format As Object) As String
+            If String.IsNullOrEmpty(text) OrElse String.IsNullOrEmpty(find) Then Return text
+            Return Strings.Replace(text, find, replacement, 1, -1, CompareMethod.Text)
+        End Function
+
         Public Shared Function Hash(text As String) As String
             Using sha As SHA256 = SHA256.Create()
                 Dim bytes As Byte() = sha.ComputeHash(Encoding.UTF8.GetBytes(If(text, String.Empty)))
                 Return String.Concat(bytes.Select(Function(b) b.ToString("x2")))
             End Using
+        End Function
+    End Class
+
+    ''' <summary>An enum member by its name.</summary>
+    Public NotInheritable Class StringEnum
+        Public Shared Function Parse(enumType As Type, value As String, ignoreCase As Boolean) As Object
+            Return [Enum].Parse(enumType, value, ignoreCase)
         End Function
     End Class
 
@@ -89,12 +103,51 @@ Namespace OBRIVIA.Utilities.SQL
             If fieldType Is GetType(Boolean) Then Return If(CBool(value), "1", "0")
             Return Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
         End Function
+
+        ''' <summary>A table with a column for each public property of the items and a row for each item.</summary>
+        Public Shared Function ArrayToDatatable(items As IEnumerable) As DataTable
+            Dim table As New DataTable()
+            For Each item In items
+                Dim props = item.GetType().GetProperties()
+                If table.Columns.Count = 0 Then
+                    For Each p In props
+                        table.Columns.Add(p.Name, GetType(Object))
+                    Next
+                End If
+                table.Rows.Add(props.Select(Function(p) If(p.GetValue(item), DBNull.Value)).ToArray())
+            Next
+            Return table
+        End Function
+
+        ''' <summary>The rows of a table as collections of their values by column name.</summary>
+        Public Shared Function DataTableToList(table As DataTable, Optional token As Object = Nothing) As List(Of BaseCollection)
+            Dim result As New List(Of BaseCollection)
+            For Each row As DataRow In table.Rows
+                Dim item As New BaseCollection()
+                For Each column As DataColumn In table.Columns
+                    item(column.ColumnName) = If(IsDBNull(row(column)), Nothing, row(column))
+                Next
+                result.Add(item)
+            Next
+            Return result
+        End Function
     End Class
 End Namespace
 
 Namespace OBRIVIA.Exceptions
+    ''' <summary>An error whose message is meant for the user, with a severity and a title.</summary>
     Public Class LocalizedException
         Inherits Exception
+
+        Public Enum SeverityTypes
+            Information = 0
+            Warning = 1
+            [Error] = 2
+            Critical = 3
+        End Enum
+
+        Public Property Severity As SeverityTypes = SeverityTypes.Error
+        Public Property Title As String
 
         Public Sub New(message As String)
             MyBase.New(message)
@@ -102,6 +155,18 @@ Namespace OBRIVIA.Exceptions
 
         Public Sub New(inner As Exception, message As String)
             MyBase.New(If(String.IsNullOrEmpty(message), inner.Message, message), inner)
+        End Sub
+
+        Public Sub New(message As String, severity As SeverityTypes, title As String)
+            MyBase.New(message)
+            Me.Severity = severity
+            Me.Title = title
+        End Sub
+
+        ''' <summary>Throws ex again as a LocalizedException of that severity, with its message.</summary>
+        Public Shared Sub ThrowLocalizedException(ex As Exception, severity As SeverityTypes, title As String)
+            Dim localized = TryCast(ex, LocalizedException)
+            Throw New LocalizedException(ex, ex.Message) With {.Severity = severity, .Title = If(title, If(localized Is Nothing, Nothing, localized.Title))}
         End Sub
     End Class
 End Namespace

@@ -2,6 +2,7 @@ Imports OBRIVIA.Data
 Imports OBRIVIA.Environment
 Imports OBRIVIA.Exceptions
 Imports OBRIVIA.Utilities.General
+Imports OBRIVIA.User.Interface.UserNavigateNodes
 
 Namespace OBRIVIA.Security
 
@@ -11,6 +12,9 @@ Namespace OBRIVIA.Security
         Public ProfileId As Integer
         Public Name As String
         Public IsAdministrator As Boolean
+        Public IsDesigner As Boolean
+        Public InterfaceName As String
+        Public ActiveInterface As UserInterface
         Public SeIds As New List(Of String)
         Public MenuCollection As New MenuCollection()
 
@@ -20,8 +24,8 @@ Namespace OBRIVIA.Security
 
         Friend Shared Function Load(dm As DataManager, profileId As Integer) As Profile
             Dim args As New BaseCollection From {{"ProfileId", profileId}}
-            Dim row = dm.DataTable("select [profileid], [name], [isadministrator] from [profiles] where [profileid] = @ProfileId", args).Rows(0)
-            Dim result As New Profile With {.ProfileId = profileId, .Name = row("name").ToString(), .IsAdministrator = CBool(row("isadministrator"))}
+            Dim row = dm.DataTable("select [profileid], [name], [isadministrator], [isdesigner], [interfacename] from [profiles] where [profileid] = @ProfileId", args).Rows(0)
+            Dim result As New Profile With {.ProfileId = profileId, .Name = row("name").ToString(), .IsAdministrator = CBool(row("isadministrator")), .IsDesigner = CBool(row("isdesigner")), .InterfaceName = row("interfacename").ToString()}
             For Each se As DataRow In dm.DataTable("select [seid] from [profilesecurity] where [profileid] = @ProfileId order by [seid]", args).Rows
                 result.SeIds.Add(se("seid").ToString())
             Next
@@ -34,6 +38,17 @@ Namespace OBRIVIA.Security
             Next
             Return result
         End Function
+    End Class
+
+    <Serializable()>
+    Public Class ObjectRights
+        Public CanView, CanViewCollection, CanInsert, CanUpdate, CanDelete As Boolean
+
+        Public Shared ReadOnly Property All As ObjectRights
+            Get
+                Return New ObjectRights With {.CanView = True, .CanViewCollection = True, .CanInsert = True, .CanUpdate = True, .CanDelete = True}
+            End Get
+        End Property
     End Class
 
     ''' <summary>The signed-in user: identity, profile, connections and password rules.</summary>
@@ -60,6 +75,54 @@ Namespace OBRIVIA.Security
             End Get
         End Property
 
+        Public ReadOnly Property IsDesigner As Boolean
+            Get
+                Return Profile.IsDesigner
+            End Get
+        End Property
+
+        ''' <summary>The text with the user's {UserId}, {UserName} and {ProfileId} filled in.</summary>
+        Public Function ParseDefaultVars(text As String) As String
+            text = Util.FormatedReplace(text, "{UserId}", UserId.ToString(), Nothing)
+            text = Util.FormatedReplace(text, "{UserName}", UserName, Nothing)
+            Return Util.FormatedReplace(text, "{ProfileId}", Profile.ProfileId.ToString(), Nothing)
+        End Function
+
+        ''' <summary>The profile's rights on an object; an administrator has them all, an object without rights none.</summary>
+        Public Function GetObjectRights(objectName As String) As ObjectRights
+            If IsAdministrator Then Return ObjectRights.All
+            Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
+                Dim rows = dm.DataTable("select * from [objectrights] where [profileid] = @ProfileId and [objectname] = @ObjectName",
+                                        New BaseCollection From {{"ProfileId", Profile.ProfileId}, {"ObjectName", objectName}})
+                If rows Is Nothing OrElse rows.Rows.Count = 0 Then Return New ObjectRights()
+                Dim row = rows.Rows(0)
+                Return New ObjectRights With {.CanView = CBool(row("canview")), .CanViewCollection = CBool(row("canviewcollection")),
+                                              .CanInsert = CBool(row("caninsert")), .CanUpdate = CBool(row("canupdate")), .CanDelete = CBool(row("candelete"))}
+            End Using
+        End Function
+
+        Public Function CanViewCollection(objectName As String) As Boolean
+            Return GetObjectRights(objectName).CanViewCollection
+        End Function
+
+        ''' <summary>An administrator views every page; another profile the pages granted to it.</summary>
+        Public Function CanViewPage(pageName As String) As Boolean
+            If IsAdministrator Then Return True
+            Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
+                Return CInt(dm.GetValue("select count(*) from [pagerights] where [profileid] = @ProfileId and [pagename] = @PageName",
+                                        New BaseCollection From {{"ProfileId", Profile.ProfileId}, {"PageName", pageName}})) > 0
+            End Using
+        End Function
+
+        ''' <summary>A module is shown unless the profile's module rights deny it.</summary>
+        Public Function CanViewObjectModule(settings As Objects.Settings.IObjectSettings, objectWhere As String, moduleName As String, entity As Object) As Boolean
+            If IsAdministrator Then Return True
+            Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
+                Return CInt(dm.GetValue("select count(*) from [modulerights] where [profileid] = @ProfileId and [modulename] = @ModuleName and [canview] = 0",
+                                        New BaseCollection From {{"ProfileId", Profile.ProfileId}, {"ModuleName", moduleName}})) = 0
+            End Using
+        End Function
+
         Public Shared Function SignIn(userName As String, password As String) As UserSecurity
             Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
                 Dim users = dm.DataTable("select [userid], [username], [entitydbconnid], [profileid] from [users] where [username] = @UserName and [password] = @Password",
@@ -67,9 +130,11 @@ Namespace OBRIVIA.Security
                 If users Is Nothing Then Throw New LocalizedException(dm.LastException, "The user could not be read.")
                 If users.Rows.Count = 0 Then Throw New LocalizedException("Unknown user or wrong password.")
                 Dim row = users.Rows(0)
-                Return New UserSecurity With {
+                Dim result As New UserSecurity With {
                     .UserId = CInt(row("userid")), .UserName = row("username").ToString(),
                     .EntityDbConnId = row("entitydbconnid").ToString(), .Profile = Profile.Load(dm, CInt(row("profileid")))}
+                result.Profile.ActiveInterface = New UserInterface(result.Profile.InterfaceName, result)
+                Return result
             End Using
         End Function
 

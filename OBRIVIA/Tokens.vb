@@ -40,16 +40,17 @@ Namespace OBRIVIA.Configuration.Tokens
 End Namespace
 
 Namespace OBRIVIA.Web
-    Public NotInheritable Class GlobalVars
+    ''' <summary>The session's globals; a module, so that its members stand unqualified where OBRIVIA.Web is imported.</summary>
+    Public Module GlobalVars
 
         Public Class GlobalConfig
             Public ReadOnly TokenName As String = If(Global.System.Configuration.ConfigurationManager.AppSettings("OBRIVIA.TokenName"), "OBRIVIAToken")
         End Class
 
-        Public Shared ReadOnly OBRIVIAGlobalConfig As New GlobalConfig()
+        Public ReadOnly OBRIVIAGlobalConfig As New GlobalConfig()
 
         ''' <summary>The token of the signed-in session; an error when no user has signed in.</summary>
-        Public Shared ReadOnly Property ConfToken As Configuration.Tokens.ConfToken
+        Public ReadOnly Property ConfToken As Configuration.Tokens.ConfToken
             Get
                 Dim session = If(HttpContext.Current Is Nothing, Nothing, HttpContext.Current.Session)
                 Dim token = If(session Is Nothing, Nothing, TryCast(session(OBRIVIAGlobalConfig.TokenName), Configuration.Tokens.ConfToken))
@@ -59,10 +60,10 @@ Namespace OBRIVIA.Web
         End Property
 
         ''' <summary>Signs a user of the database in and keeps the token in the session.</summary>
-        Public Shared Function SignIn(userName As String, password As String) As Configuration.Tokens.ConfToken
+        Public Function SignIn(userName As String, password As String) As Configuration.Tokens.ConfToken
             Dim token As New Configuration.Tokens.ConfToken(UserSecurity.SignIn(userName, password))
             HttpContext.Current.Session(OBRIVIAGlobalConfig.TokenName) = token
             Return token
         End Function
-    End Class
+    End Module
 End Namespace

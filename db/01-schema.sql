@@ -4,7 +4,9 @@ USE obrivia;
 CREATE TABLE profiles (
   profileid INT PRIMARY KEY,
   name VARCHAR(100) NOT NULL,
-  isadministrator BIT NOT NULL DEFAULT 0
+  isadministrator BIT NOT NULL DEFAULT 0,
+  isdesigner BIT NOT NULL DEFAULT 0,
+  interfacename VARCHAR(100) NOT NULL DEFAULT ''
 );
 
 -- The security elements (matrix) of each profile.
@@ -19,7 +21,8 @@ CREATE TABLE users (
   username VARCHAR(100) NOT NULL UNIQUE,
   password CHAR(64) NOT NULL,
   profileid INT NOT NULL,
-  entitydbconnid VARCHAR(50) NOT NULL DEFAULT 'OBRIVIA'
+  entitydbconnid VARCHAR(50) NOT NULL DEFAULT 'OBRIVIA',
+  language VARCHAR(10) NOT NULL DEFAULT 'en'
 );
 
 CREATE TABLE menus (
@@ -46,7 +49,136 @@ CREATE TABLE objects (
   connstringid VARCHAR(50) NOT NULL DEFAULT 'OBRIVIA',
   iscollection BIT NOT NULL DEFAULT 0,
   defaultchild VARCHAR(100) NOT NULL DEFAULT '',
-  parentname VARCHAR(100) NOT NULL DEFAULT ''
+  parentname VARCHAR(100) NOT NULL DEFAULT '',
+  description VARCHAR(200) NOT NULL DEFAULT '',
+  iconclass VARCHAR(100) NOT NULL DEFAULT '',
+  imagepath VARCHAR(200) NOT NULL DEFAULT ''
+);
+
+-- Rights of a profile on an object; an object without a row gives none (administrators have all).
+CREATE TABLE objectrights (
+  profileid INT NOT NULL,
+  objectname VARCHAR(100) NOT NULL,
+  canview BIT NOT NULL DEFAULT 0,
+  canviewcollection BIT NOT NULL DEFAULT 0,
+  caninsert BIT NOT NULL DEFAULT 0,
+  canupdate BIT NOT NULL DEFAULT 0,
+  candelete BIT NOT NULL DEFAULT 0,
+  PRIMARY KEY (profileid, objectname)
+);
+
+-- Defaults that the records of a related object take from a record of this one.
+CREATE TABLE objectrelations (
+  objectname VARCHAR(100) NOT NULL,
+  relatedobject VARCHAR(100) NOT NULL,
+  parentfield VARCHAR(100) NOT NULL,
+  childfield VARCHAR(100) NOT NULL,
+  PRIMARY KEY (objectname, relatedobject, childfield)
+);
+
+CREATE TABLE pages (
+  pagename VARCHAR(100) PRIMARY KEY,
+  pagetype VARCHAR(20) NOT NULL DEFAULT '',
+  objectname VARCHAR(100) NOT NULL DEFAULT '',
+  parentname VARCHAR(100) NOT NULL DEFAULT '',
+  interfacename VARCHAR(100) NOT NULL DEFAULT '',
+  layoutname VARCHAR(100) NOT NULL DEFAULT '',
+  descrip VARCHAR(200) NOT NULL DEFAULT '',
+  iconcssclass VARCHAR(100) NOT NULL DEFAULT '',
+  script TEXT
+);
+
+CREATE TABLE pagerights (
+  profileid INT NOT NULL,
+  pagename VARCHAR(100) NOT NULL,
+  PRIMARY KEY (profileid, pagename)
+);
+
+-- The modules of a page; a module with a tabname sits on that tab module.
+CREATE TABLE pagemodules (
+  pagename VARCHAR(100) NOT NULL,
+  modulename VARCHAR(100) NOT NULL,
+  layoutpositionid VARCHAR(50) NOT NULL DEFAULT '',
+  ordering INT NOT NULL DEFAULT 0,
+  tabname VARCHAR(100) NOT NULL DEFAULT '',
+  taborder INT NOT NULL DEFAULT 0,
+  webcomponent VARCHAR(100) NOT NULL DEFAULT '',
+  sqlenabled VARCHAR(1000) NOT NULL DEFAULT '',
+  connstringid VARCHAR(50) NOT NULL DEFAULT '',
+  moduleobjectname VARCHAR(100) NOT NULL DEFAULT '',
+  relationwhere VARCHAR(400) NOT NULL DEFAULT '',
+  showwhennew BIT NOT NULL DEFAULT 0,
+  iconname VARCHAR(100) NOT NULL DEFAULT '',
+  iconclass VARCHAR(100) NOT NULL DEFAULT '',
+  PRIMARY KEY (pagename, modulename)
+);
+
+-- A module that a profile may not see (canview = 0).
+CREATE TABLE modulerights (
+  profileid INT NOT NULL,
+  modulename VARCHAR(100) NOT NULL,
+  canview BIT NOT NULL DEFAULT 1,
+  PRIMARY KEY (profileid, modulename)
+);
+
+CREATE TABLE helppages (
+  helpid VARCHAR(100) PRIMARY KEY,
+  title VARCHAR(200) NOT NULL,
+  content TEXT
+);
+
+CREATE TABLE appsettings (
+  settingkey VARCHAR(100) PRIMARY KEY,
+  value VARCHAR(1000)
+);
+
+CREATE TABLE globaldata (
+  name VARCHAR(100) PRIMARY KEY,
+  script TEXT
+);
+
+CREATE TABLE translations (
+  area VARCHAR(20) NOT NULL,
+  language VARCHAR(10) NOT NULL,
+  textkey VARCHAR(200) NOT NULL,
+  translation VARCHAR(400) NOT NULL,
+  PRIMARY KEY (area, language, textkey)
+);
+
+CREATE TABLE viewlog (
+  viewid INT AUTO_INCREMENT PRIMARY KEY,
+  viewdate TIMESTAMP NOT NULL DEFAULT CURRENT_TIMESTAMP,
+  userid INT NULL,
+  objectname VARCHAR(100),
+  objectwhere VARCHAR(400)
+);
+
+CREATE TABLE actionlog (
+  actionid INT AUTO_INCREMENT PRIMARY KEY,
+  userid INT NULL,
+  starttime DATETIME, endtime DATETIME,
+  environment VARCHAR(100), objectname VARCHAR(100), action VARCHAR(100), description VARCHAR(400)
+);
+
+-- Interfaces: the root nodes of their navigation and main navigation trees.
+CREATE TABLE interfaces (
+  interfacename VARCHAR(100) PRIMARY KEY,
+  navigateid VARCHAR(50) NOT NULL,
+  mainnavigateid VARCHAR(50) NOT NULL
+);
+
+-- Navigation nodes (nodetype node, area or process); autosql gives a node's children as rows (id, caption).
+CREATE TABLE navigationnodes (
+  nodeid VARCHAR(50) NOT NULL,
+  interfacename VARCHAR(100) NOT NULL,
+  parentid VARCHAR(50) NOT NULL DEFAULT '',
+  caption VARCHAR(100) NOT NULL,
+  pagename VARCHAR(100) NOT NULL DEFAULT '',
+  icon VARCHAR(100) NOT NULL DEFAULT '',
+  nodetype VARCHAR(20) NOT NULL DEFAULT 'node',
+  autosql VARCHAR(1000) NOT NULL DEFAULT '',
+  ordering INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (interfacename, nodeid)
 );
 
 CREATE TABLE modules (
@@ -113,4 +245,11 @@ CREATE TABLE customers (
   city VARCHAR(100) NOT NULL DEFAULT '',
   country VARCHAR(100) NOT NULL DEFAULT '',
   createdon DATE NULL
+);
+
+CREATE TABLE orders (
+  orderid INT PRIMARY KEY,
+  customerid INT NOT NULL,
+  orderdate DATE NOT NULL,
+  amount DECIMAL(12,2) NOT NULL DEFAULT 0
 );

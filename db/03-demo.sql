@@ -1,7 +1,8 @@
 -- The demo application. Users: admin / admin123 (administrator), user / user123.
 USE obrivia;
 
-INSERT INTO profiles (profileid, name, isadministrator) VALUES (1, 'Administrators', 1), (2, 'Users', 0);
+INSERT INTO profiles (profileid, name, isadministrator, isdesigner, interfacename) VALUES
+  (1, 'Administrators', 1, 1, 'Desktop'), (2, 'Users', 0, 0, 'Desktop');
 INSERT INTO profilesecurity (profileid, seid) VALUES (1, 'SALES'), (1, 'ADMIN'), (2, 'SALES');
 INSERT INTO users (userid, username, password, profileid) VALUES
   (1, 'admin', SHA2('admin123', 256), 1),
@@ -16,9 +17,61 @@ INSERT INTO menus (menuid, parentid, seid, caption, modulename, icon, mobile, or
 
 INSERT INTO favorites (userid, modulename) VALUES (1, 'CustomersList'), (1, 'UsersList'), (2, 'CustomersList'), (2, 'UsersList');
 
-INSERT INTO objects (objectname, tablename, uniqueidentifier, connstringid, iscollection, defaultchild, parentname) VALUES
-  ('Customers', 'customers', 'customerid', 'OBRIVIA', 1, 'Customer', ''),
-  ('Customer', 'customers', 'customerid', 'OBRIVIA', 0, '', 'Customers');
+INSERT INTO objects (objectname, tablename, uniqueidentifier, connstringid, iscollection, defaultchild, parentname, description, iconclass, imagepath) VALUES
+  ('Customers', 'customers', 'customerid', 'OBRIVIA', 1, 'Customer', '', 'Customers', 'fa-users', ''),
+  ('Customer', 'customers', 'customerid', 'OBRIVIA', 0, '', 'Customers', 'Customer', 'fa-user', 'img/customer.png'),
+  ('Orders', 'orders', 'orderid', 'OBRIVIA', 1, 'Order', '', 'Orders', 'fa-list', ''),
+  ('Order', 'orders', 'orderid', 'OBRIVIA', 0, '', 'Orders', 'Order', 'fa-file', '');
+
+-- The user profile sees customers but may not add or change them, and sees no orders.
+INSERT INTO objectrights (profileid, objectname, canview, canviewcollection, caninsert, canupdate, candelete) VALUES
+  (2, 'Customer', 1, 1, 0, 0, 0),
+  (2, 'Customers', 1, 1, 0, 0, 0);
+
+INSERT INTO objectrelations (objectname, relatedobject, parentfield, childfield) VALUES
+  ('Customer', 'Orders', 'customerid', 'customerid');
+
+INSERT INTO pages (pagename, pagetype, objectname, parentname, interfacename, layoutname, descrip, iconcssclass, script) VALUES
+  ('Home', '', '', '', '', 'OneColumn', 'Home', 'fa-home', NULL),
+  ('CustomersListPage', 'List', 'Customer', 'Customers', '', 'OneColumn', 'Customers', '', NULL),
+  ('CustomerView', 'View', 'Customer', 'Customers', 'Desktop', 'TwoColumns', '', '', 'var page = "CustomerView";'),
+  ('CustomerEdit', 'Edit', 'Customer', 'Customers', '', 'TwoColumns', 'Edit customer', 'fa-pencil', NULL),
+  ('OrdersPage', 'List', 'Order', 'Orders', '', 'OneColumn', 'Orders', '', NULL);
+
+INSERT INTO pagerights (profileid, pagename) VALUES (2, 'Home'), (2, 'CustomersListPage'), (2, 'CustomerView'), (2, 'CustomerEdit');
+
+INSERT INTO pagemodules (pagename, modulename, layoutpositionid, ordering, tabname, taborder, webcomponent, sqlenabled, connstringid, moduleobjectname, showwhennew, iconname) VALUES
+  ('Home', 'CustomersList', 'main', 1, '', 0, 'list', '', '', 'Customers', 1, ''),
+  ('Home', 'CustomersMap', 'side', 2, '', 0, 'map', '', '', 'Customers', 0, ''),
+  ('CustomerView', 'CustomerForm', 'main', 1, '', 0, 'form', '', '', 'Customer', 1, ''),
+  ('CustomerView', 'CustomerTabs', 'main', 2, '', 0, 'tabs', '', '', '', 1, ''),
+  ('CustomerView', 'CustomerOrders', 'tab', 1, 'CustomerTabs', 1, 'list', '', '', 'Orders', 0, ''),
+  ('CustomerView', 'CustomerNotes', 'tab', 2, 'CustomerTabs', 2, 'html', 'select count(*) from [customers] where [customerid] = {customerid} and [country] = ''Spain''', 'OBRIVIA', '', 0, ''),
+  ('CustomerEdit', 'CustomerForm', 'main', 1, '', 0, 'form', '', '', 'Customer', 1, ''),
+  ('CustomerEdit', 'CustomerOrdersEdit', 'side', 2, '', 0, 'list', '', '', 'Orders', 0, '');
+
+INSERT INTO modulerights (profileid, modulename, canview) VALUES (2, 'CustomersMap', 0);
+
+INSERT INTO helppages (helpid, title, content) VALUES
+  ('customers', 'Customers', 'The customers of the company, with their orders.');
+
+INSERT INTO appsettings (settingkey, value) VALUES ('ApplicationName', 'OBRIVIA Demo');
+INSERT INTO globaldata (name, script) VALUES ('Culture', 'var culture = "en";');
+INSERT INTO translations (area, language, textkey, translation) VALUES ('Runtime', 'es', 'Customer', 'Cliente');
+UPDATE users SET language = 'es' WHERE username = 'user';
+
+INSERT INTO interfaces (interfacename, navigateid, mainnavigateid) VALUES ('Desktop', '1', '100');
+INSERT INTO navigationnodes (nodeid, interfacename, parentid, caption, pagename, icon, nodetype, autosql, ordering) VALUES
+  ('1', 'Desktop', '', 'Navigation', '', '', 'node', '', 0),
+  ('2', 'Desktop', '1', 'Sales', '', 'fa-briefcase', 'area', '', 1),
+  ('3', 'Desktop', '2', 'Customers', 'CustomersListPage', 'fa-users', 'node', '', 1),
+  ('4', 'Desktop', '2', 'Orders', 'OrdersPage', 'fa-list', 'node', '', 2),
+  ('5', 'Desktop', '2', 'Countries', 'CustomersListPage', 'fa-globe', 'node', 'select distinct [country], [country] from [customers] order by [country]', 3),
+  ('6', 'Desktop', '1', 'Processes', '', 'fa-cogs', 'area', '', 2),
+  ('7', 'Desktop', '6', 'Invoice run', '', 'fa-play', 'process', '', 1),
+  ('100', 'Desktop', '', 'Main', '', '', 'node', '', 0),
+  ('101', 'Desktop', '100', 'Home', 'Home', 'fa-home', 'node', '', 1),
+  ('102', 'Desktop', '100', 'Help', '', 'fa-question', 'node', '', 2);
 
 INSERT INTO modules (modulename, objectname, connstringid) VALUES
   ('CustomersList', 'Customers', 'OBRIVIA'),
@@ -43,3 +96,9 @@ INSERT INTO customers (customerid, name, city, country, createdon) VALUES
   (3, 'Cedar & Co', 'Paris', 'France', '2026-02-20'),
   (4, 'Delta Foods', 'Madrid', 'Spain', '2026-03-15'),
   (5, 'Evergreen Labs', 'Berlin', 'Germany', '2026-04-01');
+
+INSERT INTO orders (orderid, customerid, orderdate, amount) VALUES
+  (1, 1, '2026-03-01', 1200.00),
+  (2, 1, '2026-04-11', 380.50),
+  (3, 2, '2026-04-20', 95.00),
+  (4, 4, '2026-05-02', 2250.00);
