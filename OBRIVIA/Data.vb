@@ -44,7 +44,7 @@ Namespace OBRIVIA.Data
     End Class
 
     ''' <summary>Runs SQL and stored procedures on MariaDB (sql_mode MSSQL) and keeps the last error.</summary>
-    Public Class DataManager
+    Partial Public Class DataManager
         Implements IDisposable
 
         Private ReadOnly _connString As String

@@ -49,7 +49,7 @@ Namespace OBRIVIA.Environment
     End Class
 
     <Serializable()>
-    Public Class ModuleDefinition
+    Partial Public Class ModuleDefinition
         Public ModuleName As String
         Public ObjectName As String
         Public ConnStringID As String

@@ -49,7 +49,7 @@ Namespace OBRIVIA.Utilities.General
         End Operator
     End Class
 
-    Public NotInheritable Class Util
+    Partial Public NotInheritable Class Util
 
         Public Shared Function jfcut(text As String, separator As String) As CutParts
             Return New CutParts(If(text, String.Empty).Split(New String() {separator}, StringSplitOptions.None))
@@ -81,7 +81,7 @@ Namespace OBRIVIA.Utilities.General
     End Class
 
     ''' <summary>Texts and SQL pieces that the platform shares.</summary>
-    Public NotInheritable Class ConstantData
+    Partial Public NotInheritable Class ConstantData
         Public Const Empty As String = ""
         Public Const RequestOpenModule As String = "OpenModule"
         ' @UserId is the signed-in user's id, set by DataManager on every connection.
@@ -92,7 +92,7 @@ Namespace OBRIVIA.Utilities.General
 End Namespace
 
 Namespace OBRIVIA.Utilities.SQL
-    Public NotInheritable Class SQLUtilities
+    Partial Public NotInheritable Class SQLUtilities
         ''' <summary>A value as a SQL literal of the given type.</summary>
         Public Shared Function FormatField(fieldType As Type, value As Object) As String
             If value Is Nothing OrElse IsDBNull(value) Then Return "null"

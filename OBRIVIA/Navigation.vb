@@ -25,7 +25,7 @@ Namespace OBRIVIA.User.Interface.UserNavigateNodes
 
     ''' <summary>The interface of a profile: its navigation trees, as the profile may see them.</summary>
     <Serializable()>
-    Public Class UserInterface
+    Partial Public Class UserInterface
         Public ReadOnly InterfaceName As String
         Public NavigateId As String
         Public MainNavigateId As String

@@ -13,7 +13,7 @@ Namespace OBRIVIA.Objects.Settings
 
     ''' <summary>An object of the application: its table, key, connection, and for a collection its default child.</summary>
     <Serializable()>
-    Public Class ObjectSettings
+    Partial Public Class ObjectSettings
         Implements IObjectSettings
         Public Property ObjectName As String Implements IObjectSettings.ObjectName
         Public Property IsCollection As Boolean Implements IObjectSettings.IsCollection
@@ -103,7 +103,7 @@ Namespace OBRIVIA.Objects
         Public ParentDefaults As New BaseCollection()
     End Class
 
-    Public MustInherit Class EntityBase
+    Partial Public MustInherit Class EntityBase
         Implements IEntity
         Protected ReadOnly Token As ConfToken
         Protected ReadOnly Settings As ObjectSettings
@@ -178,7 +178,7 @@ Namespace OBRIVIA.Objects
     End Class
 
     ''' <summary>One record of an object, read by its where; new when the where is blank or finds none.</summary>
-    Public Class EntityObject
+    Partial Public Class EntityObject
         Inherits EntityBase
 
         Public ReadOnly ObjectWhere As String
@@ -246,7 +246,7 @@ Namespace OBRIVIA.Objects
     End Class
 
     ''' <summary>The records of a collection object; its records are of its default child.</summary>
-    Public Class EntityCollection
+    Partial Public Class EntityCollection
         Inherits EntityBase
 
         Public ReadOnly ObjectWhere As String

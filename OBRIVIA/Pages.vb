@@ -187,7 +187,7 @@ Namespace OBRIVIA.Localization
     End Enum
 
     ''' <summary>Translates texts into the signed-in user's language (table translations); an untranslated text stays.</summary>
-    Public Class Translator
+    Partial Public Class Translator
         Public Function Translate(text As String, area As eTranslation_Areas) As String
             Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
                 Dim result = dm.GetValue("select t.[translation] from [translations] t join [users] u on u.[language] = t.[language] " &
@@ -200,7 +200,7 @@ Namespace OBRIVIA.Localization
 End Namespace
 
 Namespace OBRIVIA.Processing
-    Public NotInheritable Class ProcessManager
+    Partial Public Class ProcessManager
         ''' <summary>Writes an action done outside the processes to the action log.</summary>
         Public Shared Sub LogExternalAction(token As Configuration.Tokens.ConfToken, startTime As Date, endTime As Date, environment As String, objectName As String, action As String, description As String)
             Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)

@@ -53,7 +53,7 @@ Namespace OBRIVIA.Security
 
     ''' <summary>The signed-in user: identity, profile, connections and password rules.</summary>
     <Serializable()>
-    Public Class UserSecurity
+    Partial Public Class UserSecurity
         Public UserId As Integer
         Public UserName As String
         Public EntityDbConnId As String
