@@ -12,7 +12,7 @@ Namespace OBRIVIA.Data
 
     ''' <summary>One connection of the application, by id, as web.config names it.</summary>
     <Serializable()>
-    Public Class ConnectionString
+    Public Class UserConnection
         Public Id As String
         Public ConnString As String
         Public DBType As eDBType
@@ -23,20 +23,20 @@ Namespace OBRIVIA.Data
     <Serializable()>
     Public Class ConnectionStringCollection
         ' Read once: the configuration file does not change while the application runs.
-        Private Shared ReadOnly _items As New Dictionary(Of String, ConnectionString)(StringComparer.OrdinalIgnoreCase)
+        Private Shared ReadOnly _items As New Dictionary(Of String, UserConnection)(StringComparer.OrdinalIgnoreCase)
         Public Shared ReadOnly ConfigurationId As String = If(ConfigurationManager.AppSettings("OBRIVIA.ConfConnection"), "OBRIVIA")
 
         Shared Sub New()
             For Each cs As ConnectionStringSettings In ConfigurationManager.ConnectionStrings
                 If cs.ProviderName = "MySqlConnector" Then
-                    _items(cs.Name) = New ConnectionString With {.Id = cs.Name, .ConnString = cs.ConnectionString, .DBType = eDBType.MySQL}
+                    _items(cs.Name) = New UserConnection With {.Id = cs.Name, .ConnString = cs.ConnectionString, .DBType = eDBType.MySQL}
                 End If
             Next
         End Sub
 
-        Default Public ReadOnly Property Item(id As String) As ConnectionString
+        Default Public ReadOnly Property Item(id As String) As UserConnection
             Get
-                Dim cs As ConnectionString = Nothing
+                Dim cs As UserConnection = Nothing
                 If id IsNot Nothing AndAlso _items.TryGetValue(id, cs) Then Return cs
                 Return _items(ConfigurationId)
             End Get
@@ -63,7 +63,7 @@ Namespace OBRIVIA.Data
             Me.New(DirectCast(sessionToken, ConfToken).UserSecurity.ConnectionStrings(connId))
         End Sub
 
-        Public Sub New(connection As ConnectionString)
+        Public Sub New(connection As UserConnection)
             Me.New(connection.ConnString, connection.DBType)
         End Sub
 
@@ -103,7 +103,7 @@ Namespace OBRIVIA.Data
             Dim cmd As New MySqlCommand(sql, Connection())
             If parameters IsNot Nothing Then
                 For Each p In parameters
-                    cmd.Parameters.AddWithValue("@" & p.Key.TrimStart("@"c), If(p.Value, DBNull.Value))
+                    cmd.Parameters.AddWithValue("@" & p.Key.TrimStart("@"c), ParameterValue(p.Value))
                 Next
             End If
             Return cmd

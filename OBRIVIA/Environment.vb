@@ -27,57 +27,6 @@ Namespace OBRIVIA.Environment
         Public Function NewDataManager() As DataManager
             Return New DataManager(ConfConnString, ConfDBType)
         End Function
-
-        ''' <summary>A module by name, with its toolbar; Nothing when there is none.</summary>
-        Public Function GetModule(moduleName As String) As ModuleDefinition
-            Using dm = NewDataManager()
-                Dim args As New BaseCollection From {{"ModuleName", moduleName}}
-                Dim rows = dm.DataTable("select * from [modules] where [modulename] = @ModuleName", args)
-                If rows Is Nothing OrElse rows.Rows.Count = 0 Then Return Nothing
-                Dim row = rows.Rows(0)
-                Dim result As New ModuleDefinition With {
-                    .ModuleName = row("modulename").ToString(), .ObjectName = row("objectname").ToString(),
-                    .ConnStringID = row("connstringid").ToString()}
-                For Each entry As DataRow In dm.DataTable("select * from [moduletoolbars] where [modulename] = @ModuleName order by [ordering]", args).Rows
-                    result.Toolbar.Entries.Add(New ModuleToolbarEntry With {
-                        .Id = entry("buttonid").ToString(), .Caption = entry("caption").ToString(),
-                        .Icon = entry("icon").ToString(), .Action = entry("action").ToString(), .Values = entry("actionvalues").ToString()})
-                Next
-                Return result
-            End Using
-        End Function
-    End Class
-
-    <Serializable()>
-    Partial Public Class ModuleDefinition
-        Public ModuleName As String
-        Public ObjectName As String
-        Public ConnStringID As String
-        Public Toolbar As New ModuleToolbar()
-    End Class
-
-    <Serializable()>
-    Public Class ModuleToolbar
-        Public Entries As New List(Of ModuleToolbarEntry)
-
-        ''' <summary>A copy of the button with that id, for the caller to fill; Nothing when there is none.</summary>
-        Public Function GetButtonEntry(id As String) As ModuleToolbarEntry
-            Dim entry = Entries.FirstOrDefault(Function(e) String.Equals(e.Id, id, StringComparison.OrdinalIgnoreCase))
-            Return If(entry Is Nothing, Nothing, DirectCast(entry.MemberwiseCopy(), ModuleToolbarEntry))
-        End Function
-    End Class
-
-    <Serializable()>
-    Public Class ModuleToolbarEntry
-        Public Id As String
-        Public Caption As String
-        Public Icon As String
-        Public Action As String
-        Public Values As String
-
-        Friend Function MemberwiseCopy() As Object
-            Return MemberwiseClone()
-        End Function
     End Class
 
     <Serializable()>
@@ -121,8 +70,10 @@ Namespace OBRIVIA.Environment
     Public NotInheritable Class Sentinel
         Public Enum eErrorSeverity
             Information = 0
+            Info = 0
             Warning = 1
             [Error] = 2
+            Fatal = 3
         End Enum
 
         Public Shared Sub logControllerErrors(Exception As Exception, severityType As eErrorSeverity, environment As String, objectName As String, where As String,

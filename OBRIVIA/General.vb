@@ -88,6 +88,27 @@ Namespace OBRIVIA.Utilities.General
         Public Const SQLDeleteFromFavorites As String = "delete from [favorites] where [userid] = @UserId"
         Public Const SQLInsertFavorite As String = "insert into [favorites] ([userid], [modulename]) values (@UserId, "
         Public Const SQLClose As String = ")"
+        Public Const Gen_String_GetList As String = "GetList"
+        Public Const Brackets As String = "({0}) AND ({1})"
+        Public Const Brackets2 As String = "("
+        Public Const BracketEnd As String = ")"
+        Public Const Comma As String = ", "
+        Public Const ord_asc As String = " ASC"
+        Public Const ord_desc As String = " DESC"
+        Public Const Eq As String = " = {2}"
+        Public Const AndSQL As String = " AND "
+        Public Const ReferencedObjectName As String = "ReferencedObjectName"
+        Public Const KeySelectSentence As String = "KeySelectSentence"
+        Public Const ObjectToken As String = "ObjectToken"
+        Public Const UniqueKeyValue As String = "UniqueKeyValue"
+        ' A {variable} of a template's text; a {toolbar|id} variable places a toolbar.
+        Public Const RegExp_VariablesCollection As String = "\{[^{}]+\}"
+        Public Const Toolbar As String = "toolbar|"
+        Public Const Body As String = "Body"
+        Public Const Header As String = "Header"
+        Public Const Footer As String = "Footer"
+        Public Const GroupHeader As String = "GroupHeader_"
+        Public Const GroupFooter As String = "GroupFooter_"
     End Class
 End Namespace
 
@@ -141,9 +162,12 @@ Namespace OBRIVIA.Exceptions
 
         Public Enum SeverityTypes
             Information = 0
+            Info = 0
             Warning = 1
+            Exclamation = 1
             [Error] = 2
-            Critical = 3
+            High = 3
+            Critical = 4
         End Enum
 
         Public Property Severity As SeverityTypes = SeverityTypes.Error
@@ -157,14 +181,39 @@ Namespace OBRIVIA.Exceptions
             MyBase.New(If(String.IsNullOrEmpty(message), inner.Message, message), inner)
         End Sub
 
-        Public Sub New(message As String, severity As SeverityTypes, title As String)
+        Public Sub New(message As String, severity As SeverityTypes, Optional title As String = Nothing)
             MyBase.New(message)
             Me.Severity = severity
             Me.Title = title
         End Sub
 
+        ''' <summary>A message with {0}-style arguments.</summary>
+        Public Sub New(message As String, args As String())
+            MyBase.New(String.Format(If(message, ""), args))
+        End Sub
+
+        Public Sub New(inner As Exception, severity As SeverityTypes)
+            MyBase.New(inner.Message, inner)
+            Me.Severity = severity
+        End Sub
+
+        Public Sub New(inner As Exception, message As String, severity As SeverityTypes, Optional title As String = Nothing)
+            Me.New(inner, message)
+            Me.Severity = severity
+            Me.Title = title
+        End Sub
+
+        Public Sub New(inner As Exception, message As String, title As String)
+            Me.New(inner, message)
+            Me.Title = title
+        End Sub
+
+        Public Sub New(inner As Exception, message As String, args As String())
+            Me.New(inner, String.Format(If(message, ""), args))
+        End Sub
+
         ''' <summary>Throws ex again as a LocalizedException of that severity, with its message.</summary>
-        Public Shared Sub ThrowLocalizedException(ex As Exception, severity As SeverityTypes, title As String)
+        Public Shared Sub ThrowLocalizedException(ex As Exception, Optional severity As SeverityTypes = SeverityTypes.Error, Optional title As String = Nothing)
             Dim localized = TryCast(ex, LocalizedException)
             Throw New LocalizedException(ex, ex.Message) With {.Severity = severity, .Title = If(title, If(localized Is Nothing, Nothing, localized.Title))}
         End Sub

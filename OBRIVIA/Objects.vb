@@ -1,6 +1,8 @@
 Imports OBRIVIA.Configuration.Tokens
 Imports OBRIVIA.Data
+Imports OBRIVIA.Environment
 Imports OBRIVIA.Objects.Settings
+Imports OBRIVIA.Utilities.Cryptography
 Imports OBRIVIA.Utilities.General
 Imports OBRIVIA.Utilities.SQL
 
@@ -9,22 +11,96 @@ Namespace OBRIVIA.Objects.Settings
     Public Interface IObjectSettings
         ReadOnly Property ObjectName As String
         ReadOnly Property IsCollection As Boolean
+        ReadOnly Property ConnStringId As String
     End Interface
 
     ''' <summary>An object of the application: its table, key, connection, and for a collection its default child.</summary>
     <Serializable()>
     Partial Public Class ObjectSettings
         Implements IObjectSettings
+
+        Public Enum eReloadType
+            All = 0
+            DefaultList = 1
+        End Enum
+
         Public Property ObjectName As String Implements IObjectSettings.ObjectName
         Public Property IsCollection As Boolean Implements IObjectSettings.IsCollection
+        Public Property ConnStringId As String Implements IObjectSettings.ConnStringId
         Public Property TableName As String
         Public Property UniqueIdentifier As String
-        Public Property ConnStringId As String
         Public Property DefaultChild As String
         Public Property ParentName As String
         Public Property Description As String
         Public Property IconClass As String
         Public Property ImagePath As String
+        Public Property LoadProcessName As String
+        Public Property Offline As Boolean
+        Private _properties As ObjectPropertyCollection
+        Private _keys As Dictionary(Of String, FieldSettings)
+
+        Private Function NewDataManager() As DataManager
+            Return New DataManager(ConnStringId)
+        End Function
+
+        ''' <summary>The properties: the columns of the table, with their configuration (Sys_ObjectsPropertyConfig)
+        ''' and dependencies (Sys_PropertyDependencies); configured properties without a column are detached.</summary>
+        Public ReadOnly Property Properties As ObjectPropertyCollection
+            Get
+                If _properties Is Nothing Then
+                    Dim result As New ObjectPropertyCollection()
+                    Using dm = NewDataManager()
+                        Dim columns = dm.DataTable("select * from [" & TableName & "] where 1 = 0")
+                        If columns Is Nothing Then Throw New Exceptions.LocalizedException(dm.LastException, "The table of " & ObjectName & " could not be read.")
+                        For Each column As DataColumn In columns.Columns
+                            result.Add(New ObjectProperty With {.Name = column.ColumnName, .ObjectName = ObjectName, .Label = column.ColumnName, .DataType = column.DataType.FullName})
+                        Next
+                    End Using
+                    For Each configured As ObjectProperty In ObjectPropertyCollection.FromConfiguration(Of ObjectProperty)(New ObjectPropertyCollection(), "Sys_ObjectsPropertyConfig", "Name", ObjectName).Values
+                        If result.Contains(configured.Name) Then
+                            configured.DataType = result(configured.Name).DataType
+                        Else
+                            configured.DetachedFromDB = True
+                        End If
+                        result(configured.Name) = configured
+                    Next
+                    For Each dependency In DependencyReader.Read(Of ObjectDependantProperty)(
+                        "select *, [DependingPropertyName] as [DependantPropertyName] from [Sys_PropertyDependencies] where [ObjectName] = @ObjectName and [Active] = 1 order by [Ordering]",
+                        New BaseCollection From {{"ObjectName", ObjectName}})
+                        If result.Contains(dependency.PropertyName) Then result(dependency.PropertyName).DependingProperties.Add(dependency)
+                    Next
+                    _properties = result
+                End If
+                Return _properties
+            End Get
+        End Property
+
+        ''' <summary>The primary key columns of the table.</summary>
+        Public ReadOnly Property Keys As Dictionary(Of String, FieldSettings)
+            Get
+                If _keys Is Nothing Then
+                    Dim result As New Dictionary(Of String, FieldSettings)(StringComparer.OrdinalIgnoreCase)
+                    Using dm = NewDataManager()
+                        Dim rows = dm.DataTable("select k.[COLUMN_NAME] from information_schema.KEY_COLUMN_USAGE k where k.[TABLE_SCHEMA] = DATABASE() " &
+                                                "and k.[TABLE_NAME] = @TableName and k.[CONSTRAINT_NAME] = 'PRIMARY' order by k.[ORDINAL_POSITION]",
+                                                New BaseCollection From {{"TableName", TableName}})
+                        For Each row As DataRow In rows.Rows
+                            Dim name = row(0).ToString()
+                            Dim prop = Properties(name)
+                            result(name) = New FieldSettings(dm, name, True, False, False, Type.GetType(prop.DataType), False, TableName, -1, False, DbType.Object, 0, 0)
+                        Next
+                    End Using
+                    _keys = result
+                End If
+                Return _keys
+            End Get
+        End Property
+
+        ''' <summary>Forgets what was read of the object's metadata, to read it again when asked.</summary>
+        Friend Sub Forget()
+            _properties = Nothing
+            _keys = Nothing
+        End Sub
     End Class
 
     <Serializable()>
@@ -44,10 +120,10 @@ Namespace OBRIVIA.Objects
 
     <Serializable()>
     Public Class ObjectsConfiguration
-        Private ReadOnly _settings As Environment.EnvironmentSettings
+        Private ReadOnly _settings As EnvironmentSettings
         Private _objects As Dictionary(Of String, ObjectSettings)
 
-        Public Sub New(settings As Environment.EnvironmentSettings)
+        Public Sub New(settings As EnvironmentSettings)
             _settings = settings
         End Sub
 
@@ -72,6 +148,12 @@ Namespace OBRIVIA.Objects
             End Get
         End Property
 
+        ''' <summary>Reads the metadata of one object again (its properties, keys, searches).</summary>
+        Public Sub Reload(objectName As String, Optional reloadType As ObjectSettings.eReloadType = ObjectSettings.eReloadType.All)
+            Item(objectName).Forget()
+        End Sub
+
+        ''' <summary>Reads all objects again.</summary>
         Public Sub Reload()
             Dim loaded As New Dictionary(Of String, ObjectSettings)(StringComparer.OrdinalIgnoreCase)
             Using dm = _settings.NewDataManager()
@@ -81,7 +163,8 @@ Namespace OBRIVIA.Objects
                         .UniqueIdentifier = row("uniqueidentifier").ToString(), .ConnStringId = row("connstringid").ToString(),
                         .IsCollection = CBool(row("iscollection")), .DefaultChild = row("defaultchild").ToString(),
                         .ParentName = row("parentname").ToString(), .Description = row("description").ToString(),
-                        .IconClass = row("iconclass").ToString(), .ImagePath = row("imagepath").ToString()}
+                        .IconClass = row("iconclass").ToString(), .ImagePath = row("imagepath").ToString(),
+                        .LoadProcessName = row("loadprocessname").ToString(), .Offline = CBool(row("offline"))}
                 Next
             End Using
             _objects = loaded
@@ -105,16 +188,28 @@ Namespace OBRIVIA.Objects
 
     Partial Public MustInherit Class EntityBase
         Implements IEntity
-        Protected ReadOnly Token As ConfToken
+        Public ReadOnly ConfToken As ConfToken
         Protected ReadOnly Settings As ObjectSettings
         Private _dm As DataManager
 
         Protected Sub New(objectName As String, token As ConfToken)
-            Me.Token = token
+            ConfToken = token
             Settings = token.ObjectsConfiguration.Item(objectName)
         End Sub
 
+        Protected ReadOnly Property Token As ConfToken
+            Get
+                Return ConfToken
+            End Get
+        End Property
+
         Public MustOverride ReadOnly Property IsCollection As Boolean Implements IEntity.IsCollection
+
+        Public ReadOnly Property Name As String
+            Get
+                Return Settings.ObjectName
+            End Get
+        End Property
 
         Public ReadOnly Property Configuration As IObjectSettings Implements IEntity.Configuration
             Get
@@ -141,10 +236,23 @@ Namespace OBRIVIA.Objects
             End Get
         End Property
 
+        Public ReadOnly Property LastException As Exception
+            Get
+                Return Datamanager.LastException
+            End Get
+        End Property
+
         ''' <summary>The text with the user's {vars} filled in.</summary>
         Public Overridable Function ParseString(text As String, forSql As Boolean) As String Implements IEntity.ParseString
             Return Token.UserSecurity.ParseDefaultVars(text)
         End Function
+
+        ''' <summary>The object (for a collection, its records' object) whose rights and properties count.</summary>
+        Protected Overridable ReadOnly Property RecordSettings As ObjectSettings
+            Get
+                Return Settings
+            End Get
+        End Property
 
         Protected ReadOnly Property Rights As Security.ObjectRights
             Get
@@ -166,15 +274,88 @@ Namespace OBRIVIA.Objects
 
         Public ReadOnly Property CanInsert As Boolean
             Get
-                Return Rights.CanInsert
+                Return Token.UserSecurity.GetObjectRights(RecordSettings.ObjectName).CanInsert
             End Get
         End Property
 
         Public ReadOnly Property CanUpdate As Boolean
             Get
-                Return Rights.CanUpdate
+                Return Token.UserSecurity.GetObjectRights(RecordSettings.ObjectName).CanUpdate
             End Get
         End Property
+
+        Public ReadOnly Property CanDelete As Boolean
+            Get
+                Return Token.UserSecurity.GetObjectRights(RecordSettings.ObjectName).CanDelete
+            End Get
+        End Property
+
+        ''' <summary>The properties, as copies the caller may change; those the user may not view are hidden.</summary>
+        Public Function Properties() As ObjectPropertyCollection
+            Dim result As New ObjectPropertyCollection()
+            For Each configured As ObjectProperty In Settings.Properties.Values
+                Dim copy As New ObjectProperty()
+                copy.CloneFrom(configured)
+                If Not Token.UserSecurity.CanViewProperty(Settings.ObjectName, copy.Name) Then copy.Hide = True
+                result.Add(copy)
+            Next
+            Return result
+        End Function
+
+        ''' <summary>The templates of a type that the object has, by id.</summary>
+        Public Function GetBasicTemplateList(type As TemplateType) As BaseCollection
+            Dim result As New BaseCollection()
+            For Each row As DataRow In ReadTemplates("[objectname] = @ObjectName and [templatetype] = @TemplateType", type.ToString()).Rows
+                result(row("templateid").ToString()) = row("description").ToString()
+            Next
+            Return result
+        End Function
+
+        Protected Function ReadTemplates(where As String, Optional value As String = Nothing) As DataTable
+            Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
+                Dim rows = dm.DataTable("select * from [templates] where " & where & " order by [isdefault] desc, [templateid]",
+                                        New BaseCollection From {{"ObjectName", Settings.ObjectName}, {"TemplateType", value}, {"TemplateId", value}})
+                If rows Is Nothing Then Throw New Exceptions.LocalizedException(dm.LastException, "The templates of " & Settings.ObjectName & " could not be read.")
+                Return rows
+            End Using
+        End Function
+
+        ''' <summary>A template of the object by id; an error when it has none of that id.</summary>
+        Protected Function ReadTemplate(templateId As String) As Template
+            Dim rows = ReadTemplates("[objectname] = @ObjectName and [templateid] = @TemplateId", templateId)
+            If rows.Rows.Count = 0 Then Throw New Exceptions.LocalizedException("Unknown template " & templateId & ".")
+            Return Template.FromRow(rows.Rows(0))
+        End Function
+
+        ''' <summary>The object's default template of a type, else the application's default of that type.</summary>
+        Protected Function ReadTemplateOfType(type As TemplateType) As Template
+            Dim rows = ReadTemplates("[objectname] = @ObjectName and [templatetype] = @TemplateType", type.ToString())
+            If rows.Rows.Count > 0 Then Return Template.FromRow(rows.Rows(0))
+            Return AutoTemplate(type)
+        End Function
+
+        ''' <summary>The application's default template of a type, for this object.</summary>
+        Protected Function AutoTemplate(type As TemplateType) As Template
+            Dim auto = Token.EnvironmentSettings.DefaultTemplates(type)
+            Return New Template With {.Id = "default", .ObjectName = Settings.ObjectName, .TemplateType = auto.TemplateType, .Description = auto.Description,
+                                      .Header = auto.Header, .Body = auto.Body, .Footer = auto.Footer}
+        End Function
+
+        ''' <summary>The toolbar as this user may use it here: buttons that create, edit or delete only with
+        ''' that right, and the record's {fields} filled into the buttons' values.</summary>
+        Public Function GetToolBar(toolbar As ModuleToolbar, Optional defaults As KeyValuePairs() = Nothing) As ModuleToolbar
+            If toolbar Is Nothing Then Return Nothing
+            Dim result As New ModuleToolbar(toolbar.ToolbarId)
+            For Each button In toolbar.Values
+                If button.TypeId = ToolbarToken.Create AndAlso Not CanInsert Then Continue For
+                If button.TypeId = ToolbarToken.Edit AndAlso Not CanUpdate Then Continue For
+                If button.TypeId = ToolbarToken.Delete AndAlso Not CanDelete Then Continue For
+                Dim copy = DirectCast(button.MemberwiseCopy(), ToolBarButton)
+                copy.Values = Util.ParseString(ParseString(copy.Values, False), Util.KeyValuePairsToCollection(defaults), False)
+                result.Add(copy.Id, copy)
+            Next
+            Return result
+        End Function
     End Class
 
     ''' <summary>One record of an object, read by its where; new when the where is blank or finds none.</summary>
@@ -183,6 +364,8 @@ Namespace OBRIVIA.Objects
 
         Public ReadOnly ObjectWhere As String
         Public ReadOnly Data As DataRow
+        Private ReadOnly _values As New BaseCollection()
+        Private ReadOnly _changed As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
         Public Sub New(objectName As String, token As ConfToken)
             Me.New(objectName, Nothing, token)
@@ -194,7 +377,17 @@ Namespace OBRIVIA.Objects
             If Not Util.IsBlank(objectWhere) Then
                 Dim rows = Datamanager.DataTable("select * from [" & Settings.TableName & "] where " & objectWhere)
                 If rows Is Nothing Then Throw New Exceptions.LocalizedException(Datamanager.LastException, "The record could not be read.")
-                If rows.Rows.Count > 0 Then Data = rows.Rows(0)
+                If rows.Rows.Count > 0 Then
+                    Data = rows.Rows(0)
+                    For Each column As DataColumn In rows.Columns
+                        _values(column.ColumnName) = Data(column)
+                    Next
+                End If
+            End If
+            If Data Is Nothing Then
+                For Each prop As ObjectProperty In Settings.Properties.Values
+                    If Not prop.DetachedFromDB Then _values(prop.Name) = If(Util.IsBlank(prop.DefaultValue), DBNull.Value, ParseDefaultValues(prop.DefaultValue))
+                Next
             End If
         End Sub
 
@@ -210,16 +403,117 @@ Namespace OBRIVIA.Objects
             End Get
         End Property
 
+        ''' <summary>A value of the record by column name.</summary>
+        Default Public Property Item(name As String) As Object
+            Get
+                Dim value As Object = Nothing
+                If Not _values.TryGetValue(name, value) Then Throw New Exceptions.LocalizedException("Unknown property " & name & " of " & Settings.ObjectName & ".")
+                Return value
+            End Get
+            Set(value As Object)
+                _values(name) = value
+                _changed.Add(name)
+            End Set
+        End Property
+
+        ''' <summary>The key columns with the record's values.</summary>
+        Public ReadOnly Property KeyCollection As BaseCollection
+            Get
+                Dim result As New BaseCollection()
+                For Each key In Settings.Keys.Keys
+                    result(key) = If(_values.ContainsKey(key), _values(key), Nothing)
+                Next
+                Return result
+            End Get
+        End Property
+
         ''' <summary>The text with the record's {fields} (as SQL literals when forSql) and the user's vars filled in.</summary>
         Public Overrides Function ParseString(text As String, forSql As Boolean) As String
-            If Data IsNot Nothing Then
-                For Each column As DataColumn In Data.Table.Columns
-                    Dim value = Data(column)
-                    Dim shown = If(forSql, SQLUtilities.FormatField(column.DataType, value), If(IsDBNull(value), String.Empty, value.ToString()))
-                    text = Util.FormatedReplace(text, "{" & column.ColumnName & "}", shown, Nothing)
-                Next
-            End If
+            If text Is Nothing Then Return Nothing
+            For Each pair In _values
+                Dim value = pair.Value
+                Dim shown = If(forSql, SQLUtilities.FormatField(If(value Is Nothing OrElse IsDBNull(value), GetType(String), value.GetType()), value),
+                               If(value Is Nothing OrElse IsDBNull(value), String.Empty, Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)))
+                text = Util.FormatedReplace(text, "{" & pair.Key & "}", shown, Nothing)
+            Next
             Return MyBase.ParseString(text, forSql)
+        End Function
+
+        ''' <summary>The value of a "{field}" text itself; any other text parsed as ParseString does.</summary>
+        Public Function ParseValue(text As String) As Object
+            Dim name = If(text, "").Trim()
+            If name.StartsWith("{") AndAlso name.EndsWith("}") AndAlso _values.ContainsKey(name.Trim("{"c, "}"c)) Then Return _values(name.Trim("{"c, "}"c))
+            Return ParseString(text, False)
+        End Function
+
+        ''' <summary>A default value as the record takes it: "now" and "today" are the time, {vars} are filled in.</summary>
+        Public Function ParseDefaultValues(defaultValue As String) As Object
+            Select Case If(defaultValue, "").Trim().ToLower()
+                Case "now", "datetime"
+                    Return Date.Now
+                Case "today"
+                    Return Date.Today
+            End Select
+            Dim result = Token.UserSecurity.ParseDefaultVars(defaultValue)
+            Return If(Data Is Nothing, result, ParseString(result, False))
+        End Function
+
+        ''' <summary>The record's values as a form shows them.</summary>
+        Public Function BasicProperties(prefix As String, onlyChanged As Boolean) As Dictionary(Of String, BasicProperty)
+            Dim result As New Dictionary(Of String, BasicProperty)(StringComparer.OrdinalIgnoreCase)
+            For Each pair In _values
+                If onlyChanged AndAlso Not _changed.Contains(pair.Key) Then Continue For
+                result(prefix & pair.Key) = New BasicProperty With {.Name = prefix & pair.Key, .Value = pair.Value, .Text = pair.Value}
+            Next
+            Return result
+        End Function
+
+        Private Function WithData(template As Template) As Template
+            template.ObjectName = Settings.ObjectName
+            template.Data = BasicProperties("", False)
+            Return template
+        End Function
+
+        Public Function GetTemplate(templateId As String) As Template
+            Return WithData(ReadTemplate(templateId))
+        End Function
+
+        Public Function GetTemplateType(type As TemplateType) As Template
+            Return WithData(ReadTemplateOfType(type))
+        End Function
+
+        Public Function GetDefaultTemplate(type As TemplateType) As Template
+            Return WithData(AutoTemplate(type))
+        End Function
+
+        ''' <summary>Inserts the values set on a new record; reloads the configuration when asked (after
+        ''' the last of several inserts into metadata tables). False with LastException on an error.</summary>
+        Public Function Insert(reloadConfiguration As Boolean) As Boolean
+            Dim columns = _changed.Where(Function(c) Settings.Properties.Contains(c) AndAlso Not Settings.Properties(c).DetachedFromDB).ToList()
+            Dim args As New BaseCollection()
+            For i = 0 To columns.Count - 1
+                args("p" & i) = _values(columns(i))
+            Next
+            Dim ok = Datamanager.Execute("insert into [" & Settings.TableName & "] (" & String.Join(", ", columns.Select(Function(c) "[" & c & "]")) & ") values (" &
+                                         String.Join(", ", columns.Select(Function(c, i) "@p" & i)) & ")", args)
+            If ok AndAlso reloadConfiguration Then Token.ObjectsConfiguration.Reload()
+            Return ok
+        End Function
+
+        ''' <summary>A page of a view of the object (objectviews), filtered and ordered, on the view's or the given connection.</summary>
+        Public Function GetDataView(viewName As String, page As Integer, pageSize As Integer, filter As String, orderBy As String, connectionId As String, value As String) As DataTable
+            Dim sql As String
+            Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
+                sql = Convert.ToString(dm.GetValue("select [sqlsentence] from [objectviews] where [objectname] = @ObjectName and [viewname] = @ViewName",
+                                                   New BaseCollection From {{"ObjectName", Settings.ObjectName}, {"ViewName", viewName}}))
+            End Using
+            If Util.IsBlank(sql) Then Throw New Exceptions.LocalizedException("Unknown view " & viewName & ".")
+            sql = SQLUtilities.addOrderBy(SQLUtilities.AddWhere(Token.UserSecurity.ParseDefaultVars(sql), filter, True), orderBy)
+            Using dm As New DataManager(Token.UserSecurity.ConnectionStrings(If(Util.IsBlank(connectionId), Settings.ConnStringId, connectionId)))
+                Dim result = dm.DataTable(sql, page, pageSize, Nothing)
+                If result Is Nothing Then Throw dm.LastException
+                Return result
+            End Using
         End Function
 
         ''' <summary>Writes to the view log that the user opened this record.</summary>
@@ -267,5 +561,92 @@ Namespace OBRIVIA.Objects
                 Return Token.ObjectsConfiguration.Item(Settings.DefaultChild)
             End Get
         End Property
+
+        Protected Overrides ReadOnly Property RecordSettings As ObjectSettings
+            Get
+                Return ChildConfiguration
+            End Get
+        End Property
+
+        ''' <summary>The views of the object, by name.</summary>
+        Public Function GetBasicViewList() As BaseCollection
+            Dim result As New BaseCollection()
+            Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
+                For Each row As DataRow In dm.DataTable("select [viewname], [description] from [objectviews] where [objectname] = @ObjectName order by [viewname]",
+                                                        New BaseCollection From {{"ObjectName", Settings.ObjectName}}).Rows
+                    result(row("viewname").ToString()) = row("description").ToString()
+                Next
+            End Using
+            Return result
+        End Function
+
+        ''' <summary>The query of the collection's records: its where, the additional where, the user's visibility filter.</summary>
+        Private Function RecordsSQL(additionalWhere As String, viewId As String) As String
+            Dim sql As String = "select * from [" & Settings.TableName & "]"
+            If Not Util.IsBlank(viewId) Then
+                Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
+                    sql = Convert.ToString(dm.GetValue("select [sqlsentence] from [objectviews] where [objectname] = @ObjectName and [viewname] = @ViewName",
+                                                       New BaseCollection From {{"ObjectName", Settings.ObjectName}, {"ViewName", viewId}}))
+                End Using
+                If Util.IsBlank(sql) Then Throw New Exceptions.LocalizedException("Unknown view " & viewId & ".")
+            End If
+            sql = SQLUtilities.AddWhere(Token.UserSecurity.ParseDefaultVars(sql), ObjectWhere, True)
+            sql = SQLUtilities.AddWhere(sql, additionalWhere, True)
+            Return SQLUtilities.AddWhere(sql, Token.UserSecurity.GetCollectionVisibleFilter(ChildConfiguration.ObjectName), True)
+        End Function
+
+        ''' <summary>Fills a template with a page of the records, in the order asked (groups first) and their count.</summary>
+        Private Function WithData(template As Template, page As Integer, pageSize As Integer, additionalWhere As String, orderInfo As List(Of PropertyOrder),
+                                  viewId As String, noData As Boolean, groupsInfo As Dictionary(Of String, TemplateGroup)) As Template
+            template.ObjectName = Settings.ObjectName
+            If pageSize > 0 Then template.PageSize = pageSize
+            template.Page = page
+            If groupsInfo IsNot Nothing Then template.GroupList = groupsInfo
+            Dim sql = RecordsSQL(additionalWhere, If(Util.IsBlank(viewId), template.ViewId, viewId))
+            Dim order As New List(Of String)
+            For Each group In template.GroupList.Values.Where(Function(g) Not Util.IsBlank(g.GroupBy))
+                order.Add("[" & group.GroupBy.Replace("]", "") & "]" & If(group.Asc, " ASC", " DESC"))
+            Next
+            If orderInfo IsNot Nothing Then
+                For Each o In orderInfo.Where(Function(x) Settings.Properties.Contains(x.PropertyName))
+                    order.Add("[" & o.PropertyName.Replace("]", "") & "]" & If(o.Asc, " ASC", " DESC"))
+                Next
+            End If
+            sql = SQLUtilities.addOrderBy(sql, String.Join(", ", order))
+            template.TableSQL = New Encryption().Encrypt(sql)
+            If Not noData Then
+                Dim rows = Datamanager.DataTable(sql, page, template.PageSize, Nothing)
+                If rows Is Nothing Then Throw New Exceptions.LocalizedException(Datamanager.LastException, "The records of " & Settings.ObjectName & " could not be read.")
+                template.TableData = SQLUtilities.DataTableToList(rows)
+                template.TableColumns = Utilities.ColumnUtils.TranslateColumnNames(Settings.ObjectName, rows, Token)
+                template.RecordCount = Datamanager.RecordCount(sql, Nothing)
+            End If
+            Return template
+        End Function
+
+        Public Function GetTemplate(templateId As String, noData As Boolean, page As Integer, pageSize As Integer, additionalWhere As String,
+                                    orderInfo As List(Of PropertyOrder), groupsInfo As Dictionary(Of String, TemplateGroup)) As Template
+            Return WithData(ReadTemplate(templateId), page, pageSize, additionalWhere, orderInfo, Nothing, noData, groupsInfo)
+        End Function
+
+        ''' <summary>The collection's template of a type (the application's default one when it has none), with a page of records.</summary>
+        Public Function GetTemplateType(type As TemplateType, page As Integer, pageSize As Integer, additionalWhere As String, orderInfo As List(Of PropertyOrder),
+                                        viewId As String, noData As Boolean, groupsInfo As Dictionary(Of String, TemplateGroup)) As Template
+            Dim template = ReadTemplateOfType(type)
+            template.IsDefaultGrid = type = TemplateType.Grid AndAlso template.Id = "default"
+            Return WithData(template, page, pageSize, additionalWhere, orderInfo, viewId, noData, groupsInfo)
+        End Function
+
+        ''' <summary>The grid in which the records are edited in place: the application's default grid, with a page of records.</summary>
+        Public Function GetDefaultEditListTemplate(page As Integer, pageSize As Integer, additionalWhere As String, orderInfo As List(Of PropertyOrder), viewId As String) As Template
+            Dim template = AutoTemplate(TemplateType.Grid)
+            template.IsDefaultGrid = True
+            Return WithData(template, page, pageSize, additionalWhere, orderInfo, viewId, False, Nothing)
+        End Function
+
+        ''' <summary>The query of the records' unique identifiers.</summary>
+        Public Function GetIdentifierSQL() As String
+            Return RecordsSQL(Nothing, Nothing).Replace("select * from", "select [" & ChildConfiguration.UniqueIdentifier.Replace("]", "") & "] from")
+        End Function
     End Class
 End Namespace

@@ -184,6 +184,11 @@ Namespace OBRIVIA.Localization
     Public Enum eTranslation_Areas
         Runtime = 0
         Design = 1
+        UI = 2
+        Title = 3
+        Presets = 4
+        ObjectField = 5
+        Reports = 6
     End Enum
 
     ''' <summary>Translates texts into the signed-in user's language (table translations); an untranslated text stays.</summary>
@@ -195,6 +200,15 @@ Namespace OBRIVIA.Localization
                                          New BaseCollection From {{"Area", area.ToString()}, {"TextKey", text}})
                 Return If(result Is Nothing OrElse IsDBNull(result), text, result.ToString())
             End Using
+        End Function
+
+        ''' <summary>Marks a text to be translated when it is shown (a default value, say).</summary>
+        Public Const MarkerPrefix As String = "lang:"
+
+        ''' <summary>A marked text translated (in the UI area); any other text as it is.</summary>
+        Public Function TranslateMarker(text As String) As String
+            If text Is Nothing OrElse Not text.StartsWith(MarkerPrefix) Then Return text
+            Return Translate(text.Substring(MarkerPrefix.Length), eTranslation_Areas.UI)
         End Function
     End Class
 End Namespace

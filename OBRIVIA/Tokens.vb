@@ -33,6 +33,23 @@ Namespace OBRIVIA.Configuration.Tokens
             End Get
         End Property
 
+        ''' <summary>A path of the application's files (a "~/" or relative path) on disk, under the folder
+        ''' that the setting names (relative to the application's folder).</summary>
+        Private Shared Function MapUnder(setting As String, path As String) As String
+            Dim root = If(Global.System.Configuration.ConfigurationManager.AppSettings(setting), "files")
+            root = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, root)
+            Dim relative = If(path, "").Replace("\", "/").TrimStart("~"c).TrimStart("/"c)
+            Return IO.Path.Combine(root, relative.Replace("/"c, IO.Path.DirectorySeparatorChar))
+        End Function
+
+        Public Function MapPath(path As String) As String
+            Return MapUnder("OBRIVIA.FilesRoot", path)
+        End Function
+
+        Public Function MapDocumentPath(path As String) As String
+            Return MapUnder("OBRIVIA.DocumentsRoot", path)
+        End Function
+
         Public Shared Widening Operator CType(token As ConfToken) As EnvironmentSettings
             Return token.EnvironmentSettings
         End Operator

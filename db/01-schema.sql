@@ -52,7 +52,9 @@ CREATE TABLE objects (
   parentname VARCHAR(100) NOT NULL DEFAULT '',
   description VARCHAR(200) NOT NULL DEFAULT '',
   iconclass VARCHAR(100) NOT NULL DEFAULT '',
-  imagepath VARCHAR(200) NOT NULL DEFAULT ''
+  imagepath VARCHAR(200) NOT NULL DEFAULT '',
+  loadprocessname VARCHAR(100) NOT NULL DEFAULT '',
+  offline BIT NOT NULL DEFAULT 0
 );
 
 -- Rights of a profile on an object; an object without a row gives none (administrators have all).
@@ -64,7 +66,17 @@ CREATE TABLE objectrights (
   caninsert BIT NOT NULL DEFAULT 0,
   canupdate BIT NOT NULL DEFAULT 0,
   candelete BIT NOT NULL DEFAULT 0,
+  visiblefilter VARCHAR(1000) NOT NULL DEFAULT '',
   PRIMARY KEY (profileid, objectname)
+);
+
+-- A property that a profile may not see (canview = 0).
+CREATE TABLE propertyrights (
+  profileid INT NOT NULL,
+  objectname VARCHAR(100) NOT NULL,
+  propertyname VARCHAR(100) NOT NULL,
+  canview BIT NOT NULL DEFAULT 1,
+  PRIMARY KEY (profileid, objectname, propertyname)
 );
 
 -- Defaults that the records of a related object take from a record of this one.
@@ -181,21 +193,38 @@ CREATE TABLE navigationnodes (
   PRIMARY KEY (interfacename, nodeid)
 );
 
+-- Modules: what each shows (object and filter, a query, a template, HTML) and its toolbars.
 CREATE TABLE modules (
   modulename VARCHAR(100) PRIMARY KEY,
+  typeid VARCHAR(50) NOT NULL DEFAULT '',
   objectname VARCHAR(100) NOT NULL DEFAULT '',
-  connstringid VARCHAR(50) NOT NULL DEFAULT 'OBRIVIA'
+  objectfilter VARCHAR(1000) NOT NULL DEFAULT '',
+  connstringid VARCHAR(50) NOT NULL DEFAULT 'OBRIVIA',
+  sqlsentence VARCHAR(4000) NOT NULL DEFAULT '',
+  templateid VARCHAR(100) NOT NULL DEFAULT '',
+  pagesize INT NOT NULL DEFAULT 0,
+  showpager BIT NOT NULL DEFAULT 1,
+  title VARCHAR(200) NOT NULL DEFAULT '',
+  descrip VARCHAR(200) NOT NULL DEFAULT '',
+  htmltext TEXT, header TEXT, footer TEXT, empty TEXT, csstext TEXT, scripttext TEXT, jsonoptions TEXT,
+  path VARCHAR(400) NOT NULL DEFAULT '',
+  searcher BIT NOT NULL DEFAULT 0,
+  moduleviewers BIT NOT NULL DEFAULT 0,
+  toolbarid VARCHAR(100) NOT NULL DEFAULT '',
+  gridbarid VARCHAR(100) NOT NULL DEFAULT ''
 );
 
+-- Toolbar buttons; typeid create, edit and delete need that right on the object.
 CREATE TABLE moduletoolbars (
-  modulename VARCHAR(100) NOT NULL,
+  toolbarid VARCHAR(100) NOT NULL,
   buttonid VARCHAR(100) NOT NULL,
+  typeid VARCHAR(50) NOT NULL DEFAULT '',
   caption VARCHAR(100) NOT NULL DEFAULT '',
   icon VARCHAR(100) NOT NULL DEFAULT '',
   action VARCHAR(100) NOT NULL DEFAULT '',
   actionvalues VARCHAR(400) NOT NULL DEFAULT '',
   ordering INT NOT NULL DEFAULT 0,
-  PRIMARY KEY (modulename, buttonid)
+  PRIMARY KEY (toolbarid, buttonid)
 );
 
 -- The basket: values the signed-in user put in it (userid from the connection's @UserId).

@@ -20,13 +20,40 @@ INSERT INTO favorites (userid, modulename) VALUES (1, 'CustomersList'), (1, 'Use
 INSERT INTO objects (objectname, tablename, uniqueidentifier, connstringid, iscollection, defaultchild, parentname, description, iconclass, imagepath) VALUES
   ('Customers', 'customers', 'customerid', 'OBRIVIA', 1, 'Customer', '', 'Customers', 'fa-users', ''),
   ('Customer', 'customers', 'customerid', 'OBRIVIA', 0, '', 'Customers', 'Customer', 'fa-user', 'img/customer.png'),
+  ('Sys_ObjectsPropertyConfig', 'Sys_ObjectsPropertyConfig', 'PropertyName', 'OBRIVIA', 0, '', '', 'Property configuration', '', ''),
   ('Orders', 'orders', 'orderid', 'OBRIVIA', 1, 'Order', '', 'Orders', 'fa-list', ''),
   ('Order', 'orders', 'orderid', 'OBRIVIA', 0, '', 'Orders', 'Order', 'fa-file', '');
 
 -- The user profile sees customers but may not add or change them, and sees no orders.
-INSERT INTO objectrights (profileid, objectname, canview, canviewcollection, caninsert, canupdate, candelete) VALUES
-  (2, 'Customer', 1, 1, 0, 0, 0),
-  (2, 'Customers', 1, 1, 0, 0, 0);
+INSERT INTO objectrights (profileid, objectname, canview, canviewcollection, caninsert, canupdate, candelete, visiblefilter) VALUES
+  (2, 'Customer', 1, 1, 0, 0, 0, '[country] <> ''Germany'''),
+  (2, 'Customers', 1, 1, 0, 0, 0, '');
+INSERT INTO propertyrights (profileid, objectname, propertyname, canview) VALUES (2, 'Customer', 'createdon', 0);
+
+-- Property configuration of the demo objects.
+INSERT INTO Sys_ObjectsPropertyConfig (Name, PropertyName, Label, ControlType, PositionX, PositionY, Width, Height, Required, DefaultValue, SQLSentence, RootPath, RootPathType, ExtensionId) VALUES
+  ('Customer', 'customerid', 'Id', '2', 0, 0, 1, 1, 1, NULL, NULL, NULL, NULL, NULL),
+  ('Customer', 'name', 'Name', '0', 0, 1, 2, 1, 1, NULL, NULL, NULL, NULL, NULL),
+  ('Customer', 'country', 'Country', '3', 0, 2, 1, 1, 0, 'Spain', 'select distinct [country], [country] from [customers] order by [country]', NULL, NULL, NULL),
+  ('Customer', 'city', 'City', '0', 1, 2, 1, 1, 0, NULL, NULL, NULL, NULL, NULL),
+  ('Customer', 'createdon', 'Created on', '5', 0, 3, 1, 1, 0, 'today', NULL, NULL, NULL, NULL),
+  ('Customer', 'contract', 'Contract', '9', 0, 4, 2, 1, 0, NULL, NULL, 'uploads/contracts/', '', 'documents'),
+  ('Customers', 'name', 'Name', '0', 0, 0, 1, 1, 0, NULL, NULL, NULL, NULL, NULL),
+  ('Customers', 'city', 'City', '0', 1, 0, 1, 1, 0, NULL, NULL, NULL, NULL, NULL);
+INSERT INTO Sys_FileExtensions (ExtensionId, Extensions) VALUES ('documents', '.pdf|.txt|.docx');
+
+INSERT INTO defaulttemplates (name, templatetype, description, header, body, footer) VALUES
+  ('Grid', 'Grid', 'Grid', '<table>', '<tr><td>{name}</td></tr>', '</table>'),
+  ('Detail', 'Detail', 'Detail', '', '<form>{fields}</form>', ''),
+  ('Search', 'Search', 'Search', '', '<div>{fields}</div>', ''),
+  ('BasicGeneric', 'Generic', 'Parameters', '', '<div>{params}</div>', ''),
+  ('BasicCollection', 'Collection', 'Collection', '', '<table>{fields}</table>', '');
+INSERT INTO templates (templateid, objectname, templatetype, description, header, body, footer, pagesize, isdefault) VALUES
+  ('CustomerCards', 'Customers', 'Grid', 'Cards', '<div>{toolbar|CustomersRow}</div>', '<div class="card">{name}</div>', '', 2, 0),
+  ('CustomerForm', 'Customer', 'Detail', 'Customer form', '', '<form>{name} {city}</form>', '', 0, 1);
+INSERT INTO objectviews (objectname, viewname, description, sqlsentence) VALUES
+  ('Customers', 'ByCountry', 'By country', 'select [customerid], [name], [country] from [customers]'),
+  ('Customer', 'Countries', 'Countries', 'select distinct [country] from [customers]');
 
 INSERT INTO objectrelations (objectname, relatedobject, parentfield, childfield) VALUES
   ('Customer', 'Orders', 'customerid', 'customerid');
@@ -73,14 +100,24 @@ INSERT INTO navigationnodes (nodeid, interfacename, parentid, caption, pagename,
   ('101', 'Desktop', '100', 'Home', 'Home', 'fa-home', 'node', '', 1),
   ('102', 'Desktop', '100', 'Help', '', 'fa-question', 'node', '', 2);
 
-INSERT INTO modules (modulename, objectname, connstringid) VALUES
-  ('CustomersList', 'Customers', 'OBRIVIA'),
-  ('CustomersMap', 'Customers', 'OBRIVIA'),
-  ('UsersList', '', 'OBRIVIA');
+INSERT INTO modules (modulename, typeid, objectname, objectfilter, connstringid, sqlsentence, templateid, pagesize, title, descrip, htmltext, path, searcher, toolbarid, gridbarid) VALUES
+  ('CustomersList', 'collection', 'Customers', '', 'OBRIVIA', '', '', 3, 'Customers', 'Customers', NULL, '', 1, 'CustomersList', 'CustomersRow'),
+  ('CustomersMap', 'collection', 'Customers', '', 'OBRIVIA', '', '', 0, 'Customer map', '', NULL, '', 0, '', ''),
+  ('UsersList', '', '', '', 'OBRIVIA', 'select [userid], [username] from [users]', '', 10, 'Users', 'Users', NULL, '', 0, '', ''),
+  ('CustomerOrders', 'collection', 'Orders', '[customerid] = {customerid}', 'OBRIVIA', '', '', 10, 'Orders', 'Orders of the customer', NULL, '', 0, 'OrdersList', ''),
+  ('OrdersByCountry', '', '', '', 'OBRIVIA', 'select c.[country], count(*) as [orders], sum(o.[amount]) as [amount] from [orders] o join [customers] c on c.[customerid] = o.[customerid] group by c.[country]', '', 10, 'Orders by country', '', NULL, '', 0, '', ''),
+  ('CustomerCards', '', '', '', 'OBRIVIA', 'select [customerid], [name], [city] from [customers]', '', 10, 'Customer cards', '', '<div>{name} ({city})</div>', '', 0, '', ''),
+  ('CustomerFiles', '', 'Customer', '', 'OBRIVIA', '', '', 0, 'Files', '', NULL, 'uploads/customers/', 0, '', ''),
+  ('CustomerLine', '', 'Customer', '', 'OBRIVIA', 'select o.[orderdate], o.[amount] from [orders] o where o.[customerid] = {customerid} order by o.[orderdate]', '', 0, 'Orders line', '', NULL, '', 0, 'OrdersList', '');
 
-INSERT INTO moduletoolbars (modulename, buttonid, caption, icon, action, actionvalues, ordering) VALUES
-  ('CustomersList', 'New', 'New', 'fa-plus', 'New', '', 1),
-  ('CustomersList', 'Basket', 'To basket', 'fa-shopping-basket', 'Basket', '', 2);
+UPDATE modules SET jsonoptions = '{"type":"line"}' WHERE modulename = 'CustomerLine';
+
+INSERT INTO moduletoolbars (toolbarid, buttonid, typeid, caption, icon, action, actionvalues, ordering) VALUES
+  ('CustomersList', 'New', 'create', 'New', 'fa-plus', 'New', '', 1),
+  ('CustomersList', 'Basket', 'action', 'To basket', 'fa-shopping-basket', 'Basket', '', 2),
+  ('CustomersRow', 'Edit', 'edit', 'Edit', 'fa-pencil', 'Edit', '{customerid}', 1),
+  ('CustomersRow', 'Delete', 'delete', 'Delete', 'fa-trash', 'Delete', '{customerid}', 2),
+  ('OrdersList', 'New', 'create', 'New order', 'fa-plus', 'New', 'customerid={customerid}', 1);
 
 INSERT INTO walkthroughs (objectname, walkthrough, action, iconclass, iconname, ordering) VALUES
   ('Customers', 'CustomersIntro', 'Open the list', 'fa', 'fa-list', 1),
