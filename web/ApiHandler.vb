@@ -5,6 +5,7 @@ Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports OBRIVIA.Configuration.Tokens
 Imports OBRIVIA.Environment
+Imports OBRIVIA.Objects
 Imports OBRIVIA.Security
 Imports OBRIVIA.Web
 
@@ -52,7 +53,7 @@ Namespace Start
         End Sub
 
         ''' <summary>Calls the public Shared function; the session's token, its settings and user stand for
-        ''' parameters of those types, and a module given by name is read from the configuration.</summary>
+        ''' parameters of those types, and a module or a collection given by name is read from the configuration.</summary>
         Public Shared Function CallJob(className As String, functionName As String, args As JObject, token As ConfToken) As Object
             Dim type = GetType(OBRIVIA.UI.Security).Assembly.GetType("OBRIVIA.UI." & className, True, True)
             Dim given = New Dictionary(Of String, JToken)(StringComparer.OrdinalIgnoreCase)
@@ -82,8 +83,9 @@ Namespace Start
                 If type Is GetType(UserSecurity) Then Return token.UserSecurity
                 Return If(p.HasDefaultValue, p.DefaultValue, Nothing)
             End If
-            If type Is GetType(ModuleDefinition) AndAlso value.Type = JTokenType.String Then
-                Return token.EnvironmentSettings.GetModule(CStr(value))
+            If value.Type = JTokenType.String Then
+                If type Is GetType(ModuleDefinition) Then Return token.EnvironmentSettings.GetModule(CStr(value))
+                If type Is GetType(EntityCollection) Then Return New EntityCollection(CStr(value), Nothing, token)
             End If
             Return value.ToObject(type)
         End Function
