@@ -19,12 +19,30 @@ Namespace OBRIVIA.Data
         Public SQLContext As Object
     End Class
 
+    ''' <summary>The application's settings (appSettings of web.config), read once when first asked:
+    ''' the file does not change while the application runs.</summary>
+    Public NotInheritable Class ApplicationSettings
+        Private Shared ReadOnly _values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+
+        Shared Sub New()
+            For Each key As String In ConfigurationManager.AppSettings.AllKeys
+                _values(key) = ConfigurationManager.AppSettings(key)
+            Next
+        End Sub
+
+        ''' <summary>A setting's value; the fallback when it is not set.</summary>
+        Public Shared Function Value(key As String, fallback As String) As String
+            Dim result As String = Nothing
+            Return If(_values.TryGetValue(key, result), result, fallback)
+        End Function
+    End Class
+
     ''' <summary>The connections of web.config; an empty or unknown id is the configuration connection.</summary>
     <Serializable()>
     Public Class ConnectionStringCollection
         ' Read once: the configuration file does not change while the application runs.
         Private Shared ReadOnly _items As New Dictionary(Of String, UserConnection)(StringComparer.OrdinalIgnoreCase)
-        Public Shared ReadOnly ConfigurationId As String = If(ConfigurationManager.AppSettings("OBRIVIA.ConfConnection"), "OBRIVIA")
+        Public Shared ReadOnly ConfigurationId As String = ApplicationSettings.Value("OBRIVIA.ConfConnection", "OBRIVIA")
 
         Shared Sub New()
             For Each cs As ConnectionStringSettings In ConfigurationManager.ConnectionStrings
@@ -99,11 +117,16 @@ Namespace OBRIVIA.Data
             Return token.UserSecurity.UserId
         End Function
 
-        Private Function Command(sql As String, parameters As IDictionary(Of String, Object)) As MySqlCommand
+        ''' <summary>A command with its parameters: named values (a BaseCollection) or parameters of any provider.</summary>
+        Private Function Command(sql As String, parameters As Object) As MySqlCommand
             Dim cmd As New MySqlCommand(sql, Connection())
-            If parameters IsNot Nothing Then
-                For Each p In parameters
+            If TypeOf parameters Is IDictionary(Of String, Object) Then
+                For Each p In DirectCast(parameters, IDictionary(Of String, Object))
                     cmd.Parameters.AddWithValue("@" & p.Key.TrimStart("@"c), ParameterValue(p.Value))
+                Next
+            ElseIf parameters IsNot Nothing Then
+                For Each p As Common.DbParameter In DirectCast(parameters, IEnumerable)
+                    cmd.Parameters.AddWithValue("@" & p.ParameterName.TrimStart("@"c), ParameterValue(p.Value))
                 Next
             End If
             Return cmd
@@ -149,18 +172,15 @@ Namespace OBRIVIA.Data
 
         ''' <summary>Runs a query into dt; True when it ran.</summary>
         Public Function TestSQL(sql As String, ByRef dt As DataTable) As Boolean
-            Dim result As DataTable = Run(Function() DataTable(sql, Nothing, True), Nothing)
+            Dim result As DataTable = DataTable(sql)
             If result Is Nothing Then Return False
             dt = result
             Return True
         End Function
 
-        Public Function DataTable(sql As String, Optional parameters As IDictionary(Of String, Object) = Nothing) As DataTable
-            Return Run(Function() DataTable(sql, parameters, True), Nothing)
-        End Function
-
-        Private Function DataTable(sql As String, parameters As IDictionary(Of String, Object), throwing As Boolean) As DataTable
-            Return Fill(Command(sql, parameters), New DataSet()).Tables(0)
+        ''' <summary>The rows of a query (parameters as Command takes them); Nothing with LastException on an error.</summary>
+        Public Function DataTable(sql As String, Optional parameters As Object = Nothing) As DataTable
+            Return Run(Function() Fill(Command(sql, parameters), New DataSet()).Tables(0), Nothing)
         End Function
 
         Public Function ExecuteStored(name As String, parameters As IDictionary(Of String, Object)) As Boolean

@@ -14,7 +14,7 @@ Namespace OBRIVIA.Objects.Settings
         Public Property PropertyName As String
         ''' <summary>The property's form settings; List fills them in for the browser.</summary>
         Public Property Config As ObjectProperty
-        ''' <summary>The filter type (searchproperties.filtertype): text, list, interval or equal.</summary>
+        ''' <summary>The filter type (searchproperties.filtertype): text, list, an interval (interval, dateinterval, dateintervaloptional, numberinterval, textinterval) or equal.</summary>
         Public Property Type As String
         ''' <summary>The filters that change with this one (ObjectDependantFilterProperty, from Sys_FilterDependencies).</summary>
         Public Property DependingFilterProperties As New ArrayList()
@@ -263,7 +263,7 @@ Namespace OBRIVIA.Filtering
         Private Shared Function DefaultOperator(filterType As String) As String
             Select Case If(filterType, String.Empty).Trim().ToLower()
                 Case "text" : Return "contains"
-                Case "interval" : Return "between"
+                Case "interval", "dateinterval", "dateintervaloptional", "numberinterval", "textinterval" : Return "between"
                 Case "list" : Return "in"
                 Case Else : Return "eq"
             End Select

@@ -36,7 +36,7 @@ Namespace OBRIVIA.Configuration.Tokens
         ''' <summary>A path of the application's files (a "~/" or relative path) on disk, under the folder
         ''' that the setting names (relative to the application's folder).</summary>
         Private Shared Function MapUnder(setting As String, path As String) As String
-            Dim root = If(Global.System.Configuration.ConfigurationManager.AppSettings(setting), "files")
+            Dim root = ApplicationSettings.Value(setting, "files")
             root = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, root)
             Dim relative = If(path, "").Replace("\", "/").TrimStart("~"c).TrimStart("/"c)
             Return IO.Path.Combine(root, relative.Replace("/"c, IO.Path.DirectorySeparatorChar))
@@ -61,7 +61,7 @@ Namespace OBRIVIA.Web
     Public Module GlobalVars
 
         Public Class GlobalConfig
-            Public ReadOnly TokenName As String = If(Global.System.Configuration.ConfigurationManager.AppSettings("OBRIVIA.TokenName"), "OBRIVIAToken")
+            Public ReadOnly TokenName As String = Data.ApplicationSettings.Value("OBRIVIA.TokenName", "OBRIVIAToken")
         End Class
 
         Public ReadOnly OBRIVIAGlobalConfig As New GlobalConfig()

@@ -9,7 +9,7 @@ Namespace OBRIVIA.Utilities.Cryptography
     Public Class Encryption
         Private Const Marker As String = "enc:"
         Private Shared ReadOnly Key As Byte() = SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(
-            If(Global.System.Configuration.ConfigurationManager.AppSettings("OBRIVIA.EncryptionKey"), "OBRIVIA")))
+            Data.ApplicationSettings.Value("OBRIVIA.EncryptionKey", "OBRIVIA")))
 
         Public Function Encrypt(text As String) As String
             If text Is Nothing Then Return Nothing

@@ -91,9 +91,9 @@ INSERT INTO searchproperties (searchid, objectname, propertyname, filtertype, sq
   ('5e1a0c3b-7d2f-4a61-9b84-1c0d2e3f4a01', 'Customer', 'name', 'text', '', 1),
   ('5e1a0c3b-7d2f-4a61-9b84-1c0d2e3f4a01', 'Customer', 'country', 'list', '', 2),
   ('5e1a0c3b-7d2f-4a61-9b84-1c0d2e3f4a01', 'Customer', 'city', 'list', '', 3),
-  ('5e1a0c3b-7d2f-4a61-9b84-1c0d2e3f4a01', 'Customer', 'createdon', 'interval', '', 4),
-  ('5e1a0c3b-7d2f-4a61-9b84-1c0d2e3f4a02', 'Order', 'orderdate', 'interval', '', 1),
-  ('5e1a0c3b-7d2f-4a61-9b84-1c0d2e3f4a02', 'Order', 'amount', 'interval', '', 2),
+  ('5e1a0c3b-7d2f-4a61-9b84-1c0d2e3f4a01', 'Customer', 'createdon', 'dateinterval', '', 4),
+  ('5e1a0c3b-7d2f-4a61-9b84-1c0d2e3f4a02', 'Order', 'orderdate', 'dateinterval', '', 1),
+  ('5e1a0c3b-7d2f-4a61-9b84-1c0d2e3f4a02', 'Order', 'amount', 'numberinterval', '', 2),
   ('5e1a0c3b-7d2f-4a61-9b84-1c0d2e3f4a02', 'Customer', 'country', 'list',
    '[customerid] in (select [customerid] from [customers] where {filter})', 3);
 

@@ -140,14 +140,14 @@ Public Class Utils
                 End If
                 ' *** Check to see if the file exists, and if so, modify name and save it
                 fileName = Name
-                Do While File.Exists(GlobalVars.ConfToken.MapPath(RootPath + fileName))
+                Do While IO.File.Exists(GlobalVars.ConfToken.MapPath(RootPath + fileName))
                     Count += 1
                     fileName = Name.Substring(0, Name.LastIndexOf(StringTable.GetText287())) +
                            StringTable.GetText294() + CStr(Count) +
                            Name.Substring(Name.LastIndexOf(StringTable.GetText287())).ToLower()
                 Loop
                 fileByteArray = Convert.FromBase64String(Base64)
-                File.WriteAllBytes(GlobalVars.ConfToken.MapPath(RootPath + fileName), fileByteArray)
+                IO.File.WriteAllBytes(GlobalVars.ConfToken.MapPath(RootPath + fileName), fileByteArray)
                 RootPathForReturn = RootPath + fileName
             Case StringTable.LookupString708()
                 ' *** Check to see if the directory exists, and if not create it
@@ -156,14 +156,14 @@ Public Class Utils
                 End If
                 ' *** Check to see if the file exists, and if so modify name and save it
                 fileName = Name
-                Do While File.Exists(GlobalVars.ConfToken.MapDocumentPath(RootPath + fileName))
+                Do While IO.File.Exists(GlobalVars.ConfToken.MapDocumentPath(RootPath + fileName))
                     Count += 1
                     fileName = Name.Substring(0, Name.LastIndexOf(StringTable.GetText287())) +
                            StringTable.GetText294() + CStr(Count) +
                            Name.Substring(Name.LastIndexOf(StringTable.GetText287())).ToLower()
                 Loop
                 fileByteArray = Convert.FromBase64String(Base64)
-                File.WriteAllBytes(GlobalVars.ConfToken.MapDocumentPath(RootPath + fileName), fileByteArray)
+                IO.File.WriteAllBytes(GlobalVars.ConfToken.MapDocumentPath(RootPath + fileName), fileByteArray)
                 RootPathForReturn = RootPath + fileName
             Case StringTable.LookupString705(), StringTable.LookupString706()
                 ' *** The classic RP
@@ -173,12 +173,12 @@ Public Class Utils
                 End If
                 ' *** Check to see if the file exists, and if so modify name and save it
                 fileName = Name
-                Do While File.Exists(GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(RootPath) + fileName)
+                Do While IO.File.Exists(GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(RootPath) + fileName)
                     Count += 1
                     fileName = Name.Substring(0, Name.LastIndexOf(StringTable.GetText287())) + StringTable.GetText294() + CStr(Count) + Name.Substring(Name.LastIndexOf(StringTable.GetText287())).ToLower()
                 Loop
                 fileByteArray = Convert.FromBase64String(Base64)
-                File.WriteAllBytes(GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(RootPath) + fileName, fileByteArray)
+                IO.File.WriteAllBytes(GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(RootPath) + fileName, fileByteArray)
                 RootPathForReturn = If(RootPathType = StringTable.LookupString705(), fileName, GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(RootPath) + fileName)
             Case Else
                 Throw New LocalizedException(StringTable.LookupString709(), LocalizedException.SeverityTypes.High, Nothing)
@@ -236,7 +236,7 @@ Public Class Upload
     ''' </summary>
     Public Shared Function ProcessUpload(Base64 As String, Name As String, Path As String, Mode As String, ObjectName As String, PropertyName As String, FormValues As OBRIVIA.Utilities.General.KeyValuePairs()) As UploadResult
 
-        Dim impersonator As Security.Impersonate = New Security.Impersonate
+        Dim impersonator As OBRIVIA.Security.Impersonate = New OBRIVIA.Security.Impersonate
         Dim dm As Data.DataManager = Nothing
         Dim filteredOut As Boolean = True
         Try
