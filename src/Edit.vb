@@ -866,7 +866,7 @@ Public Class Edit
         Try
 
             Dim obj As EntityObject = New EntityObject(ObjectName, GlobalVars.ConfToken)
-            Dim Filter As String = ValueField & " = " & Value.Replace(ApostDB, DBApostImage) & ApostDB
+            Dim Filter As String = ValueField & " = " & ApostDB & Value.Replace(ApostDB, DBApostImage) & ApostDB
 
             Dim dt As DataTable = obj.GetDataView(ViewName, 0, 5000, Filter, "", "", Nothing)
             If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
