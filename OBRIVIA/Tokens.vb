@@ -50,6 +50,10 @@ Namespace OBRIVIA.Configuration.Tokens
             Return MapUnder("OBRIVIA.DocumentsRoot", path)
         End Function
 
+        Public Function MapImagePath(path As String) As String
+            Return MapUnder("OBRIVIA.ImagesRoot", path)
+        End Function
+
         Public Shared Widening Operator CType(token As ConfToken) As EnvironmentSettings
             Return token.EnvironmentSettings
         End Operator

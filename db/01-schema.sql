@@ -282,3 +282,13 @@ CREATE TABLE orders (
   orderdate DATE NOT NULL,
   amount DECIMAL(12,2) NOT NULL DEFAULT 0
 );
+
+-- Download links of server files (OBRIVIA.Utilities.Download).
+CREATE TABLE downloads (
+  token CHAR(32) PRIMARY KEY,
+  path VARCHAR(1000) NOT NULL,
+  filename VARCHAR(400) NOT NULL,
+  inline BIT NOT NULL DEFAULT 0,
+  deleteafterdownload BIT NOT NULL DEFAULT 0,
+  expires DATETIME NOT NULL
+);

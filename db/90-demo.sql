@@ -40,7 +40,11 @@ INSERT INTO Sys_ObjectsPropertyConfig (Name, PropertyName, Label, ControlType, P
   ('Customer', 'contract', 'Contract', '9', 0, 4, 2, 1, 0, NULL, NULL, 'uploads/contracts/', '', 'documents'),
   ('Customers', 'name', 'Name', '0', 0, 0, 1, 1, 0, NULL, NULL, NULL, NULL, NULL),
   ('Customers', 'city', 'City', '0', 1, 0, 1, 1, 0, NULL, NULL, NULL, NULL, NULL);
-INSERT INTO Sys_FileExtensions (ExtensionId, Extensions) VALUES ('documents', '.pdf|.txt|.docx');
+INSERT INTO Sys_FileExtensions (ExtensionId, Extensions) VALUES ('documents', '.pdf|.txt|.docx'), ('images', '.png|.jpg');
+INSERT INTO Sys_ObjectsPropertyConfig (Name, PropertyName, Label, ControlType, PositionX, PositionY, Width, Height, RootPath, RootPathType, ExtensionId) VALUES
+  ('Customer', 'photo', 'Photo', '10', 1, 4, 1, 1, 'pictures/customers/', '', 'images');
+-- A customer's name must not be another customer's.
+UPDATE Sys_ObjectsPropertyConfig SET SQLValidator = 'select count(*) = 0 from [customers] where [name] = ''{name}''' WHERE Name = 'Customer' AND PropertyName = 'name';
 
 INSERT INTO defaulttemplates (name, templatetype, description, header, body, footer) VALUES
   ('Grid', 'Grid', 'Grid', '<table>', '<tr><td>{name}</td></tr>', '</table>'),

@@ -11,7 +11,8 @@ Imports OBRIVIA.Web
 
 Namespace Start
     ''' <summary>The start: POST api.axd/login signs a user in; POST api.axd/{Class}/{Function} calls that
-    ''' public Shared function of OBRIVIA.UI with the JSON body's parameters by name and answers JSON.</summary>
+    ''' public Shared function of OBRIVIA.UI with the JSON body's parameters by name and answers JSON;
+    ''' GET api.axd/download/{token} sends the file of a download link.</summary>
     Public Class ApiHandler
         Implements IHttpHandler, IRequiresSessionState
 
@@ -24,6 +25,11 @@ Namespace Start
         End Property
 
         Public Sub ProcessRequest(context As HttpContext) Implements IHttpHandler.ProcessRequest
+            Dim path = context.Request.PathInfo.Trim("/"c).Split("/"c)
+            If path.Length = 2 AndAlso path(0) = "download" Then
+                SendDownload(path(1), context.Response)
+                Return
+            End If
             Using reader As New StreamReader(context.Request.InputStream)
                 Respond(context.Request.PathInfo, reader.ReadToEnd(), context.Response)
             End Using
@@ -50,6 +56,19 @@ Namespace Start
                 response.StatusCode = 500
                 response.Write(JsonConvert.SerializeObject(New With {.error = ex.Message}))
             End Try
+        End Sub
+
+        ''' <summary>Sends the file of a download link; 404 for an unknown or expired link.</summary>
+        Public Shared Sub SendDownload(token As String, response As HttpResponse)
+            Dim fileName As String = Nothing, inline As Boolean
+            Dim bytes = OBRIVIA.Utilities.Download.Take(token, fileName, inline)
+            If bytes Is Nothing Then
+                response.StatusCode = 404
+                Return
+            End If
+            response.ContentType = MimeMapping.GetMimeMapping(fileName)
+            response.AddHeader("Content-Disposition", If(inline, "inline", "attachment") & "; filename=""" & fileName.Replace("""", "") & """")
+            response.BinaryWrite(bytes)
         End Sub
 
         ''' <summary>Calls the public Shared function; the session's token, its settings and user stand for
