@@ -119,7 +119,7 @@ Namespace OBRIVIA.Data
 
         ''' <summary>A command with its parameters: named values (a BaseCollection) or parameters of any provider.</summary>
         Private Function Command(sql As String, parameters As Object) As MySqlCommand
-            Dim cmd As New MySqlCommand(sql, Connection())
+            Dim cmd As New MySqlCommand(sql, Connection()) With {.Transaction = _transaction}
             If TypeOf parameters Is IDictionary(Of String, Object) Then
                 For Each p In DirectCast(parameters, IDictionary(Of String, Object))
                     cmd.Parameters.AddWithValue("@" & p.Key.TrimStart("@"c), ParameterValue(p.Value))
@@ -212,6 +212,7 @@ Namespace OBRIVIA.Data
         End Function
 
         Public Sub Close()
+            If _transaction IsNot Nothing Then RollbackTrans()
             If _connection IsNot Nothing Then
                 _connection.Dispose()
                 _connection = Nothing

@@ -15,6 +15,33 @@ Namespace OBRIVIA.Data
 
     Partial Public Class DataManager
         Public ReadOnly _connector As New DbConnector()
+        Private _transaction As MySqlTransaction
+
+        ''' <summary>Whether a transaction is open: what runs until its commit or rollback runs in it.</summary>
+        Public ReadOnly Property InTrans As Boolean
+            Get
+                Return _transaction IsNot Nothing
+            End Get
+        End Property
+
+        Public Sub BeginTrans()
+            _transaction = Connection().BeginTransaction()
+        End Sub
+
+        Public Sub CommitTrans()
+            _transaction.Commit()
+            _transaction = Nothing
+        End Sub
+
+        Public Sub RollbackTrans()
+            _transaction.Rollback()
+            _transaction = Nothing
+        End Sub
+
+        ''' <summary>Runs a sentence; False with LastException on an error.</summary>
+        Public Function ExecuteSql(sql As String) As Boolean
+            Return Execute(sql, Nothing)
+        End Function
         Public ReadOnly OpenQuote As String = "["
         Public ReadOnly CloseQuote As String = "]"
 

@@ -73,6 +73,7 @@ Namespace OBRIVIA.Environment
             Info = 0
             Warning = 1
             [Error] = 2
+            eError = 2
             Fatal = 3
         End Enum
 

@@ -166,6 +166,10 @@ Namespace OBRIVIA.Exceptions
             Warning = 1
             Exclamation = 1
             [Error] = 2
+            eError = 2
+            ERR = 2
+            Errors = 2
+            Exception = 2
             High = 3
             Critical = 4
         End Enum

@@ -341,6 +341,22 @@ Namespace OBRIVIA.Objects
                                       .Header = auto.Header, .Body = auto.Body, .Footer = auto.Footer}
         End Function
 
+        ''' <summary>A page of a view of the object (objectviews), filtered and ordered, on the view's or the given connection.</summary>
+        Public Function GetDataView(viewName As String, page As Integer, pageSize As Integer, filter As String, orderBy As String, Optional connectionId As String = Nothing, Optional value As String = Nothing) As DataTable
+            Dim sql As String
+            Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
+                sql = Convert.ToString(dm.GetValue("select [sqlsentence] from [objectviews] where [objectname] = @ObjectName and [viewname] = @ViewName",
+                                                   New BaseCollection From {{"ObjectName", Settings.ObjectName}, {"ViewName", viewName}}))
+            End Using
+            If Util.IsBlank(sql) Then Throw New Exceptions.LocalizedException("Unknown view " & viewName & ".")
+            sql = SQLUtilities.addOrderBy(SQLUtilities.AddWhere(Token.UserSecurity.ParseDefaultVars(sql), filter, True), orderBy)
+            Using dm As New DataManager(Token.UserSecurity.ConnectionStrings(If(Util.IsBlank(connectionId), Settings.ConnStringId, connectionId)))
+                Dim result = dm.DataTable(sql, page, pageSize, Nothing)
+                If result Is Nothing Then Throw dm.LastException
+                Return result
+            End Using
+        End Function
+
         ''' <summary>The toolbar as this user may use it here: buttons that create, edit or delete only with
         ''' that right, and the record's {fields} filled into the buttons' values.</summary>
         Public Function GetToolBar(toolbar As ModuleToolbar, Optional defaults As KeyValuePairs() = Nothing) As ModuleToolbar
@@ -486,34 +502,70 @@ Namespace OBRIVIA.Objects
             Return WithData(AutoTemplate(type))
         End Function
 
-        ''' <summary>Inserts the values set on a new record; reloads the configuration when asked (after
-        ''' the last of several inserts into metadata tables). False with LastException on an error.</summary>
-        Public Function Insert(reloadConfiguration As Boolean) As Boolean
-            Dim columns = _changed.Where(Function(c) Settings.Properties.Contains(c) AndAlso Not Settings.Properties(c).DetachedFromDB).ToList()
-            Dim args As New BaseCollection()
-            For i = 0 To columns.Count - 1
-                args("p" & i) = _values(columns(i))
-            Next
-            Dim ok = Datamanager.Execute("insert into [" & Settings.TableName & "] (" & String.Join(", ", columns.Select(Function(c) "[" & c & "]")) & ") values (" &
-                                         String.Join(", ", columns.Select(Function(c, i) "@p" & i)) & ")", args)
+        ''' <summary>A value of the record by column name (as Item).</summary>
+        Public Property Field(name As String) As Object
+            Get
+                Return Item(name)
+            End Get
+            Set(value As Object)
+                Item(name) = value
+            End Set
+        End Property
+
+        Public ReadOnly Property TableName As String
+            Get
+                Return Settings.TableName
+            End Get
+        End Property
+
+        ''' <summary>The columns of the table that were set, and the where of the record by its keys (as parameters).</summary>
+        Private Function Changed() As List(Of String)
+            Return _changed.Where(Function(c) Settings.Properties.Contains(c) AndAlso Not Settings.Properties(c).DetachedFromDB).ToList()
+        End Function
+
+        Private Function KeyWhere(args As BaseCollection) As String
+            If Settings.Keys.Count = 0 Then Throw New Exceptions.LocalizedException("The table of " & Settings.ObjectName & " has no key.")
+            Return String.Join(" and ", Settings.Keys.Keys.Select(Function(k, i)
+                                                                       args("k" & i) = If(Data Is Nothing, _values(k), Data(k))
+                                                                       Return "[" & k & "] = @k" & i
+                                                                   End Function))
+        End Function
+
+        ''' <summary>Runs a write on the record's connection, or on the one given (in its transaction); reloads
+        ''' the configuration when asked (after the last of several writes into metadata tables).</summary>
+        Private Function Write(sql As String, args As BaseCollection, reloadConfiguration As Boolean, dm As DataManager) As Boolean
+            Dim ok = If(dm, Datamanager).Execute(sql, args)
             If ok AndAlso reloadConfiguration Then Token.ObjectsConfiguration.Reload()
             Return ok
         End Function
 
-        ''' <summary>A page of a view of the object (objectviews), filtered and ordered, on the view's or the given connection.</summary>
-        Public Function GetDataView(viewName As String, page As Integer, pageSize As Integer, filter As String, orderBy As String, connectionId As String, value As String) As DataTable
-            Dim sql As String
-            Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
-                sql = Convert.ToString(dm.GetValue("select [sqlsentence] from [objectviews] where [objectname] = @ObjectName and [viewname] = @ViewName",
-                                                   New BaseCollection From {{"ObjectName", Settings.ObjectName}, {"ViewName", viewName}}))
-            End Using
-            If Util.IsBlank(sql) Then Throw New Exceptions.LocalizedException("Unknown view " & viewName & ".")
-            sql = SQLUtilities.addOrderBy(SQLUtilities.AddWhere(Token.UserSecurity.ParseDefaultVars(sql), filter, True), orderBy)
-            Using dm As New DataManager(Token.UserSecurity.ConnectionStrings(If(Util.IsBlank(connectionId), Settings.ConnStringId, connectionId)))
-                Dim result = dm.DataTable(sql, page, pageSize, Nothing)
-                If result Is Nothing Then Throw dm.LastException
-                Return result
-            End Using
+        ''' <summary>Inserts the values set on a new record. False with LastException on an error.</summary>
+        Public Function Insert(Optional reloadConfiguration As Boolean = False, Optional dm As DataManager = Nothing, Optional processName As String = Nothing) As Boolean
+            Dim columns = Changed()
+            Dim args As New BaseCollection()
+            For i = 0 To columns.Count - 1
+                args("p" & i) = _values(columns(i))
+            Next
+            Return Write("insert into [" & Settings.TableName & "] (" & String.Join(", ", columns.Select(Function(c) "[" & c & "]")) & ") values (" &
+                         String.Join(", ", columns.Select(Function(c, i) "@p" & i)) & ")", args, reloadConfiguration, dm)
+        End Function
+
+        ''' <summary>Writes the values set on the record, found by its keys. False with LastException on an error.</summary>
+        Public Function Update(Optional reloadConfiguration As Boolean = False, Optional dm As DataManager = Nothing, Optional processName As String = Nothing) As Boolean
+            Dim columns = Changed()
+            If columns.Count = 0 Then Return True
+            Dim args As New BaseCollection()
+            Dim sets = String.Join(", ", columns.Select(Function(c, i)
+                                                            args("p" & i) = _values(c)
+                                                            Return "[" & c & "] = @p" & i
+                                                        End Function))
+            Return Write("update [" & Settings.TableName & "] set " & sets & " where " & KeyWhere(args), args, reloadConfiguration, dm)
+        End Function
+
+        ''' <summary>Deletes the record, found by its keys. False with LastException on an error.</summary>
+        Public Function Delete(Optional reloadConfiguration As Boolean = False, Optional dm As DataManager = Nothing, Optional processName As String = Nothing) As Boolean
+            Dim args As New BaseCollection()
+            Return Write("delete from [" & Settings.TableName & "] where " & KeyWhere(args), args, reloadConfiguration, dm)
         End Function
 
         ''' <summary>Writes to the view log that the user opened this record.</summary>
@@ -542,8 +594,22 @@ Namespace OBRIVIA.Objects
     ''' <summary>The records of a collection object; its records are of its default child.</summary>
     Partial Public Class EntityCollection
         Inherits EntityBase
+        Implements IEnumerable(Of EntityObject)
 
         Public ReadOnly ObjectWhere As String
+
+        ''' <summary>The records, each read as a record of the default child by its unique identifier.</summary>
+        Public Function GetEnumerator() As IEnumerator(Of EntityObject) Implements IEnumerable(Of EntityObject).GetEnumerator
+            Dim key = ChildConfiguration.UniqueIdentifier
+            Dim rows = Datamanager.DataTable(RecordsSQL(Nothing, Nothing))
+            If rows Is Nothing Then Throw New Exceptions.LocalizedException(Datamanager.LastException, "The records of " & Settings.ObjectName & " could not be read.")
+            Return rows.Rows.Cast(Of DataRow)().Select(Function(r) New EntityObject(ChildConfiguration.ObjectName,
+                "[" & key & "] = " & SQLUtilities.FormatField(r(key).GetType(), r(key)), Token)).GetEnumerator()
+        End Function
+
+        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return GetEnumerator()
+        End Function
 
         Public Sub New(objectName As String, objectWhere As String, token As ConfToken)
             MyBase.New(objectName, token)

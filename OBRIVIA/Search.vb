@@ -1,3 +1,4 @@
+Imports OBRIVIA.Objects
 Imports OBRIVIA.Data
 Imports OBRIVIA.Exceptions
 Imports OBRIVIA.Objects.Settings
@@ -156,7 +157,7 @@ Namespace OBRIVIA.Security
     End Class
 End Namespace
 
-Namespace OBRIVIA.Filtering
+Namespace OBRIVIA.Objects
 
     ''' <summary>What the browser sends for a filter of a search: the property (its object may be left out),
     ''' its values (from and to for an interval) and the operator (blank for the filter type's own):
@@ -168,6 +169,9 @@ Namespace OBRIVIA.Filtering
         Public Property Values As String()
         Public Property [Operator] As String
     End Class
+End Namespace
+
+Namespace OBRIVIA.Filtering
 
     ''' <summary>Builds the where of a search from its configuration and the browser's filter values.</summary>
     Public NotInheritable Class Search

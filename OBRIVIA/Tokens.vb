@@ -50,6 +50,13 @@ Namespace OBRIVIA.Configuration.Tokens
             Return MapUnder("OBRIVIA.DocumentsRoot", path)
         End Function
 
+        ''' <summary>A link of the application ("api.axd/...", "~/...") as the browser reaches it from the site's root.</summary>
+        Public Function ResolveUrl(url As String) As String
+            If url Is Nothing OrElse url.Contains("://") OrElse url.StartsWith("/") Then Return url
+            Dim root = If(Global.System.Web.Hosting.HostingEnvironment.ApplicationVirtualPath, "/")
+            Return root.TrimEnd("/"c) & "/" & url.TrimStart("~"c).TrimStart("/"c)
+        End Function
+
         Public Function MapImagePath(path As String) As String
             Return MapUnder("OBRIVIA.ImagesRoot", path)
         End Function
