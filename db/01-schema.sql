@@ -211,7 +211,8 @@ CREATE TABLE modules (
   searcher BIT NOT NULL DEFAULT 0,
   moduleviewers BIT NOT NULL DEFAULT 0,
   toolbarid VARCHAR(100) NOT NULL DEFAULT '',
-  gridbarid VARCHAR(100) NOT NULL DEFAULT ''
+  gridbarid VARCHAR(100) NOT NULL DEFAULT '',
+  schedulername VARCHAR(100) NOT NULL DEFAULT '' -- the scheduler that a module shows (blank: none)
 );
 
 -- Toolbar buttons; typeid create, edit and delete need that right on the object.
