@@ -75,6 +75,7 @@ Namespace OBRIVIA.Environment
             [Error] = 2
             eError = 2
             Fatal = 3
+            Critical = 3
         End Enum
 
         Public Shared Sub logControllerErrors(Exception As Exception, severityType As eErrorSeverity, environment As String, objectName As String, where As String,

@@ -185,10 +185,15 @@ Namespace OBRIVIA.Localization
         Runtime = 0
         Design = 1
         UI = 2
+        t_userinterface = 2
         Title = 3
         Presets = 4
         ObjectField = 5
         Reports = 6
+        ObjectDefinition = 7
+        Modules = 8
+        ObjectConfiguration = 9
+        CannedResponses = 10
     End Enum
 
     ''' <summary>Translates texts into the signed-in user's language (table translations); an untranslated text stays.</summary>

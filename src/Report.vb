@@ -44,7 +44,7 @@ Public Class Report
     Public Shared Function GetReportExcel(ObjectName As String, ObjectWhere As String, ReportName As String, Optional AdditionalWhere As String = Nothing) As ReportExcelHelper
         Dim res As New ReportExcelHelper
 
-        Dim oImp As New Security.Impersonate
+        Dim oImp As New OBRIVIA.Security.Impersonate
 
         Try
             Dim objSettingsReport As New EntityObject(StringTable.GetText348(), StringTable.GetText349() & ReportName & StringTable.GetText081(), GlobalVars.ConfToken)
