@@ -138,6 +138,7 @@ Namespace OBRIVIA.Data
             Return cmd
         End Function
 
+        ''' <summary>Runs work on the connection; out of a transaction the connection goes back to the pool after it.</summary>
         Private Function Run(Of T)(work As Func(Of T), failed As T) As T
             LastException = Nothing
             Try
@@ -145,6 +146,8 @@ Namespace OBRIVIA.Data
             Catch ex As Exception
                 LastException = ex
                 Return failed
+            Finally
+                If _transaction Is Nothing Then Close()
             End Try
         End Function
 
@@ -212,7 +215,10 @@ Namespace OBRIVIA.Data
         End Function
 
         Public Sub Close()
-            If _transaction IsNot Nothing Then RollbackTrans()
+            If _transaction IsNot Nothing Then
+                _transaction.Rollback()
+                _transaction = Nothing
+            End If
             If _connection IsNot Nothing Then
                 _connection.Dispose()
                 _connection = Nothing

@@ -31,11 +31,13 @@ Namespace OBRIVIA.Data
         Public Sub CommitTrans()
             _transaction.Commit()
             _transaction = Nothing
+            Close()
         End Sub
 
         Public Sub RollbackTrans()
             _transaction.Rollback()
             _transaction = Nothing
+            Close()
         End Sub
 
         ''' <summary>Runs a sentence; False with LastException on an error.</summary>

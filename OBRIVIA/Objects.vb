@@ -341,6 +341,13 @@ Namespace OBRIVIA.Objects
                                       .Header = auto.Header, .Body = auto.Body, .Footer = auto.Footer}
         End Function
 
+        ''' <summary>The where that the entity's own records keep to in its views (a collection's where).</summary>
+        Protected Overridable ReadOnly Property OwnWhere As String
+            Get
+                Return Nothing
+            End Get
+        End Property
+
         ''' <summary>A page of a view of the object (objectviews), filtered and ordered, on the view's or the given connection.</summary>
         Public Function GetDataView(viewName As String, page As Integer, pageSize As Integer, filter As String, orderBy As String, Optional connectionId As String = Nothing, Optional value As String = Nothing) As DataTable
             Dim sql As String
@@ -349,7 +356,8 @@ Namespace OBRIVIA.Objects
                                                    New BaseCollection From {{"ObjectName", Settings.ObjectName}, {"ViewName", viewName}}))
             End Using
             If Util.IsBlank(sql) Then Throw New Exceptions.LocalizedException("Unknown view " & viewName & ".")
-            sql = SQLUtilities.addOrderBy(SQLUtilities.AddWhere(Token.UserSecurity.ParseDefaultVars(sql), filter, True), orderBy)
+            sql = SQLUtilities.AddWhere(SQLUtilities.AddWhere(Token.UserSecurity.ParseDefaultVars(sql), OwnWhere, True), filter, True)
+            sql = SQLUtilities.addOrderBy(sql, orderBy)
             Using dm As New DataManager(Token.UserSecurity.ConnectionStrings(If(Util.IsBlank(connectionId), Settings.ConnStringId, connectionId)))
                 Dim result = dm.DataTable(sql, page, pageSize, Nothing)
                 If result Is Nothing Then Throw dm.LastException
@@ -391,7 +399,7 @@ Namespace OBRIVIA.Objects
             MyBase.New(objectName, token)
             Me.ObjectWhere = objectWhere
             If Not Util.IsBlank(objectWhere) Then
-                Dim rows = Datamanager.DataTable("select * from [" & Settings.TableName & "] where " & objectWhere)
+                Dim rows = Datamanager.DataTable(SQLUtilities.AddWhere("select * from [" & Settings.TableName & "]", objectWhere, True))
                 If rows Is Nothing Then Throw New Exceptions.LocalizedException(Datamanager.LastException, "The record could not be read.")
                 If rows.Rows.Count > 0 Then
                     Data = rows.Rows(0)
@@ -631,6 +639,12 @@ Namespace OBRIVIA.Objects
         Protected Overrides ReadOnly Property RecordSettings As ObjectSettings
             Get
                 Return ChildConfiguration
+            End Get
+        End Property
+
+        Protected Overrides ReadOnly Property OwnWhere As String
+            Get
+                Return ObjectWhere
             End Get
         End Property
 

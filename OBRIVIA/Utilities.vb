@@ -116,9 +116,11 @@ Namespace OBRIVIA.Utilities.SQL
             Return found
         End Function
 
-        ''' <summary>The sentence with one more condition in its where (joined with AND, or OR when useAnd is False).</summary>
+        ''' <summary>The sentence with one more condition in its where (joined with AND, or OR when useAnd is False);
+        ''' the condition may come with its WHERE keyword.</summary>
         Public Shared Function AddWhere(sql As String, where As String, useAnd As Boolean) As String
             If Util.IsBlank(where) Then Return sql
+            where = Text.RegularExpressions.Regex.Replace(where, "^\s*where\s+", "", Text.RegularExpressions.RegexOptions.IgnoreCase)
             If Util.IsBlank(sql) Then Return where
             Dim tail = sql.Length
             For Each clause In {"group by", "having", "order by", "limit"}

@@ -176,7 +176,7 @@ Public Class DocumentManager
 
     Shared Function AppendToDocument(ObjectName As String, ObjectId As String, DocumentId As String, Base64 As String, LastAppend As Boolean) As Boolean
 
-        Dim _SupraUser As New Security.Impersonate
+        Dim _SupraUser As New OBRIVIA.Security.Impersonate
 
         Try
             _SupraUser.startImpersonation()
@@ -299,7 +299,7 @@ Public Class DocumentManager
     End Function
 
     Shared Function SetDocumentFLX(ObjectName As String, ObjectId As String, DocumentName As String, DocumentType As String, Base64 As String, CloudId As String, CloudLink As String, DownloadLink As String, DocAction As String, DefaultCategory As String, PartialUpload As Boolean, Optional IgnoreIfExists As Boolean = False, Optional ConfToken As ConfToken = Nothing, Optional CategoryId As String = "") As DocumentManager.DocumentResult
-        Dim _SupraUser As New Security.Impersonate
+        Dim _SupraUser As New OBRIVIA.Security.Impersonate
 
         Try
 
@@ -494,7 +494,7 @@ Public Class DocumentManager
     End Function
 
     Private Shared Function SetDocumentERP(ObjectName As String, ERPObjectName As String, ObjectId As String, DocumentName As String, DocumentType As String, Base64 As String, CloudId As String, CloudLink As String, DownloadLink As String, DocAction As String, DefaultCategory As String, Optional IgnoreIfExists As Boolean = False, Optional ConfToken As ConfToken = Nothing, Optional CategoryId As String = "") As DocumentManager.DocumentResult
-        Dim _SupraUser As New Security.Impersonate
+        Dim _SupraUser As New OBRIVIA.Security.Impersonate
         Dim oTrans As DataManager = Nothing
         Try
 
@@ -649,7 +649,7 @@ Public Class DocumentManager
 
     Private Shared Function RemoveDocumentFLX(DocumentId As String, ObjectName As String, ObjectId As String) As DocumentManager.DocumentResult
 
-        Dim _SupraUser As New Security.Impersonate
+        Dim _SupraUser As New OBRIVIA.Security.Impersonate
 
         Try
 
@@ -706,7 +706,7 @@ Public Class DocumentManager
 
     Private Shared Function RemoveDocumentERP(DocumentId As String, ObjectName As String, ObjectId As String) As DocumentManager.DocumentResult
 
-        Dim _SupraUser As New Security.Impersonate
+        Dim _SupraUser As New OBRIVIA.Security.Impersonate
 
         Try
 
@@ -842,7 +842,7 @@ Public Class DocumentManager
             Dim objParent As EntityObject
             Dim result As New DocumentResult
             Dim objDoc As EntityObject
-            Dim objERPParent As New EntityObject
+            Dim objERPParent As EntityObject
             objParent = New EntityObject(OBRIVIA.Globals.Consts.ClsEntityFlexDocument, OBRIVIA.Globals.Consts.ClsOBJECTNAME & "='" & SqlEscape(ObjectName) & "'", OBRIVIA.Web.GlobalVars.ConfToken)
             objDoc = New EntityObject("FWORKSDOCUMENTERPFLEX", " WHERE [DOCGUID]='" & SqlEscape(DocGuid) & "'", OBRIVIA.Web.GlobalVars.ConfToken)
             Dim objDocBox As New EntityObject(OBRIVIA.Globals.Consts.ClsEntityDocumentErp, OBRIVIA.Globals.Consts.DocumentBoxes & SqlEscape(DocGuid) & OBRIVIA.Globals.Consts.OBJECTNAME & objParent(OBRIVIA.Globals.Consts.ClsOBJECT).ToString & OBRIVIA.Globals.Consts.ClsANDCODOBJERP & SqlEscape(ObjectId) & "'", OBRIVIA.Web.GlobalVars.ConfToken)
@@ -1040,7 +1040,7 @@ Public Class DocumentManager
     Private Shared Function DownloadAllDocumentsFLX(ObjParentName As String, ObjParentId As String, Optional AdditionalWhere As String = Nothing, Optional CategoryId As String = "") As DocumentManager.DocumentResult
 
         Dim result As New DocumentResult
-        Dim _SupraUser As New Security.Impersonate
+        Dim _SupraUser As New OBRIVIA.Security.Impersonate
 
         Try
             _SupraUser.startImpersonation()
@@ -1111,7 +1111,7 @@ Public Class DocumentManager
     Private Shared Function DownloadAllDocumentsERP(ObjParentName As String, ObjParentId As String, Optional AdditionalWhere As String = Nothing, Optional CategoryId As String = "") As DocumentManager.DocumentResult
 
         Dim result As New DocumentResult
-        Dim _SupraUser As New Security.Impersonate
+        Dim _SupraUser As New OBRIVIA.Security.Impersonate
 
         Try
             _SupraUser.startImpersonation()

@@ -49,7 +49,7 @@ Public Class FileBrowser
         Dim tempFolder = BasePath & Path & docGuid
         Dim tempZip = BasePath & Path & StringTable.GetText230()
         If Directory.Exists(tempFolder) Then Directory.Delete(tempFolder, True)
-        If File.Exists(tempZip) Then File.Delete(tempZip)
+        If IO.File.Exists(tempZip) Then IO.File.Delete(tempZip)
 
         Directory.CreateDirectory(tempFolder)
 
@@ -59,7 +59,7 @@ Public Class FileBrowser
                 Dim fileSplitted = fileToZip.Split(New Char() {"/"c})
                 Dim filename = StringTable.GetText231() & fileSplitted(fileSplitted.Length - 1)
                 Dim destinyFile = BasePath & Path & docGuid & filename
-                File.Copy(FileFullpath, destinyFile)
+                IO.File.Copy(FileFullpath, destinyFile)
             Else
                 If Directory.Exists(FileFullpath) Then
                     Dim fileSplitted = fileToZip.Split(New Char() {"/"c})
@@ -92,7 +92,7 @@ Public Class FileBrowser
         For Each fileToDelete In listOfFilesToZip
             Dim FullPath = BasePath & fileToDelete
             If IO.File.Exists(FullPath) Then
-                File.Delete(FullPath)
+                IO.File.Delete(FullPath)
             Else
                 If Directory.Exists(FullPath) Then
                     Directory.Delete(FullPath, True)
