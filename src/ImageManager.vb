@@ -47,14 +47,14 @@ Public Class ImageManager
 
             objRelation = New EntityObject(objectName, objEntity(C_KEY_ID).ToString & C_EQUAL_STR & SqlValue(ctObjectId) & C_WHERE_SQL_DELIMITER, GlobalVars.ConfToken)
             If objImage.CanViewCollection AndAlso objRelation.CanView Then
-                strWhere = C_TABLE_ID_COLUMN & C_EQUAL_STR & SqlValue(ctObjectId) & C_AND_LOGIC_OPERATOR & C_COLUMN_ENTITY_NAME & C_EQUAL_STR & SqlValue(objectName) & C_WHERE_SQL_DELIMITER
+                strWhere = C_TABLE_ID_COLUMN & C_EQUAL_STR & SqlValue(ctObjectId) & C_WHERE_SQL_DELIMITER & C_AND_LOGIC_OPERATOR & C_COLUMN_ENTITY_NAME & C_EQUAL_STR & SqlValue(objectName) & C_WHERE_SQL_DELIMITER
 
                 If Not IsNothing(ImageId) Then
                     strWhere &= C_AND_LOGIC_OPERATOR & C_COLUMN_IMAGE_IDENTIFIER & C_EQUAL_STR & SqlValue(ImageId) & C_WHERE_SQL_DELIMITER
                 ElseIf Not IsNothing(AdditionalWhere) Then
                     strWhere &= C_OPEN_WHERE_CONDITION & AdditionalWhere & C_CLOSE_WHERE_CONDITION
                 ElseIf Not String.IsNullOrEmpty(imageClassId) Then
-                    strWhere &= C_COLUMN_IMAGE_CLASS_IDENTIFIER & C_EQUAL_STR & SqlValue(imageClassId) & C_WHERE_SQL_DELIMITER
+                    strWhere &= C_AND_LOGIC_OPERATOR & C_COLUMN_IMAGE_CLASS_IDENTIFIER & C_EQUAL_STR & SqlValue(imageClassId) & C_WHERE_SQL_DELIMITER
                 End If
 
                 Dim objImageColl As New EntityCollection(Entities.IMAGES, strWhere, GlobalVars.ConfToken)
@@ -130,7 +130,7 @@ Public Class ImageManager
                 ElseIf Not IsNothing(AdditionalWhere) Then
                     strWhere &= C_OPEN_WHERE_CONDITION & AdditionalWhere & C_CLOSE_WHERE_CONDITION
                 ElseIf Not String.IsNullOrEmpty(imageClassId) Then
-                    strWhere &= C_COLUMN_IMAGE_CLASS_IDENTIFIER & C_EQUAL_STR & SqlValue(imageClassId) & C_WHERE_SQL_DELIMITER
+                    strWhere &= C_AND_LOGIC_OPERATOR & C_COLUMN_IMAGE_CLASS_IDENTIFIER & C_EQUAL_STR & SqlValue(imageClassId) & C_WHERE_SQL_DELIMITER
                 End If
 
                 Dim objImageColl As New EntityCollection(Entities.IMAGES_375, strWhere, GlobalVars.ConfToken)
@@ -261,7 +261,7 @@ Public Class ImageManager
                             Directory.CreateDirectory(ConfToken.MapImagePath(objImg))
                         End If
 
-                        Do While File.Exists(ConfToken.MapImagePath(objImg & imgFileName & fileExt))
+                        Do While IO.File.Exists(ConfToken.MapImagePath(objImg & imgFileName & fileExt))
                             If IgnoreIfExists Then
                                 result.imageError = False
                                 Return result
@@ -275,9 +275,9 @@ Public Class ImageManager
                         Catch : End Try
 
                         fullPath = objImg & imgFileName & fileExt
-                        File.WriteAllBytes(ConfToken.MapImagePath(fullPath), BinImgContent)
+                        IO.File.WriteAllBytes(ConfToken.MapImagePath(fullPath), BinImgContent)
 
-                        If File.Exists(ConfToken.MapImagePath(fullPath)) Then
+                        If IO.File.Exists(ConfToken.MapImagePath(fullPath)) Then
 
                             If String.IsNullOrEmpty(imageClassId) Then
                                 imageClassId = objEntity(Entities.ENTITIES_371).ToString
@@ -323,7 +323,7 @@ Public Class ImageManager
 
                                 Return result
                             Else
-                                If File.Exists(ConfToken.MapImagePath(fullPath)) Then
+                                If IO.File.Exists(ConfToken.MapImagePath(fullPath)) Then
                                     My.Computer.FileSystem.DeleteFile(ConfToken.MapImagePath(fullPath))
                                 End If
                                 result.imageError = True
@@ -427,7 +427,7 @@ Public Class ImageManager
                                 Directory.CreateDirectory(objImg)
                             End If
 
-                            Do While File.Exists(objImg & imgFileName & fileExt)
+                            Do While IO.File.Exists(objImg & imgFileName & fileExt)
                                 If IgnoreIfExists Then
                                     result.imageError = False
                                     Return result
@@ -441,7 +441,7 @@ Public Class ImageManager
                             Try
                                 BinImgContent = General.Util.RotateAndDeleteExif(BinImgContent)
                             Catch : End Try
-                            File.WriteAllBytes(objImg, BinImgContent)
+                            IO.File.WriteAllBytes(objImg, BinImgContent)
                         Catch ex As Exception
                             Throw New InvalidOperationException(Strings.IMAGES_ERROR_SAVING, ex)
                         End Try
@@ -475,7 +475,7 @@ Public Class ImageManager
                             result.orderNumber = objMaxConsecutive
                             Return result
                         Else
-                            If File.Exists(objImg) Then
+                            If IO.File.Exists(objImg) Then
                                 My.Computer.FileSystem.DeleteFile(objImg)
                             End If
                             result.imageError = True
@@ -540,7 +540,7 @@ Public Class ImageManager
                         result.imageError = False
 
                     Next
-                    If objImages.DataManager.GetValue(GET_IMAGE_USAGE & SqlValue(path) & C_WHERE_SQL_DELIMITER, Nothing) = 0 AndAlso File.Exists(GlobalVars.ConfToken.MapImagePath(path)) Then
+                    If objImages.DataManager.GetValue(GET_IMAGE_USAGE & SqlValue(path) & C_WHERE_SQL_DELIMITER, Nothing) = 0 AndAlso IO.File.Exists(GlobalVars.ConfToken.MapImagePath(path)) Then
                         My.Computer.FileSystem.DeleteFile(GlobalVars.ConfToken.MapImagePath(path))
                     End If
                     Return result
@@ -610,7 +610,7 @@ Public Class ImageManager
 
                 If objImages.Delete(True, Nothing, Nothing) Then
                     intdbMgr.ExecuteSql(Enumerations.Entities.IMAGES_I & SqlValue(objInstanceName) & Enumerations.Entities.IMAGES_320_320 & SqlValue(objInstanceId) & Enumerations.Entities.IMAGES_MO & SqlValue(objOrderNumber))
-                    If File.Exists(objImg & strPath) Then
+                    If IO.File.Exists(objImg & strPath) Then
                         My.Computer.FileSystem.DeleteFile(objImg & strPath)
                     End If
                     Return result
@@ -796,11 +796,11 @@ Public Class ImageManager
 
             SecImpersonator.startImpersonation()
 
-            Dim strWhere As String = C_TABLE_ID_COLUMN & C_EQUAL_STR & SqlValue(ObjectId) & C_AND_LOGIC_OPERATOR & C_COLUMN_ENTITY_NAME & C_EQUAL_STR & SqlValue(objectName) & C_WHERE_SQL_DELIMITER
+            Dim strWhere As String = C_TABLE_ID_COLUMN & C_EQUAL_STR & SqlValue(ObjectId) & C_WHERE_SQL_DELIMITER & C_AND_LOGIC_OPERATOR & C_COLUMN_ENTITY_NAME & C_EQUAL_STR & SqlValue(objectName) & C_WHERE_SQL_DELIMITER
             If Not IsNothing(AdditionalWhere) Then
                 strWhere &= C_OPEN_WHERE_CONDITION & AdditionalWhere & C_CLOSE_WHERE_CONDITION
             ElseIf Not String.IsNullOrEmpty(imageClassification) Then
-                strWhere &= C_COLUMN_IMAGE_CLASS_IDENTIFIER & C_EQUAL_STR & SqlValue(imageClassification) & C_WHERE_SQL_DELIMITER
+                strWhere &= C_AND_LOGIC_OPERATOR & C_COLUMN_IMAGE_CLASS_IDENTIFIER & C_EQUAL_STR & SqlValue(imageClassification) & C_WHERE_SQL_DELIMITER
             End If
             objImages = New EntityCollection(Entities.IMAGES, strWhere, GlobalVars.ConfToken)
             objEntity = New EntityObject(Entities.ENTITIES, Entities.IMAGES_467 & SqlValue(objectName.ToString()) & C_WHERE_SQL_DELIMITER, GlobalVars.ConfToken)
@@ -814,7 +814,7 @@ Public Class ImageManager
                     col.Add(C_COLUMN_IMAGE_IDENTIFIER, Guid.Parse(objImage.Item(C_COLUMN_IMAGE_IDENTIFIER).ToString))
 
                     If objImage.DataManager.ExecuteStored(IMAGES_DELETE, col) Then
-                        If objImage.DataManager.GetValue(GET_IMAGE_USAGE & SqlValue(path) & C_WHERE_SQL_DELIMITER, Nothing) = 0 AndAlso File.Exists(GlobalVars.ConfToken.MapImagePath(path)) Then
+                        If objImage.DataManager.GetValue(GET_IMAGE_USAGE & SqlValue(path) & C_WHERE_SQL_DELIMITER, Nothing) = 0 AndAlso IO.File.Exists(GlobalVars.ConfToken.MapImagePath(path)) Then
                             My.Computer.FileSystem.DeleteFile(GlobalVars.ConfToken.MapImagePath(path))
                         End If
                     Else
@@ -855,7 +855,7 @@ Public Class ImageManager
             If Not IsNothing(AdditionalWhere) Then
                 strWhere &= C_OPEN_WHERE_CONDITION & AdditionalWhere & C_CLOSE_WHERE_CONDITION
             ElseIf Not String.IsNullOrEmpty(imageClassId) Then
-                strWhere &= C_COLUMN_IMAGE_CLASS_IDENTIFIER & C_EQUAL_STR & SqlValue(imageClassId) & C_WHERE_SQL_DELIMITER
+                strWhere &= C_AND_LOGIC_OPERATOR & C_COLUMN_IMAGE_CLASS_IDENTIFIER & C_EQUAL_STR & SqlValue(imageClassId) & C_WHERE_SQL_DELIMITER
             End If
             objImages = New EntityCollection(Entities.IMAGES_375, strWhere, GlobalVars.ConfToken)
             objEntity = New EntityObject(Entities.ENTITIES, Entities.IMAGES_467 & SqlValue(objectName) & C_WHERE_SQL_DELIMITER, GlobalVars.ConfToken)
@@ -884,7 +884,7 @@ Public Class ImageManager
                         objImage.Update(True, Nothing, Nothing)
                     End If
                     If objImage.Delete(True, Nothing, Nothing) Then
-                        If File.Exists(objImg & lstrImgPath) Then
+                        If IO.File.Exists(objImg & lstrImgPath) Then
                             My.Computer.FileSystem.DeleteFile(objImg & lstrImgPath)
                         End If
                     Else
@@ -935,11 +935,11 @@ Public Class ImageManager
             Dim objEntity As EntityObject
             Dim objObject As EntityObject
 
-            Dim strWhere = C_TABLE_ID_COLUMN & C_EQUAL_STR & SqlValue(ObjectId) & C_AND_LOGIC_OPERATOR & C_COLUMN_ENTITY_NAME & C_EQUAL_STR & SqlValue(objectName) & C_WHERE_SQL_DELIMITER
+            Dim strWhere = C_TABLE_ID_COLUMN & C_EQUAL_STR & SqlValue(ObjectId) & C_WHERE_SQL_DELIMITER & C_AND_LOGIC_OPERATOR & C_COLUMN_ENTITY_NAME & C_EQUAL_STR & SqlValue(objectName) & C_WHERE_SQL_DELIMITER
             If Not IsNothing(AdditionalWhere) Then
                 strWhere &= C_OPEN_WHERE_CONDITION & AdditionalWhere & C_CLOSE_WHERE_CONDITION
             ElseIf Not String.IsNullOrEmpty(imageClassification) Then
-                strWhere &= C_COLUMN_IMAGE_CLASS_IDENTIFIER & C_EQUAL_STR & SqlValue(imageClassification) & C_WHERE_SQL_DELIMITER
+                strWhere &= C_AND_LOGIC_OPERATOR & C_COLUMN_IMAGE_CLASS_IDENTIFIER & C_EQUAL_STR & SqlValue(imageClassification) & C_WHERE_SQL_DELIMITER
             End If
 
             objImages = New EntityCollection(Entities.IMAGES, strWhere, GlobalVars.ConfToken)
@@ -954,7 +954,7 @@ Public Class ImageManager
                     For Each objImg As EntityObject In objImages
                         If objImg.CanView AndAlso objObject.CanView Then
                             Dim filePath = GlobalVars.ConfToken.MapImagePath(objImg.Item(C_COLUMN_FILE_PATH).ToString)
-                            If File.Exists(filePath) Then
+                            If IO.File.Exists(filePath) Then
                                 zfile.CreateEntryFromFile(filePath, Path.GetFileName(filePath))
                             End If
                         Else
@@ -968,8 +968,8 @@ Public Class ImageManager
                 If Not Directory.Exists(pathTemp) Then
                     Directory.CreateDirectory(pathTemp)
                 End If
-                If File.Exists(pathTemp & fileName) Then
-                    File.Delete(pathTemp & fileName)
+                If IO.File.Exists(pathTemp & fileName) Then
+                    IO.File.Delete(pathTemp & fileName)
                 End If
                 Using fs As FileStream = New FileStream(pathTemp & fileName, FileMode.Create)
                     stream.Seek(0, SeekOrigin.Begin)
@@ -1005,7 +1005,7 @@ Public Class ImageManager
             If Not IsNothing(AdditionalWhere) Then
                 strWhere &= C_OPEN_WHERE_CONDITION & AdditionalWhere & C_CLOSE_WHERE_CONDITION
             ElseIf Not String.IsNullOrEmpty(imageClassId) Then
-                strWhere &= C_COLUMN_IMAGE_CLASS_IDENTIFIER & C_EQUAL_STR & SqlValue(imageClassId) & C_WHERE_SQL_DELIMITER
+                strWhere &= C_AND_LOGIC_OPERATOR & C_COLUMN_IMAGE_CLASS_IDENTIFIER & C_EQUAL_STR & SqlValue(imageClassId) & C_WHERE_SQL_DELIMITER
             End If
 
             objImages = New EntityCollection(Entities.IMAGES_375, strWhere, GlobalVars.ConfToken)
@@ -1036,7 +1036,7 @@ Public Class ImageManager
                     For Each objImage As EntityObject In objImages
                         If objImage.CanView AndAlso objObject.CanView Then
                             Dim filePath = objImg & objImage.Item(Entities.IMAGES_375_NAME).ToString
-                            If File.Exists(filePath) Then
+                            If IO.File.Exists(filePath) Then
                                 zfile.CreateEntryFromFile(filePath, Path.GetFileName(filePath))
                             End If
                         Else
@@ -1050,8 +1050,8 @@ Public Class ImageManager
                 If Not Directory.Exists(pathTemp) Then
                     Directory.CreateDirectory(pathTemp)
                 End If
-                If File.Exists(pathTemp & fileName) Then
-                    File.Delete(pathTemp & fileName)
+                If IO.File.Exists(pathTemp & fileName) Then
+                    IO.File.Delete(pathTemp & fileName)
                 End If
                 Using fs As FileStream = New FileStream(pathTemp & fileName, FileMode.Create)
                     stream.Seek(0, SeekOrigin.Begin)

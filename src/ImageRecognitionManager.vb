@@ -177,7 +177,7 @@ Public Class ImageRecognitionManager
                         End If
 
                         Dim count As Integer
-                        While File.Exists(ConfToken.MapImagePath(dir & filename & tmp))
+                        While IO.File.Exists(ConfToken.MapImagePath(dir & filename & tmp))
 
                             If IgnoreIfExists Then
                                 imgResult.imageError = False
@@ -191,9 +191,9 @@ Public Class ImageRecognitionManager
 
                         Dim fileToWrite As String = dir & filename & tmp
                         imageBytes = Utilities.General.Util.RotateAndDeleteExif(imageBytes)
-                        File.WriteAllBytes(ConfToken.MapImagePath(fileToWrite), imageBytes)
+                        IO.File.WriteAllBytes(ConfToken.MapImagePath(fileToWrite), imageBytes)
 
-                        If File.Exists(ConfToken.MapImagePath(fileToWrite)) Then
+                        If IO.File.Exists(ConfToken.MapImagePath(fileToWrite)) Then
 
                             obj.Add("ownerObjectName", ObjectName)
                             obj.Add("ownerObjectId", ObjectId)
@@ -220,7 +220,7 @@ Public Class ImageRecognitionManager
 
                                 Return imgResult
                             Else
-                                If (File.Exists(ConfToken.MapImagePath(fileToWrite))) Then
+                                If (IO.File.Exists(ConfToken.MapImagePath(fileToWrite))) Then
                                     My.Computer.FileSystem.DeleteFile(ConfToken.MapImagePath(fileToWrite))
                                 End If
                                 imgResult.imageError = True
@@ -288,7 +288,7 @@ Public Class ImageRecognitionManager
                         imgResult.imageError = False
                     Next
 
-                    If (File.Exists(ConfToken.MapImagePath(path))) Then
+                    If (IO.File.Exists(ConfToken.MapImagePath(path))) Then
                         My.Computer.FileSystem.DeleteFile(ConfToken.MapImagePath(path))
                     End If
 
@@ -385,7 +385,7 @@ Public Class ImageRecognitionManager
                     obj.Add("id", Guid.Parse(objToDelete.Item("id").ToString()))
 
                     If objToDelete.DataManager.ExecuteStored("spDeleteImageELVAVEL", obj) Then
-                        If (File.Exists(ConfToken.MapImagePath(imagePath))) Then
+                        If (IO.File.Exists(ConfToken.MapImagePath(imagePath))) Then
                             My.Computer.FileSystem.DeleteFile(ConfToken.MapImagePath(imagePath))
                         End If
                     Else
@@ -438,7 +438,7 @@ Public Class ImageRecognitionManager
 
             Dim objEntityToView As New EntityObject(ObjectName.ToString, objEntityImage.Item("PrimaryKey").ToString & "='" & Replace(ObjectId.ToString, "'", "''") & "'", ConfToken)
 
-            Dim folder As String = ConfToken.MapPath("~/temp_download")
+            Dim folder As String = ConfToken.MapPath("~/temp_download/")
             Dim filename As String = "Images_" & Format(Now, "ddMMyyyy") & "_" & Format(Now, "HHmmss") & ".zip"
 
             Using compressedFileStream As New MemoryStream()
@@ -450,7 +450,7 @@ Public Class ImageRecognitionManager
 
                             filePath = ConfToken.MapImagePath(objToDelete.Item("path").ToString())
 
-                            If File.Exists(filePath) Then
+                            If IO.File.Exists(filePath) Then
                                 zipArchive.CreateEntryFromFile(filePath, Path.GetFileName(filePath))
                             End If
 
@@ -467,8 +467,8 @@ Public Class ImageRecognitionManager
                     Directory.CreateDirectory(folder)
                 End If
 
-                If File.Exists(folder & filename) Then
-                    File.Delete(folder & filename)
+                If IO.File.Exists(folder & filename) Then
+                    IO.File.Delete(folder & filename)
                 End If
 
                 Using fileStream As New FileStream(folder & filename, FileMode.Create)
