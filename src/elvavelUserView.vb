@@ -82,7 +82,7 @@ Public Class View
         For Each propx In result.Template.Data.Values
           formValues.Add(propx.Name, propx.Value)
         Next
-        formActions = Edit.GetFormActions(Web.GlobalVars.ConfToken.ObjectsConfiguration(result.ObjectName).LoadProcessName, New Processing.ProcessManager.FormSender With {.Entity = modView, .FormValues = formValues})
+        formActions = Edit.ProcessDependencies(Web.GlobalVars.ConfToken.ObjectsConfiguration(result.ObjectName).LoadProcessName, New Processing.ProcessManager.FormSender With {.Entity = modView, .FormValues = formValues})
 
         For Each x As Processing.ProcessManager.FormAction In formActions
           If Not Utilities.General.Util.IsBlank(x.PropertyName) Then
@@ -299,7 +299,7 @@ Public Class Notify
       Dim params As Utilities.General.BaseCollection = args
       dm.ExecuteStoredResult("sp_Notification_GetBadgeValue", params, resultTable)
 
-      Return resultTable(0)(0)
+      Return resultTable.Rows(0)(0)
     Catch ex As Exception
       Exceptions.LocalizedException.ThrowLocalizedException(ex, Exceptions.LocalizedException.SeverityTypes.Critical, Nothing)
     Finally
