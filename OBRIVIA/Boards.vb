@@ -86,15 +86,7 @@ Namespace OBRIVIA.Environment
         ''' <summary>Values by column name (without regard to case).</summary>
         <Serializable()>
         Public Class MasterTableProperties
-            Inherits Dictionary(Of String, MasterTableProperty)
-
-            Public Sub New()
-                MyBase.New(StringComparer.OrdinalIgnoreCase)
-            End Sub
-
-            Protected Sub New(info As Runtime.Serialization.SerializationInfo, context As Runtime.Serialization.StreamingContext)
-                MyBase.New(info, context)
-            End Sub
+            Inherits NamedCollection(Of MasterTableProperty)
         End Class
 
         Private ReadOnly _settings As New MasterTableSettings()

@@ -4,10 +4,10 @@ Imports OBRIVIA.Utilities.General
 
 Namespace OBRIVIA.Utilities.General
 
-    ''' <summary>Named values handed between the platform and the browser (keys compare without case).</summary>
+    ''' <summary>Items by name; names compare without regard to case.</summary>
     <Serializable()>
-    Public Class BaseCollection
-        Inherits Dictionary(Of String, Object)
+    Public Class NamedCollection(Of T)
+        Inherits Dictionary(Of String, T)
 
         Public Sub New()
             MyBase.New(StringComparer.OrdinalIgnoreCase)
@@ -18,13 +18,16 @@ Namespace OBRIVIA.Utilities.General
         End Sub
     End Class
 
+    ''' <summary>Named values handed between the platform and the browser (keys compare without case).</summary>
+    <Serializable()>
+    Public Class BaseCollection
+        Inherits NamedCollection(Of Object)
+    End Class
+
     <Serializable()>
     Public Class KeyValuePairs
         Public Key As String
         Public Value As Object
-
-        Public Sub New()
-        End Sub
 
         Public Sub New(key As String, value As Object)
             Me.Key = key

@@ -99,11 +99,10 @@ Namespace OBRIVIA.Environment
     ''' <summary>The buttons of a toolbar by id, in their order (table moduletoolbars).</summary>
     <Serializable()>
     Public Class ModuleToolbar
-        Inherits Dictionary(Of String, ToolBarButton)
+        Inherits NamedCollection(Of ToolBarButton)
         Public ReadOnly ToolbarId As String
 
         Public Sub New(toolbarId As String)
-            MyBase.New(StringComparer.OrdinalIgnoreCase)
             Me.ToolbarId = toolbarId
         End Sub
 
@@ -118,10 +117,6 @@ Namespace OBRIVIA.Environment
                     Add(button.Id, button)
                 Next
             End Using
-        End Sub
-
-        Protected Sub New(info As Runtime.Serialization.SerializationInfo, context As Runtime.Serialization.StreamingContext)
-            MyBase.New(info, context)
         End Sub
 
         Public Overloads Sub Remove(button As ToolBarButton)
@@ -144,14 +139,7 @@ Namespace OBRIVIA.Environment
 
     <Serializable()>
     Public Class TemplateToolbarCollection
-        Inherits Dictionary(Of String, TemplateToolbar)
-
-        Public Sub New()
-        End Sub
-
-        Protected Sub New(info As Runtime.Serialization.SerializationInfo, context As Runtime.Serialization.StreamingContext)
-            MyBase.New(info, context)
-        End Sub
+        Inherits NamedCollection(Of TemplateToolbar)
 
         Public Function Contains(toolbarId As String) As Boolean
             Return ContainsKey(toolbarId)

@@ -20,7 +20,7 @@ Namespace OBRIVIA.User.Interface.UserNavigateNodes
     ''' <summary>Navigation nodes by id, in their order.</summary>
     <Serializable()>
     Public Class NavigationNodes
-        Inherits Dictionary(Of String, NavigationNode)
+        Inherits NamedCollection(Of NavigationNode)
     End Class
 
     ''' <summary>The interface of a profile: its navigation trees, as the profile may see them.</summary>

@@ -34,15 +34,7 @@ Namespace OBRIVIA.Environment
     ''' <summary>The modules of a page (or of a tab) by name, in their order.</summary>
     <Serializable()>
     Public Class PageModules
-        Inherits Dictionary(Of String, PageModule)
-
-        Public Sub New()
-            MyBase.New(StringComparer.OrdinalIgnoreCase)
-        End Sub
-
-        Protected Sub New(info As Runtime.Serialization.SerializationInfo, context As Runtime.Serialization.StreamingContext)
-            MyBase.New(info, context)
-        End Sub
+        Inherits NamedCollection(Of PageModule)
 
         Friend Shared Function Read(dm As DataManager, where As String, args As BaseCollection) As PageModules
             Dim result As New PageModules()

@@ -23,13 +23,6 @@ Namespace OBRIVIA.Processing
     <Serializable()>
     Public Class ProcessParamCollection
         Inherits ObjectPropertyCollection
-
-        Public Sub New()
-        End Sub
-
-        Protected Sub New(info As Runtime.Serialization.SerializationInfo, context As Runtime.Serialization.StreamingContext)
-            MyBase.New(info, context)
-        End Sub
     End Class
 
     ''' <summary>Reads the configuration of processes and reports.</summary>
@@ -338,13 +331,6 @@ Namespace OBRIVIA.Objects.Settings
     <Serializable()>
     Public Class ObjectReportsParamCollection
         Inherits ObjectPropertyCollection
-
-        Public Sub New()
-        End Sub
-
-        Protected Sub New(info As Runtime.Serialization.SerializationInfo, context As Runtime.Serialization.StreamingContext)
-            MyBase.New(info, context)
-        End Sub
     End Class
 
     ''' <summary>A report (Sys_Reports) and its params (Sys_ReportParamsConfig, Sys_ReportDependencies).</summary>

@@ -24,15 +24,7 @@ Namespace OBRIVIA.Objects.Settings
     ''' <summary>The filters of a search by object.property (without regard to case), in their order.</summary>
     <Serializable()>
     Public Class SearchPropertyCollection
-        Inherits Dictionary(Of String, SearchProperty)
-
-        Public Sub New()
-            MyBase.New(StringComparer.OrdinalIgnoreCase)
-        End Sub
-
-        Protected Sub New(info As Runtime.Serialization.SerializationInfo, context As Runtime.Serialization.StreamingContext)
-            MyBase.New(info, context)
-        End Sub
+        Inherits NamedCollection(Of SearchProperty)
     End Class
 
     ''' <summary>A search of an object, as the browser shows it.</summary>
@@ -58,19 +50,11 @@ Namespace OBRIVIA.Objects.Settings
     ''' <summary>The searches of an object by search id, in their order.</summary>
     <Serializable()>
     Public Class SearchSettingsCollection
-        Inherits Dictionary(Of String, SearchSettings)
+        Inherits NamedCollection(Of SearchSettings)
 
         Private Const FilterDependencies As String =
             "select [ObjectName], [PropertyName], [DependingObjectName] as [DependantObjectName], [DependingPropertyName] as [DependantPropertyName], " &
             "[SQLComboSentence], [SQLComboFilter], [ConnStringId] from [Sys_FilterDependencies] where [SearchId] = @SearchId and [Active] = 1 order by [Ordering]"
-
-        Public Sub New()
-            MyBase.New(StringComparer.OrdinalIgnoreCase)
-        End Sub
-
-        Protected Sub New(info As Runtime.Serialization.SerializationInfo, context As Runtime.Serialization.StreamingContext)
-            MyBase.New(info, context)
-        End Sub
 
         ''' <summary>A copy whose searches may take other filters without changing these.</summary>
         Public Function Clone() As SearchSettingsCollection
@@ -130,14 +114,7 @@ Namespace OBRIVIA.Objects.Settings
     ''' <summary>Saved searches by id.</summary>
     <Serializable()>
     Public Class UserSavedSearchesCollection
-        Inherits Dictionary(Of String, UserSavedSearches)
-
-        Public Sub New()
-        End Sub
-
-        Protected Sub New(info As Runtime.Serialization.SerializationInfo, context As Runtime.Serialization.StreamingContext)
-            MyBase.New(info, context)
-        End Sub
+        Inherits NamedCollection(Of UserSavedSearches)
     End Class
 End Namespace
 

@@ -172,15 +172,7 @@ Namespace OBRIVIA.Objects.Settings
     ''' <summary>Properties by name (without regard to case), in their order.</summary>
     <Serializable()>
     Public Class ObjectPropertyCollection
-        Inherits Dictionary(Of String, ObjectProperty)
-
-        Public Sub New()
-            MyBase.New(StringComparer.OrdinalIgnoreCase)
-        End Sub
-
-        Protected Sub New(info As Runtime.Serialization.SerializationInfo, context As Runtime.Serialization.StreamingContext)
-            MyBase.New(info, context)
-        End Sub
+        Inherits NamedCollection(Of ObjectProperty)
 
         Public Function Contains(name As String) As Boolean
             Return name IsNot Nothing AndAlso ContainsKey(name)
