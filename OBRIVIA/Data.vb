@@ -162,11 +162,16 @@ Namespace OBRIVIA.Data
             Return ds
         End Function
 
-        Public Function Execute(sql As String, parameters As IDictionary(Of String, Object)) As Boolean
+        ''' <summary>Runs a command that answers no rows; False with LastException on an error.</summary>
+        Private Function NonQuery(make As Func(Of MySqlCommand)) As Boolean
             Return Run(Function()
-                           Command(sql, parameters).ExecuteNonQuery()
+                           make().ExecuteNonQuery()
                            Return True
                        End Function, False)
+        End Function
+
+        Public Function Execute(sql As String, parameters As IDictionary(Of String, Object)) As Boolean
+            Return NonQuery(Function() Command(sql, parameters))
         End Function
 
         Public Function GetValue(sql As String, Optional parameters As IDictionary(Of String, Object) = Nothing) As Object
@@ -187,10 +192,7 @@ Namespace OBRIVIA.Data
         End Function
 
         Public Function ExecuteStored(name As String, parameters As IDictionary(Of String, Object)) As Boolean
-            Return Run(Function()
-                           StoredCommand(name, parameters).ExecuteNonQuery()
-                           Return True
-                       End Function, False)
+            Return NonQuery(Function() StoredCommand(name, parameters))
         End Function
 
         Public Function ExecuteStoredResult(name As String, parameters As IDictionary(Of String, Object), ByRef dt As DataTable) As Boolean
