@@ -348,15 +348,19 @@ Namespace OBRIVIA.Objects
             End Get
         End Property
 
+        ''' <summary>The query of a view of the object (objectviews); an error for an unknown view.</summary>
+        Protected Function ViewSQL(viewName As String) As String
+            Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
+                Dim sql = Convert.ToString(dm.GetValue("select [sqlsentence] from [objectviews] where [objectname] = @ObjectName and [viewname] = @ViewName",
+                                                       New BaseCollection From {{"ObjectName", Settings.ObjectName}, {"ViewName", viewName}}))
+                If Util.IsBlank(sql) Then Throw New Exceptions.LocalizedException("Unknown view " & viewName & ".")
+                Return sql
+            End Using
+        End Function
+
         ''' <summary>A page of a view of the object (objectviews), filtered and ordered, on the view's or the given connection.</summary>
         Public Function GetDataView(viewName As String, page As Integer, pageSize As Integer, filter As String, orderBy As String, Optional connectionId As String = Nothing, Optional value As String = Nothing) As DataTable
-            Dim sql As String
-            Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
-                sql = Convert.ToString(dm.GetValue("select [sqlsentence] from [objectviews] where [objectname] = @ObjectName and [viewname] = @ViewName",
-                                                   New BaseCollection From {{"ObjectName", Settings.ObjectName}, {"ViewName", viewName}}))
-            End Using
-            If Util.IsBlank(sql) Then Throw New Exceptions.LocalizedException("Unknown view " & viewName & ".")
-            sql = SQLUtilities.AddWhere(SQLUtilities.AddWhere(Token.UserSecurity.ParseDefaultVars(sql), OwnWhere, True), filter, True)
+            Dim sql = SQLUtilities.AddWhere(SQLUtilities.AddWhere(Token.UserSecurity.ParseDefaultVars(ViewSQL(viewName)), OwnWhere, True), filter, True)
             sql = SQLUtilities.addOrderBy(sql, orderBy)
             Using dm As New DataManager(Token.UserSecurity.ConnectionStrings(If(Util.IsBlank(connectionId), Settings.ConnStringId, connectionId)))
                 Dim result = dm.DataTable(sql, page, pageSize, Nothing)
@@ -662,14 +666,7 @@ Namespace OBRIVIA.Objects
 
         ''' <summary>The query of the collection's records: its where, the additional where, the user's visibility filter.</summary>
         Private Function RecordsSQL(additionalWhere As String, viewId As String) As String
-            Dim sql As String = "select * from [" & Settings.TableName & "]"
-            If Not Util.IsBlank(viewId) Then
-                Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
-                    sql = Convert.ToString(dm.GetValue("select [sqlsentence] from [objectviews] where [objectname] = @ObjectName and [viewname] = @ViewName",
-                                                       New BaseCollection From {{"ObjectName", Settings.ObjectName}, {"ViewName", viewId}}))
-                End Using
-                If Util.IsBlank(sql) Then Throw New Exceptions.LocalizedException("Unknown view " & viewId & ".")
-            End If
+            Dim sql = If(Util.IsBlank(viewId), "select * from [" & Settings.TableName & "]", ViewSQL(viewId))
             sql = SQLUtilities.AddWhere(Token.UserSecurity.ParseDefaultVars(sql), ObjectWhere, True)
             sql = SQLUtilities.AddWhere(sql, additionalWhere, True)
             Return SQLUtilities.AddWhere(sql, Token.UserSecurity.GetCollectionVisibleFilter(ChildConfiguration.ObjectName), True)
