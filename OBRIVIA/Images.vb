@@ -109,8 +109,10 @@ Namespace OBRIVIA.Enumerations
         Public Const IMAGES_MAX_MAIN_IMG As String = "select count(*) from [InstanceImage] where [recordId] = '"
         Public Const IMAGES_320 As String = "' and [tableName] = '"
         Public Const IMAGES_MAIN_IMG_CLAUSE As String = "' and [mainImage] = 1"
-        ''' <summary>The main role passes to the record's first image but the one that just lost it (table, record id, twice).</summary>
-        Public Const IMAGES_493 As String = "update [InstanceImage] set [mainImage] = 1 where [tableName] = '"
+        ''' <summary>The main role passes to the record's first image but the one that just lost it, which the trigger
+        ''' kept for the user (table, record id, twice).</summary>
+        Public Const IMAGES_493 As String = "set @DemotedInstanceImage = (select [id] from [InstanceImageDemoted] where [userid] = coalesce(@UserId, 0)); " &
+                                            "update [InstanceImage] set [mainImage] = 1 where [tableName] = '"
         Public Const IMAGES_320_320 As String = "' and [recordId] = '"
         Public Const IMAGES_M As String = "' and [id] = (select [next].[id] from (select [id] from [InstanceImage] where [tableName] = '"
         Public Const IMAGES_M_END As String = "' and [id] <> coalesce(@DemotedInstanceImage, 0) order by [orderNumber] limit 1) as [next])"

@@ -116,15 +116,18 @@ Namespace OBRIVIA.User.Interface.UserNavigateNodes
             Return result
         End Function
 
-        ''' <summary>Deletes a node with all below it.</summary>
+        ''' <summary>Deletes a node with all below it in the table, whether the user may view them or not.</summary>
         Public Function deleteNode(userSecurity As UserSecurity, nodeId As String) As Boolean
             Dim doomed As New List(Of String) From {nodeId}
-            Dim i = 0
-            While i < doomed.Count
-                doomed.AddRange(_nodes.Where(Function(n) n.ParentId = doomed(i)).Select(Function(n) n.Id))
-                i += 1
-            End While
             Using dm = Config()
+                Dim i = 0
+                While i < doomed.Count
+                    Dim below = dm.DataTable("select [nodeid] from [navigationnodes] where [parentid] = @ParentId and [interfacename] = @InterfaceName",
+                                             New BaseCollection From {{"ParentId", doomed(i)}, {"InterfaceName", InterfaceName}})
+                    If below Is Nothing Then Throw dm.LastException
+                    doomed.AddRange(below.Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString()))
+                    i += 1
+                End While
                 For Each id In doomed
                     If Not dm.Execute("delete from [navigationnodes] where [nodeid] = @NodeId and [interfacename] = @InterfaceName",
                                       New BaseCollection From {{"NodeId", id}, {"InterfaceName", InterfaceName}}) Then Throw dm.LastException

@@ -81,13 +81,14 @@ Namespace OBRIVIA.Objects.Settings
                 If _keys Is Nothing Then
                     Dim result As New Dictionary(Of String, FieldSettings)(StringComparer.OrdinalIgnoreCase)
                     Using dm = NewDataManager()
-                        Dim rows = dm.DataTable("select k.[COLUMN_NAME] from information_schema.KEY_COLUMN_USAGE k where k.[TABLE_SCHEMA] = DATABASE() " &
-                                                "and k.[TABLE_NAME] = @TableName and k.[CONSTRAINT_NAME] = 'PRIMARY' order by k.[ORDINAL_POSITION]",
+                        Dim rows = dm.DataTable("select k.[COLUMN_NAME], c.[EXTRA] like '%auto_increment%' from information_schema.KEY_COLUMN_USAGE k " &
+                                                "join information_schema.COLUMNS c on c.[TABLE_SCHEMA] = k.[TABLE_SCHEMA] and c.[TABLE_NAME] = k.[TABLE_NAME] and c.[COLUMN_NAME] = k.[COLUMN_NAME] " &
+                                                "where k.[TABLE_SCHEMA] = DATABASE() and k.[TABLE_NAME] = @TableName and k.[CONSTRAINT_NAME] = 'PRIMARY' order by k.[ORDINAL_POSITION]",
                                                 New BaseCollection From {{"TableName", TableName}})
                         For Each row As DataRow In rows.Rows
                             Dim name = row(0).ToString()
                             Dim prop = Properties(name)
-                            result(name) = New FieldSettings(dm, name, True, False, False, Type.GetType(prop.DataType), False, TableName, -1, False, DbType.Object, 0, 0)
+                            result(name) = New FieldSettings(dm, name, True, CBool(row(1)), False, Type.GetType(prop.DataType), False, TableName, -1, False, DbType.Object, 0, 0)
                         Next
                     End Using
                     _keys = result
@@ -191,6 +192,7 @@ Namespace OBRIVIA.Objects
         Public ReadOnly ConfToken As ConfToken
         Protected ReadOnly Settings As ObjectSettings
         Private _dm As DataManager
+        Private _properties As ObjectPropertyCollection
 
         Protected Sub New(objectName As String, token As ConfToken)
             ConfToken = token
@@ -290,8 +292,9 @@ Namespace OBRIVIA.Objects
             End Get
         End Property
 
-        ''' <summary>The properties, as copies the caller may change; those the user may not view are hidden.</summary>
+        ''' <summary>The properties, as copies the caller may change, built once for the entity; those the user may not view are hidden.</summary>
         Public Function Properties() As ObjectPropertyCollection
+            If _properties IsNot Nothing Then Return _properties
             Dim result As New ObjectPropertyCollection()
             For Each configured As ObjectProperty In Settings.Properties.Values
                 Dim copy As New ObjectProperty()
@@ -299,6 +302,7 @@ Namespace OBRIVIA.Objects
                 If Not Token.UserSecurity.CanViewProperty(Settings.ObjectName, copy.Name) Then copy.Hide = True
                 result.Add(copy)
             Next
+            _properties = result
             Return result
         End Function
 
@@ -544,9 +548,17 @@ Namespace OBRIVIA.Objects
         End Function
 
         ''' <summary>Runs a write on the record's connection, or on the one given (in its transaction); reloads
-        ''' the configuration when asked (after the last of several writes into metadata tables).</summary>
-        Private Function Write(sql As String, args As BaseCollection, reloadConfiguration As Boolean, dm As DataManager) As Boolean
-            Dim ok = If(dm, Datamanager).Execute(sql, args)
+        ''' the configuration when asked (after the last of several writes into metadata tables). A key that the
+        ''' database generates is read back in the same command, so on the same connection.</summary>
+        Private Function Write(sql As String, args As BaseCollection, reloadConfiguration As Boolean, dm As DataManager, Optional generatedKey As FieldSettings = Nothing) As Boolean
+            Dim ok As Boolean
+            If generatedKey Is Nothing Then
+                ok = If(dm, Datamanager).Execute(sql, args)
+            Else
+                Dim id = If(dm, Datamanager).GetValue(sql & "; select LAST_INSERT_ID()", args)
+                ok = id IsNot Nothing
+                If ok Then _values(generatedKey.Name) = Convert.ChangeType(id, generatedKey.FieldType)
+            End If
             If ok AndAlso reloadConfiguration Then Token.ObjectsConfiguration.Reload()
             Return ok
         End Function
@@ -559,7 +571,8 @@ Namespace OBRIVIA.Objects
                 args("p" & i) = _values(columns(i))
             Next
             Return Write("insert into [" & Settings.TableName & "] (" & String.Join(", ", columns.Select(Function(c) "[" & c & "]")) & ") values (" &
-                         String.Join(", ", columns.Select(Function(c, i) "@p" & i)) & ")", args, reloadConfiguration, dm)
+                         String.Join(", ", columns.Select(Function(c, i) "@p" & i)) & ")", args, reloadConfiguration, dm,
+                         Settings.Keys.Values.FirstOrDefault(Function(k) k.IsIdentity AndAlso Util.IsBlank(_values(k.Name))))
         End Function
 
         ''' <summary>Writes the values set on the record, found by its keys. False with LastException on an error.</summary>

@@ -228,14 +228,17 @@ CREATE TABLE moduletoolbars (
   PRIMARY KEY (toolbarid, buttonid)
 );
 
--- The basket: values the signed-in user put in it (userid from the connection's @UserId).
-CREATE TABLE ftcBasketDef (
+-- The baskets: values each user put in theirs (userid from the connection's @UserId). ftcBasketDef is the
+-- signed-in user's basket, so that adding, listing and removing touch only that user's values.
+CREATE TABLE ftcBasket (
   value VARCHAR(200) NOT NULL,
   userid INT NULL,
   UNIQUE KEY (userid, value)
 );
-CREATE TRIGGER ftcBasketDef_user BEFORE INSERT ON ftcBasketDef
+CREATE TRIGGER ftcBasket_user BEFORE INSERT ON ftcBasket
   FOR EACH ROW SET NEW.userid = COALESCE(NEW.userid, @UserId);
+CREATE FUNCTION fnCurrentUserId() RETURNS INT NOT DETERMINISTIC NO SQL RETURN @UserId;
+CREATE VIEW ftcBasketDef AS SELECT value, userid FROM ftcBasket WHERE userid = fnCurrentUserId();
 
 CREATE TABLE walkthroughs (
   walkthroughid INT AUTO_INCREMENT PRIMARY KEY,

@@ -9,7 +9,7 @@ BEGIN
   DECLARE k VARCHAR(100);
   SELECT o.tablename, o.uniqueidentifier INTO t, k FROM objects o WHERE o.objectname = ObjectName;
   SET @basketsql = CONCAT('SELECT * FROM `', REPLACE(t, '`', ''), '` WHERE CAST(`', REPLACE(k, '`', ''),
-                          '` AS CHAR) IN (SELECT value FROM ftcBasketDef WHERE userid = ?)');
+                          '` AS CHAR) IN (SELECT value FROM ftcBasket WHERE userid = ?)');
   SET @basketuser = UserId;
   PREPARE basketstmt FROM @basketsql;
   EXECUTE basketstmt USING @basketuser;

@@ -3,7 +3,7 @@ USE obrivia;
 -- (the platform's own table, and that of an external instance), the procedures that the image managers call,
 -- and the process that computes the images' encodings. Re-runnable: it drops and deletes what it makes first.
 
-DROP TABLE IF EXISTS ImageEntityConfiguration, ImageClassification, Image, InstanceImage;
+DROP TABLE IF EXISTS ImageEntityConfiguration, ImageClassification, Image, InstanceImage, InstanceImageDemoted;
 DROP PROCEDURE IF EXISTS spInsertNewImage;
 DROP PROCEDURE IF EXISTS spInsertNewImageELVAVEL;
 DROP PROCEDURE IF EXISTS spDeleteImageELVAVEL;
@@ -64,9 +64,15 @@ CREATE TABLE InstanceImage (
   KEY (tableName, recordId)
 );
 
--- Keeps (for the connection) the image that last stopped being main, so that the main role passes to another one.
+-- Keeps (for the signed-in user, the connection's @UserId) the image that last stopped being main, so that the
+-- next command, on whatever connection, passes the main role to another one.
+CREATE TABLE InstanceImageDemoted (
+  userid INT PRIMARY KEY,
+  id INT NOT NULL
+);
 CREATE TRIGGER InstanceImage_demoted BEFORE UPDATE ON InstanceImage
-  FOR EACH ROW SET @DemotedInstanceImage = IF(OLD.mainImage = 1 AND NEW.mainImage = 0, OLD.id, @DemotedInstanceImage);
+  FOR EACH ROW INSERT INTO InstanceImageDemoted (userid, id) SELECT COALESCE(@UserId, 0), OLD.id FROM DUAL
+    WHERE OLD.mainImage = 1 AND NEW.mainImage = 0 ON DUPLICATE KEY UPDATE id = OLD.id;
 
 -- The procedures take a date that is not one as none (without strict mode), not as an error.
 SET @images_sql_mode = @@sql_mode;

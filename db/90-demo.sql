@@ -39,7 +39,8 @@ INSERT INTO Sys_ObjectsPropertyConfig (Name, PropertyName, Label, ControlType, P
   ('Customer', 'createdon', 'Created on', '5', 0, 3, 1, 1, 0, 'today', NULL, NULL, NULL, NULL),
   ('Customer', 'contract', 'Contract', '9', 0, 4, 2, 1, 0, NULL, NULL, 'uploads/contracts/', '', 'documents'),
   ('Customers', 'name', 'Name', '0', 0, 0, 1, 1, 0, NULL, NULL, NULL, NULL, NULL),
-  ('Customers', 'city', 'City', '0', 1, 0, 1, 1, 0, NULL, NULL, NULL, NULL, NULL);
+  ('Customers', 'city', 'City', '0', 1, 0, 1, 1, 0, NULL, NULL, NULL, NULL, NULL),
+  ('Customers', 'country', 'Country', '3', 2, 0, 1, 1, 0, NULL, 'select distinct [country], [country] from [customers] order by [country]', NULL, NULL, NULL);
 INSERT INTO Sys_FileExtensions (ExtensionId, Extensions) VALUES ('documents', '.pdf|.txt|.docx'), ('images', '.png|.jpg');
 INSERT INTO Sys_ObjectsPropertyConfig (Name, PropertyName, Label, ControlType, PositionX, PositionY, Width, Height, RootPath, RootPathType, ExtensionId) VALUES
   ('Customer', 'photo', 'Photo', '10', 1, 4, 1, 1, 'pictures/customers/', '', 'images');

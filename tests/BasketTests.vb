@@ -14,6 +14,20 @@ Public Class BasketTests
     End Sub
 
     <Fact>
+    Public Sub EachUserRemovesOnlyFromTheirOwnBasket()
+        SignIn("user", "user123")
+        Assert.True(Basket.AddToBasket({"5"}, "Customers", "customerid"))
+        SignIn()
+        Assert.True(Basket.AddToBasket({"5"}, "Customers", "customerid"))
+        Assert.True(Basket.RemoveFromBasket("5"))
+        SignIn("user", "user123")
+        Dim token = GlobalVars.ConfToken
+        Assert.Equal({"Evergreen Labs"}, Basket.GetBasketList("Customers", token.EnvironmentSettings, token.UserSecurity).Rows.Cast(Of DataRow)().Select(Function(r) r("name").ToString()))
+        Assert.True(Basket.RemoveFromBasket("5"))
+        Assert.Empty(Basket.GetBasketList("Customers", token.EnvironmentSettings, token.UserSecurity).Rows)
+    End Sub
+
+    <Fact>
     Public Sub BasketActionTakesTheButtonAndTheDefaultChild()
         SignIn()
         Dim moduleDef = GlobalVars.ConfToken.EnvironmentSettings.GetModule("CustomersList")

@@ -108,7 +108,7 @@ Public Class EditTests
         Assert.True(Edit.InsertSeparator("", "Customer", "city", 1))
         Assert.True(Edit.InsertPlaceHolder("", "Customer", "name", 0))
         Assert.Equal(before + 2, Config("Customer").Count)
-        Assert.Equal({"customerid", "country", "createdon"}, Edit.GetNewProperties("Customers").Take(3).ToArray())
+        Assert.Equal({"customerid", "createdon"}, Edit.GetNewProperties("Customers").Take(2).ToArray())
     End Sub
 
     <Fact>

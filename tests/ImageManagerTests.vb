@@ -177,6 +177,7 @@ Public Class ImageManagerTests
             ImageManager.SetImage("Order", "2", "c.png", ImagePng, False, Token())
             Assert.Equal({"True", "1", "Product"}, {a.mainImage.ToString(), a.orderNumber.ToString(), a.classDescrip})
             Dim ids = ImageManager.GetImages("2", "Order").OrderBy(Function(i) i.orderNumber).Select(Function(i) i.imageId).ToArray()
+            Assert.Equal(ids(0), a.imageId)
             ImageManager.UpdateImage(ids(2), False, 0, "Order")
             Assert.False(ImageManager.RemoveImage(ids(0), "Order").imageError)
             Dim left = ImageManager.GetImages("2", "Order").OrderBy(Function(i) i.orderNumber).ToArray()
@@ -184,6 +185,24 @@ Public Class ImageManagerTests
             Assert.Equal(Convert.FromBase64String(ImagePng), Downloaded(left(1).path))
             Assert.False(IO.File.Exists(Token().MapImagePath("erp/a.png")))
             Assert.Equal({"b.png", "c.png"}, ZippedNames(ImageManager.DownloadAllImages("Order", "2").javacode))
+        Finally
+            SetInstanceFolder(Nothing)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RemovingTheMainImageFirstInPlacePassesTheRoleToTheNext()
+        SignIn()
+        SetInstanceFolder(Token().MapImagePath("erp/"))
+        Try
+            ClearImages(Function() ImageManager.RemoveAllImages("Order", "3").imageError, "erp/")
+            Dim a = ImageManager.SetImage("Order", "3", "a.png", ImagePng, False, Token())
+            ImageManager.SetImage("Order", "3", "b.png", ImagePng, False, Token())
+            ImageManager.SetImage("Order", "3", "c.png", ImagePng, False, Token())
+            Assert.False(ImageManager.RemoveImage(a.imageId, "Order").imageError)
+            Dim left = ImageManager.GetImages("3", "Order").OrderBy(Function(i) i.orderNumber)
+            Assert.Equal({"b.png:1:True", "c.png:2:False"}, left.Select(Function(i) i.name & ":" & i.orderNumber & ":" & i.mainImage))
+            Assert.False(ImageManager.RemoveAllImages("Order", "3").imageError)
         Finally
             SetInstanceFolder(Nothing)
         End Try

@@ -79,6 +79,14 @@ Public Class ListTests
     End Sub
 
     <Fact>
+    Public Sub TheEditModeAnswersTheDropdownsWithTheirValues()
+        SignIn()
+        Dim found = List.GetList("", "", "CustomersList", "", 0, Nothing, "", "edit", Nothing, Nothing, "", "")
+        Assert.Equal({"France", "Germany", "Portugal", "Spain"}, found.Properties("country").DropDownValues.Select(Function(v) v("country").ToString()))
+        Assert.True(found.CanInsert)
+    End Sub
+
+    <Fact>
     Public Sub TableDataKeysBecomeTokensOfTheRecords()
         SignIn()
         Dim rows = List.SetTableDataKeys(New List(Of OBRIVIA.Utilities.General.BaseCollection) From {

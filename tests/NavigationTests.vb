@@ -45,12 +45,16 @@ Public Class NavigationTests
         Assert.Throws(Of LocalizedException)(Function() Navigation.DeleteNode("node7"))
         Assert.Throws(Of LocalizedException)(Function() Navigation.RelocateNode("4", "6", "1"))
         SignIn()
-        Sql("insert into navigationnodes (nodeid, interfacename, parentid, caption, nodetype, ordering) values ('90', 'Desktop', '6', 'Temp', 'area', 5), ('91', 'Desktop', '90', 'Below', 'node', 1)")
+        Sql("insert into navigationnodes (nodeid, interfacename, parentid, caption, nodetype, ordering) values ('90', 'Desktop', '6', 'Temp', 'area', 5)")
         Assert.True(Navigation.RefreshNodes())
         Assert.True(Navigation.GetAreaNode("6").ContainsKey("90"))
+        ' Nodes below that the session's tree does not hold: added after it was read.
+        Sql("insert into navigationnodes (nodeid, interfacename, parentid, caption, nodetype, ordering) values ('91', 'Desktop', '90', 'Below', 'node', 1), ('92', 'Desktop', '91', 'Deeper', 'node', 1)")
         Assert.True(Navigation.DeleteNode("node90"))
         Assert.False(Navigation.GetAreaNode("6").ContainsKey("90"))
-        Assert.Empty(Navigation.GetNodesById("90", False))
+        Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
+            Assert.Equal(0L, dm.GetValue("select count(*) from navigationnodes where nodeid in ('90', '91', '92')"))
+        End Using
         Assert.True(Navigation.RelocateNode("4", "6", "1"))
         Assert.Equal({"4", "7"}, Navigation.GetNodesById("6", True).Keys.ToArray())
         Assert.True(Navigation.RelocateNode("4", "2", "2"))
