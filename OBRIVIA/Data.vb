@@ -101,7 +101,7 @@ Namespace OBRIVIA.Data
             If _connection Is Nothing Then
                 _connection = New MySqlConnection(_connString)
                 _connection.Open()
-                Using cmd As New MySqlCommand("SET SESSION sql_mode='MSSQL'; SET @UserId = @CurrentUserId", _connection)
+                Using cmd As New MySqlCommand("SET SESSION sql_mode = CONCAT(@@sql_mode, ',MSSQL'); SET @UserId = @CurrentUserId", _connection)
                     cmd.Parameters.AddWithValue("@CurrentUserId", CurrentUserId())
                     cmd.ExecuteNonQuery()
                 End Using

@@ -34,12 +34,17 @@ Namespace OBRIVIA.Configuration.Tokens
         End Property
 
         ''' <summary>A path of the application's files (a "~/" or relative path) on disk, under the folder
-        ''' that the setting names (relative to the application's folder).</summary>
+        ''' that the setting names (relative to the application's folder); an error for a path that leaves it.</summary>
         Private Shared Function MapUnder(setting As String, path As String) As String
             Dim root = ApplicationSettings.Value(setting, "files")
-            root = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, root)
+            root = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, root)).TrimEnd(IO.Path.DirectorySeparatorChar)
             Dim relative = If(path, "").Replace("\", "/").TrimStart("~"c).TrimStart("/"c)
-            Return IO.Path.Combine(root, relative.Replace("/"c, IO.Path.DirectorySeparatorChar))
+            Dim result = IO.Path.Combine(root, relative.Replace("/"c, IO.Path.DirectorySeparatorChar))
+            Dim full = IO.Path.GetFullPath(result).TrimEnd(IO.Path.DirectorySeparatorChar)
+            If full <> root AndAlso Not full.StartsWith(root & IO.Path.DirectorySeparatorChar) Then
+                Throw New Exceptions.LocalizedException("The path " & path & " leaves the application's folder.")
+            End If
+            Return result
         End Function
 
         Public Function MapPath(path As String) As String

@@ -1,13 +1,13 @@
 USE obrivia;
 -- Images of records: how each object keeps them (image entity configuration), their classifications, the images
 -- (the platform's own table, and that of an external instance), the procedures that the image managers call,
--- and the process that computes the images' encodings. Re-runnable: it drops and deletes what it makes first.
+-- and the process that computes the images' encodings (its procedure, a stand-in, is stubs/ImageEncodings.sql).
+-- Re-runnable: it drops and deletes what it makes first.
 
 DROP TABLE IF EXISTS ImageEntityConfiguration, ImageClassification, Image, InstanceImage, InstanceImageDemoted;
 DROP PROCEDURE IF EXISTS spInsertNewImage;
 DROP PROCEDURE IF EXISTS spInsertNewImageELVAVEL;
 DROP PROCEDURE IF EXISTS spDeleteImageELVAVEL;
-DROP PROCEDURE IF EXISTS spGenerateImageEncodings;
 DELETE FROM objects WHERE objectname IN ('Image', 'ImageCollection', 'InstanceImage', 'SubentityConfiguration');
 DELETE FROM objectrights WHERE objectname IN ('Image', 'ImageCollection', 'InstanceImage', 'SubentityConfiguration');
 DELETE FROM Sys_Processes WHERE ProcessName = 'ImageFaceRecognitionEncodingGen';
@@ -74,23 +74,25 @@ CREATE TRIGGER InstanceImage_demoted BEFORE UPDATE ON InstanceImage
   FOR EACH ROW INSERT INTO InstanceImageDemoted (userid, id) SELECT COALESCE(@UserId, 0), OLD.id FROM DUAL
     WHERE OLD.mainImage = 1 AND NEW.mainImage = 0 ON DUPLICATE KEY UPDATE id = OLD.id;
 
--- The procedures take a date that is not one as none (without strict mode), not as an error.
-SET @images_sql_mode = @@sql_mode;
-SET SESSION sql_mode = REPLACE(REPLACE(@@sql_mode, 'STRICT_TRANS_TABLES', ''), 'STRICT_ALL_TABLES', '');
 DELIMITER //
 
 -- Adds an image of a record, last in order; the record's first image is its main one. createdOn as text
--- (yyyy-MM-dd hh:mm:ss, or MM/dd/yyyy with the time); now when blank or in another form. Answers the new row.
+-- (yyyy-MM-dd hh:mm:ss, or MM/dd/yyyy with the time); now when blank, in another form or not a date. Answers the new row.
 CREATE PROCEDURE spInsertNewImage(IN ownerObjectName VARCHAR(100), IN ownerObjectId VARCHAR(100), IN name VARCHAR(200), IN description VARCHAR(400),
                                   IN path VARCHAR(600), IN imageClassId INT, IN createdOn VARCHAR(40))
 BEGIN
   DECLARE newId VARCHAR(36) DEFAULT UUID();
   DECLARE nextOrder INT;
   DECLARE hasMain INT;
-  DECLARE madeOn DATETIME DEFAULT COALESCE(CASE
-    WHEN createdOn REGEXP '^[0-9]{4}-[0-9]{2}-[0-9]{2}( [0-9]{2}:[0-9]{2}:[0-9]{2})?$' THEN CAST(createdOn AS DATETIME)
-    WHEN createdOn REGEXP '^[0-9]{1,2}/[0-9]{1,2}/[0-9]{4} [0-9]{1,2}:[0-9]{2}:[0-9]{2}$' THEN STR_TO_DATE(createdOn, '%m/%d/%Y %H:%i:%s')
-    WHEN createdOn REGEXP '^[0-9]{1,2}/[0-9]{1,2}/[0-9]{4} [0-9]{1,2}:[0-9]{2}:[0-9]{2} [AP]M$' THEN STR_TO_DATE(createdOn, '%m/%d/%Y %r') END, NOW());
+  DECLARE madeOn DATETIME;
+  BEGIN
+    DECLARE EXIT HANDLER FOR 1292, 1411 SET madeOn = NULL;
+    SET madeOn = CASE
+      WHEN createdOn REGEXP '^[0-9]{4}-[0-9]{2}-[0-9]{2}( [0-9]{2}:[0-9]{2}:[0-9]{2})?$' THEN CAST(createdOn AS DATETIME)
+      WHEN createdOn REGEXP '^[0-9]{1,2}/[0-9]{1,2}/[0-9]{4} [0-9]{1,2}:[0-9]{2}:[0-9]{2}$' THEN STR_TO_DATE(createdOn, '%m/%d/%Y %H:%i:%s')
+      WHEN createdOn REGEXP '^[0-9]{1,2}/[0-9]{1,2}/[0-9]{4} [0-9]{1,2}:[0-9]{2}:[0-9]{2} [AP]M$' THEN STR_TO_DATE(createdOn, '%m/%d/%Y %r') END;
+  END;
+  SET madeOn = COALESCE(madeOn, NOW());
   SELECT COALESCE(MAX(i.orderNumber), 0) + 1, COALESCE(MAX(i.mainImage), 0) INTO nextOrder, hasMain
     FROM Image i WHERE i.ownerObjectName = ownerObjectName AND i.ownerObjectId = ownerObjectId;
   INSERT INTO Image (id, ownerObjectName, ownerObjectId, name, description, path, imageClassId, mainImage, orderNumber, createdOn)
@@ -120,21 +122,7 @@ BEGIN
   SELECT id AS id;
 END //
 
--- The encoding process (ImageFaceRecognitionEncodingGen): no recognition service is at hand, so the database gives
--- each image without an encoding the fingerprint it can compute, SHA-256 of its owner and stored file; an image
--- whose object has no image configuration gets a lastError instead. Answers how many images it encoded.
-CREATE PROCEDURE spGenerateImageEncodings(IN FormXml LONGTEXT, IN ContextVars LONGTEXT)
-BEGIN
-  UPDATE Image i LEFT JOIN ImageEntityConfiguration c ON c.name = i.ownerObjectName
-     SET i.lastError = IF(c.name IS NULL, CONCAT('No image configuration for ', i.ownerObjectName), '')
-   WHERE i.faceRecognitionEncoding = '';
-  UPDATE Image i SET i.faceRecognitionEncoding = SHA2(CONCAT_WS('|', i.ownerObjectName, i.ownerObjectId, i.path), 256)
-   WHERE i.faceRecognitionEncoding = '' AND i.lastError = '';
-  SELECT ROW_COUNT() AS encoded;
-END //
-
 DELIMITER ;
-SET SESSION sql_mode = @images_sql_mode;
 
 INSERT INTO objects (objectname, tablename, uniqueidentifier, connstringid, iscollection, defaultchild, parentname, description, iconclass, imagepath) VALUES
   ('Image', 'Image', 'id', 'OBRIVIA', 0, 'Image', 'ImageCollection', 'Image', 'fa-picture-o', ''),

@@ -108,7 +108,7 @@ INSERT INTO modules (modulename, typeid, objectname, objectfilter, connstringid,
   ('CustomerPie', 'easypie', '', '', 'OBRIVIA', 'select count(*) as [orders], coalesce(sum([amount]), 0) as [amount] from [orders]', '', 0, 'Orders of the customer', '', NULL, '', 0, 'ChartsBar', ''),
   ('CustomerMarkers', 'map', '', '', 'OBRIVIA', 'select c.[name] as [title], concat(c.[city], '', '', c.[country]) as [address], l.[lat], l.[lng], c.[name] as [content] from [customers] c join [citylocations] l on l.[city] = c.[city] order by c.[customerid]', '', 0, 'Where the customers are', '', NULL, '', 0, '', ''),
   ('CompanyOrgChart', 'orgchart', '', '', 'OBRIVIA', 'select [unitid], [parentid], [name], [head] from [orgunits] order by [unitid]', '', 0, 'Organisation', '', '<div class="unit">{name}<br/>{head}</div>', '', 0, '', ''),
-  ('NewsFeed', 'rss', '', '', 'OBRIVIA', '', '', 0, 'News', '', NULL, '../../db/60-charts-feed.xml', 0, '', ''),
+  ('NewsFeed', 'rss', '', '', 'OBRIVIA', '', '', 0, 'News', '', NULL, 'feeds/news.xml', 0, '', ''),
   ('OrdersFeed', 'sqlfeed', '', '', 'OBRIVIA', 'select [orderid], [orderdate], [amount] from [orders] order by [orderid]', '', 0, 'Latest orders', '', NULL, '', 0, '', '');
 UPDATE modules SET jsonoptions = '{"barColor":"#3c8dbc","size":110}' WHERE modulename = 'CustomerPie';
 UPDATE modules SET jsonoptions = '{"zoom":5}' WHERE modulename = 'CustomerMarkers';
@@ -117,8 +117,8 @@ UPDATE modules SET jsonoptions = '{"direction":"t2b"}', header = '<div class="or
 INSERT INTO moduleoptions (modulename, chartsettingname, charttypeid, labels, series, chartvalues, chartbackground, chartborder, mixedcharttypes, mixedchartlabels, chartlineborderdash, chartlinefill, cache, params, transformfilepath) VALUES
   ('OrdersChart', 'MonthlyBars', 'bar', 'month', 'serie', 'amount', '#3c8dbc', '#1f5f8b', NULL, NULL, 0, 0, 60, 'period=month', NULL),
   ('OrdersMixedChart', 'MonthlyMixed', 'bar', 'month', NULL, 'amount', '#3c8dbc|#f39c12', '#1f5f8b|#b36b00', 'bar|line', 'Amount|Orders', 1, 1, 0, NULL, NULL),
-  ('NewsFeed', NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, 0, 0, 0, 'heading=News', '../../db/60-charts-feed.xsl'),
-  ('OrdersFeed', NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, 0, 0, 0, 'heading=Orders', '../../db/60-charts-feed.xsl');
+  ('NewsFeed', NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, 0, 0, 0, 'heading=News', 'feeds/feed.xsl'),
+  ('OrdersFeed', NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, 0, 0, 0, 'heading=Orders', 'feeds/feed.xsl');
 
 INSERT INTO moduletoolbars (toolbarid, buttonid, typeid, caption, icon, action, actionvalues, ordering) VALUES
   ('ChartsBar', 'Edit', 'edit', 'Edit customer', 'fa-pencil', 'Edit', '{customerid}', 1),

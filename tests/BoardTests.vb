@@ -161,6 +161,8 @@ Public Class BoardTests
         Assert.Throws(Of LocalizedException)(Function() Job("MasterTable/Insert", New With {.TableName = "paymentterms", .values = Pairs("days", 5)}))
         Assert.Throws(Of LocalizedException)(Function() Job("MasterTable/Insert", New With {.TableName = "paymentterms", .values = Pairs("name", "", "days", 5)}))
         Assert.Throws(Of LocalizedException)(Function() Job("MasterTable/Insert", New With {.TableName = "paymentterms", .values = Pairs("name", "x", "rate", 5)}))
+        ' Strict mode: a value that is not one of the column's is refused, not stored as another.
+        Assert.Throws(Of LocalizedException)(Function() Job("MasterTable/Insert", New With {.TableName = "paymentterms", .values = Pairs("name", "x", "days", "lots")}))
         Assert.Throws(Of LocalizedException)(Function() Job("MasterTable/Update", New With {.TableName = "paymentterms", .keys = Pairs(), .values = Pairs("days", 5)}))
         Assert.Throws(Of LocalizedException)(Function() Job("MasterTable/GetSettings", New With {.TableName = "users"}))
         SignIn("user", "user123")

@@ -20,6 +20,7 @@ Public Class UtilsTests
         Assert.Equal("hello", IO.File.ReadAllText(GlobalVars.ConfToken.MapPath(saved)))
         Assert.Throws(Of ArgumentException)(Function() Utils.RoothPath("uploads/tests/", "", "", "../up.txt", Nothing))
         Assert.Throws(Of ArgumentException)(Function() Utils.RoothPath("uploads/", "", "", "a.txt", {New KeyValuePairs("dir", "..")}))
+        Assert.Throws(Of LocalizedException)(Function() Utils.RoothPath("../../../../tmp/x/", "", "", "a.txt", Nothing))
     End Sub
 
     <Fact>
