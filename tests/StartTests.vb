@@ -18,4 +18,13 @@ Public Class StartTests
         Assert.Equal(200, answer.Item1)
         Assert.Contains("""Id"":""Action_0_Customer""", answer.Item2)
     End Sub
+
+    <Fact>
+    Public Sub ARecordIsGivenByItsObjectAndWhere()
+        SignIn()
+        Dim answer = CallStart("/Edit/ReportParamsDefaults", "{""Params"":{""Owner"":{""Name"":""Owner"",""DefaultValue"":""{name}""}}," &
+                               """Entity"":{""ObjectName"":""Customer"",""ObjectWhere"":""customerid=3""},""Defaults"":null}")
+        Assert.Equal(200, answer.Item1)
+        Assert.Contains("""DefaultValue"":""Cedar & Co""", answer.Item2)
+    End Sub
 End Class

@@ -72,7 +72,8 @@ Namespace Start
         End Sub
 
         ''' <summary>Calls the public Shared function; the session's token, its settings and user stand for
-        ''' parameters of those types, and a module or a collection given by name is read from the configuration.</summary>
+        ''' parameters of those types, a module or a collection given by name is read from the configuration, and
+        ''' a record given as {"ObjectName": …, "ObjectWhere": …} is read by its where.</summary>
         Public Shared Function CallJob(className As String, functionName As String, args As JObject, token As ConfToken) As Object
             Dim type = GetType(OBRIVIA.UI.Security).Assembly.GetType("OBRIVIA.UI." & className, True, True)
             Dim given = New Dictionary(Of String, JToken)(StringComparer.OrdinalIgnoreCase)
@@ -105,6 +106,9 @@ Namespace Start
             If value.Type = JTokenType.String Then
                 If type Is GetType(ModuleDefinition) Then Return token.EnvironmentSettings.GetModule(CStr(value))
                 If type Is GetType(EntityCollection) Then Return New EntityCollection(CStr(value), Nothing, token)
+            End If
+            If value.Type = JTokenType.Object AndAlso type Is GetType(EntityObject) Then
+                Return New EntityObject(CStr(value("ObjectName")), CStr(value("ObjectWhere")), token)
             End If
             Return value.ToObject(type)
         End Function
