@@ -110,8 +110,9 @@ Namespace OBRIVIA.Enumerations
         Public Const IMAGES_320 As String = "' and [tableName] = '"
         Public Const IMAGES_MAIN_IMG_CLAUSE As String = "' and [mainImage] = 1"
         ''' <summary>The main role passes to the record's first image but the one that just lost it, which the trigger
-        ''' kept for the user (table, record id, twice).</summary>
+        ''' kept for the user and this takes (table, record id, twice).</summary>
         Public Const IMAGES_493 As String = "set @DemotedInstanceImage = (select [id] from [InstanceImageDemoted] where [userid] = coalesce(@UserId, 0)); " &
+                                            "delete from [InstanceImageDemoted] where [userid] = coalesce(@UserId, 0); " &
                                             "update [InstanceImage] set [mainImage] = 1 where [tableName] = '"
         Public Const IMAGES_320_320 As String = "' and [recordId] = '"
         Public Const IMAGES_M As String = "' and [id] = (select [next].[id] from (select [id] from [InstanceImage] where [tableName] = '"

@@ -10,6 +10,12 @@ Imports OBRIVIA.Web
 ' the StringTable stand-in they stop there (an ArgumentException of the row). The file browser stops at its hidden
 ' check of the path. These tests assert where, and what SetDocumentFLX does for real.
 Public Class DocumentTests
+    Inherits RestoresTables
+
+    Public Sub New()
+        MyBase.New("documents", "documentlinks")
+    End Sub
+
     Private Shared Function Job(name As String, args As Object) As Object
         Dim parts = name.Split("."c)
         Return Start.ApiHandler.CallJob(parts(0), parts(1), If(TryCast(args, JObject), JObject.FromObject(args)), GlobalVars.ConfToken)

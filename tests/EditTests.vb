@@ -7,6 +7,12 @@ Imports OBRIVIA.Utilities.General
 Imports OBRIVIA.Web
 
 Public Class EditTests
+    Inherits RestoresTables
+
+    Public Sub New()
+        MyBase.New("Sys_ObjectsPropertyConfig", "Sys_FilterDependencies")
+    End Sub
+
     Private Const CustomerSearch As String = "5e1a0c3b-7d2f-4a61-9b84-1c0d2e3f4a01"
 
     Private Shared Function Pairs(ParamArray values As String()) As KeyValuePairs()
@@ -115,10 +121,16 @@ Public Class EditTests
     Public Sub NewFieldsBecomeColumnsWithTheirProperties()
         SignIn()
         Dim field = "f" & Guid.NewGuid().ToString("N").Substring(0, 8)
-        Assert.True(Edit.AddNewFields("Customer", field, 1))
-        Assert.True(Config("Customer")(field).HasDefinition)
-        Assert.DoesNotContain(field, Edit.GetNewProperties("Customer"))
-        Assert.Throws(Of LocalizedException)(Function() Edit.AddNewFields("Customer", field & "x", 999))
+        Try
+            Assert.True(Edit.AddNewFields("Customer", field, 1))
+            Assert.True(Config("Customer")(field).HasDefinition)
+            Assert.DoesNotContain(field, Edit.GetNewProperties("Customer"))
+            Assert.Throws(Of LocalizedException)(Function() Edit.AddNewFields("Customer", field & "x", 999))
+        Finally
+            Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
+                dm.Execute("alter table [customers] drop column if exists [" & field & "]", Nothing)
+            End Using
+        End Try
     End Sub
 
     <Fact>

@@ -33,6 +33,12 @@ End Module
 ''' <summary>ImageManager: customer 3's images (a folder per customer under the images root); customer 1 has the demo's
 ''' two; orders keep theirs in the ERP instance's table, in the folder of the InstanceImagesPath setting.</summary>
 Public Class ImageManagerTests
+    Inherits RestoresTables
+
+    Public Sub New()
+        MyBase.New("Image", "InstanceImage", "InstanceImageDemoted")
+    End Sub
+
     Private Shared Function Token() As OBRIVIA.Configuration.Tokens.ConfToken
         Return GlobalVars.ConfToken
     End Function
@@ -211,12 +217,36 @@ End Class
 
 ''' <summary>ImageRecognitionManager: customer 4's images, in the same table and folders.</summary>
 Public Class ImageManagerRecognitionTests
+    Inherits RestoresTables
+
+    Public Sub New()
+        MyBase.New("Image")
+    End Sub
+
     Private Shared Sub Fresh()
         ClearImages(Function() ImageRecognitionManager.RemoveAllImages("Customer", "4").imageError, "~/customers/4/")
     End Sub
 
     Private Shared Function Save(name As String) As ImageRecognitionManager.ImageResult
-        Return ImageRecognitionManager.SetImage("Customer", "4", name, ImagePng, False, GlobalVars.ConfToken)
+        Return Encoded(Function() ImageRecognitionManager.SetImage("Customer", "4", name, ImagePng, False, GlobalVars.ConfToken))
+    End Function
+
+    Private Shared Function EncodingRuns() As Integer
+        Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
+            Return CInt(dm.GetValue("select count(*) from [actionlog] where [action] = 'ImageFaceRecognitionEncodingGen'"))
+        End Using
+    End Function
+
+    ''' <summary>A save, once the encoding run that it starts in the background is logged: no run is left to change
+    ''' the images after the test puts them back.</summary>
+    Private Shared Function Encoded(save As Func(Of ImageRecognitionManager.ImageResult)) As ImageRecognitionManager.ImageResult
+        Dim before = EncodingRuns()
+        Dim result = save()
+        Dim waited = Stopwatch.StartNew()
+        While EncodingRuns() = before AndAlso waited.ElapsedMilliseconds < 5000
+            Threading.Thread.Sleep(20)
+        End While
+        Return result
     End Function
 
     <Fact>
@@ -232,7 +262,7 @@ Public Class ImageManagerRecognitionTests
     Public Sub SetImageELVAVELNumbersSameNamesAndRefusesOtherKinds()
         Fresh()
         Save("face.png")
-        Assert.Equal("face_1", ImageRecognitionManager.SetImageELVAVEL("Customer", "4", "face.png", ImagePng, False, GlobalVars.ConfToken).name)
+        Assert.Equal("face_1", Encoded(Function() ImageRecognitionManager.SetImageELVAVEL("Customer", "4", "face.png", ImagePng, False, GlobalVars.ConfToken)).name)
         Assert.Null(ImageRecognitionManager.SetImageELVAVEL("Customer", "4", "face.png", ImagePng, True, GlobalVars.ConfToken).imageId)
         Assert.Throws(Of LocalizedException)(Function() ImageRecognitionManager.SetImageELVAVEL("Customer", "4", "face.pdf", ImagePng, False, GlobalVars.ConfToken))
         SignIn("user", "user123")
@@ -254,14 +284,9 @@ Public Class ImageManagerRecognitionTests
     Public Sub GenerateEncodingsRunsTheConfiguredProcess()
         Fresh()
         Save("face.png")
-        Dim runs = Function()
-                       Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
-                           Return CInt(dm.GetValue("select count(*) from [actionlog] where [action] = 'ImageFaceRecognitionEncodingGen'"))
-                       End Using
-                   End Function
-        Dim before = runs()
+        Dim before = EncodingRuns()
         Assert.Equal(200, CallStart("/ImageRecognitionManager/GenerateEncodings", "{}").Item1)
-        Assert.True(runs() > before)
+        Assert.True(EncodingRuns() > before)
         Dim listed = ImageRecognitionManager.GetImages("4", "Customer").Single()
         Assert.Equal({"1", ""}, {listed.haveFaceEncoding.ToString(), listed.lastError})
     End Sub

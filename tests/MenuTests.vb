@@ -1,4 +1,10 @@
 Public Class MenuTests
+    Inherits RestoresTables
+
+    Public Sub New()
+        MyBase.New("favorites")
+    End Sub
+
     <Fact>
     Public Sub MenuListIsTheTreeOfTheSecurityElementWithTheActualNodeActive()
         SignIn()

@@ -3,6 +3,12 @@ Imports OBRIVIA.Exceptions
 Imports OBRIVIA.Utilities.General
 
 Public Class NavigationTests
+    Inherits RestoresTables
+
+    Public Sub New()
+        MyBase.New("navigationnodes")
+    End Sub
+
     Private Shared Sub Sql(text As String)
         Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
             Assert.True(dm.Execute(text, Nothing), If(dm.LastException Is Nothing, "", dm.LastException.Message))

@@ -28,3 +28,32 @@ Public Module Session
         Return Tuple.Create(response.StatusCode, writer.ToString())
     End Function
 End Module
+
+''' <summary>A test class whose tests change rows of the demo: each test ends with those tables as they were before it.</summary>
+Public MustInherit Class RestoresTables
+    Implements IDisposable
+    Private ReadOnly _saved As New Dictionary(Of String, DataTable)
+
+    Protected Sub New(ParamArray tables As String())
+        Using dm As New OBRIVIA.Data.DataManager(OBRIVIA.Data.ConnectionStringCollection.ConfigurationId)
+            For Each table In tables
+                _saved(table) = dm.DataTable("select * from [" & table & "]")
+            Next
+        End Using
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Using dm As New OBRIVIA.Data.DataManager(OBRIVIA.Data.ConnectionStringCollection.ConfigurationId)
+            For Each saved In _saved
+                Assert.True(dm.Execute("delete from [" & saved.Key & "]", Nothing))
+                For Each row As DataRow In saved.Value.Rows
+                    Dim args As New OBRIVIA.Utilities.General.BaseCollection()
+                    For Each column As DataColumn In saved.Value.Columns
+                        args(column.ColumnName) = row(column)
+                    Next
+                    Assert.True(dm.Execute("insert into [" & saved.Key & "] ([" & String.Join("], [", args.Keys) & "]) values (@" & String.Join(", @", args.Keys) & ")", args))
+                Next
+            Next
+        End Using
+    End Sub
+End Class

@@ -4,6 +4,12 @@ Imports OBRIVIA.Objects.Settings
 Imports OBRIVIA.Utilities.General
 
 Public Class ViewTests
+    Inherits RestoresTables
+
+    Public Sub New()
+        MyBase.New("noticereads")
+    End Sub
+
     Private Shared Function Inner(Of T As Exception)(call_ As Func(Of Object)) As T
         Return Assert.IsType(Of T)(Assert.Throws(Of LocalizedException)(call_).InnerException)
     End Function
