@@ -169,6 +169,15 @@ Public Class ImageManagerTests
         End Using
     End Sub
 
+    ''' <summary>An order's images a, b and c, saved afresh in the instance's table and folder; answers a's.</summary>
+    Private Shared Function SaveOrderImages(orderId As String) As ImageManager.ImageResult
+        ClearImages(Function() ImageManager.RemoveAllImages("Order", orderId).imageError, "erp/")
+        Dim a = ImageManager.SetImage("Order", orderId, "a.png", ImagePng, False, Token())
+        ImageManager.SetImage("Order", orderId, "b.png", ImagePng, False, Token())
+        ImageManager.SetImage("Order", orderId, "c.png", ImagePng, False, Token())
+        Return a
+    End Function
+
     ''' <summary>Order 2's images in the instance's table: first is main, the configuration's class; a move shifts the
     ''' others; a removed main passes the role to the first; files come back from links and the zip.</summary>
     <Fact>
@@ -177,10 +186,7 @@ Public Class ImageManagerTests
         Assert.Throws(Of LocalizedException)(Function() ImageManager.GetImages("2", "Order"))
         SetInstanceFolder(Token().MapImagePath("erp/"))
         Try
-            ClearImages(Function() ImageManager.RemoveAllImages("Order", "2").imageError, "erp/")
-            Dim a = ImageManager.SetImage("Order", "2", "a.png", ImagePng, False, Token())
-            ImageManager.SetImage("Order", "2", "b.png", ImagePng, False, Token())
-            ImageManager.SetImage("Order", "2", "c.png", ImagePng, False, Token())
+            Dim a = SaveOrderImages("2")
             Assert.Equal({"True", "1", "Product"}, {a.mainImage.ToString(), a.orderNumber.ToString(), a.classDescrip})
             Dim ids = ImageManager.GetImages("2", "Order").OrderBy(Function(i) i.orderNumber).Select(Function(i) i.imageId).ToArray()
             Assert.Equal(ids(0), a.imageId)
@@ -201,11 +207,7 @@ Public Class ImageManagerTests
         SignIn()
         SetInstanceFolder(Token().MapImagePath("erp/"))
         Try
-            ClearImages(Function() ImageManager.RemoveAllImages("Order", "3").imageError, "erp/")
-            Dim a = ImageManager.SetImage("Order", "3", "a.png", ImagePng, False, Token())
-            ImageManager.SetImage("Order", "3", "b.png", ImagePng, False, Token())
-            ImageManager.SetImage("Order", "3", "c.png", ImagePng, False, Token())
-            Assert.False(ImageManager.RemoveImage(a.imageId, "Order").imageError)
+            Assert.False(ImageManager.RemoveImage(SaveOrderImages("3").imageId, "Order").imageError)
             Dim left = ImageManager.GetImages("3", "Order").OrderBy(Function(i) i.orderNumber)
             Assert.Equal({"b.png:1:True", "c.png:2:False"}, left.Select(Function(i) i.name & ":" & i.orderNumber & ":" & i.mainImage))
             Assert.False(ImageManager.RemoveAllImages("Order", "3").imageError)
