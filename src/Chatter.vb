@@ -222,6 +222,7 @@ Public Class Chatter
                                    .avatar = dt.Rows(0)(StringTable.LookupString720()).ToString,
                                    .author = dt.Rows(0)(StringTable.LookupString723()).ToString,
                                    .userOwner = dt.Rows(0)(StringTable.LookupString717()).ToString,
+                                   .loginOwner = dt.Rows(0)(StringTable.LookupString719()).ToString,
                                    .insertionDate = Convert.ToDateTime(dt.Rows(0)(StringTable.LookupString724())),
                                    .content = dt.Rows(0)(StringTable.LookupString725()).ToString,
                                    .contentMarked = dt.Rows(0)(StringTable.LookupString726()).ToString,

@@ -18,6 +18,7 @@ Public Class DocumentManager
 
         Dim _DocumentMode As String = GetConfiguration(ObjectName).StorageMode
 
+        If Not Util.IsBlank(AdditionalWhere) Then AdditionalWhere = New Cryptography.Encryption().DeCrypt(AdditionalWhere)
         If Not Util.IsBlank(AdditionalWhere) AndAlso AdditionalWhere.Contains("?") Then
             AdditionalWhere = AdditionalWhere.Replace("?", "'")
         End If
@@ -223,7 +224,7 @@ Public Class DocumentManager
             Dim objDoc As New EntityObject(OBRIVIA.Globals.Consts.ClsEntityFlexDocument, OBRIVIA.Globals.Consts.ClsOBJECTNAME & "='" & SqlEscape(ObjectName) & "'", OBRIVIA.Web.GlobalVars.ConfToken)
             Dim objParent As New EntityObject(ObjectName, objDoc(OBRIVIA.Globals.Consts.ClsModule).ToString & ".CODE='" & SqlEscape(ObjectId) & "'", OBRIVIA.Web.GlobalVars.ConfToken)
 
-            If permErp.CanViewCollection AndAlso objParent.CanView Then
+            If permErp.CanViewCollection AndAlso permErp.CanInsert AndAlso objParent.CanView Then
 
                 Dim strWhere As String = OBRIVIA.Globals.Consts.ClsWHERE & OBRIVIA.Globals.Consts.ClsCODOBJERP & "='" & SqlEscape(ObjectId) & "' AND FWORKSDOCUMENTERPFLEX.OBJECTNAME='" & objDoc(OBRIVIA.Globals.Consts.ClsOBJECT).ToString & "'"
                 strWhere &= " AND " & OBRIVIA.Globals.Consts.ClsDOCGUID & "='" & SqlEscape(DocumentId) & "'"
@@ -261,7 +262,7 @@ Public Class DocumentManager
             Dim objDoc As New EntityObject(OBRIVIA.Globals.Consts.ClsEntityFlexDocument, OBRIVIA.Globals.Consts.ClsOBJECTNAME & "='" & SqlEscape(ObjectName) & "'", OBRIVIA.Web.GlobalVars.ConfToken)
             Dim objParent As New EntityObject(ObjectName, objDoc(OBRIVIA.Globals.Consts.ClsModule).ToString & ".CODE='" & SqlEscape(ObjectId) & "'", OBRIVIA.Web.GlobalVars.ConfToken)
 
-            If permFlex.CanViewCollection AndAlso objParent.CanView Then
+            If permFlex.CanViewCollection AndAlso permFlex.CanInsert AndAlso objParent.CanView Then
 
                 Dim strWhere As String = OBRIVIA.Globals.Consts.ClsWHERE & OBRIVIA.Globals.Consts.ClsCODOBJERP & "='" & SqlEscape(ObjectId) & "' AND FWORKSDOCUMENTFLEX.OBJECTNAME='" & SqlEscape(ObjectName) & "'"
                 strWhere &= " AND [DOCGUID]='" & SqlEscape(DocumentId) & "'"
@@ -328,7 +329,7 @@ Public Class DocumentManager
                 Dim _allowedFiles As String = Convert.ToString(permFlex.DataManager.GetValue(String.Format(ClsSQL_SetDocumentFLX001, SqlEscape(ObjectName))))
                 Dim arrAllowedFiles = _allowedFiles.ToLower.Split("|"c)
 
-                Dim _ext As String = DocumentName.Substring(DocumentName.LastIndexOf(ClsDOT)).ToLower
+                Dim _ext As String = If(DocumentName.Contains(ClsDOT), DocumentName.Substring(DocumentName.LastIndexOf(ClsDOT)).ToLower, ClsEmptyString)
 
                 If arrAllowedFiles.Contains(_ext) Or _allowedFiles = ClsEmptyExtension Then
 
@@ -1025,6 +1026,7 @@ Public Class DocumentManager
 
         Dim _Result As DocumentManager.ConfigResult = GetConfiguration(ObjectName)
 
+        If Not Util.IsBlank(AdditionalWhere) Then AdditionalWhere = New Cryptography.Encryption().DeCrypt(AdditionalWhere)
         If Not Util.IsBlank(AdditionalWhere) AndAlso AdditionalWhere.Contains("?") Then
             AdditionalWhere = AdditionalWhere.Replace("?", "'")
         End If

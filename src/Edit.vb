@@ -233,7 +233,7 @@ Public Class Edit
 
                 Dim Assembly As Reflection.Assembly
                 If ProcConfig.File.ToLower = NET_CURRENT_ASSEMBLY Then
-                    Assembly = System.Reflection.Assembly.Load(AssemblyPath)
+                    Assembly = System.Reflection.Assembly.GetExecutingAssembly()
                 Else
                     Assembly = System.Reflection.Assembly.LoadFrom(AssemblyPath)
                 End If
@@ -677,7 +677,7 @@ Public Class Edit
                         prop.DefaultValue = Util.ParseString(GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(prop.DefaultValue), ValuesCollection, False)
                     End If
                 ElseIf prop.DefaultValue.ToLower = DefaultCurrentTime Then
-                    prop.DefaultValue = Format(Now, "yyyy-MM/dd HH:mm")
+                    prop.DefaultValue = Format(Now, "yyyy-MM-dd HH:mm")
                 End If
 
                 If prop.DefaultValue.Contains(CultMarkerprefix) Then
@@ -798,7 +798,7 @@ Public Class Edit
                     prms.Add(pequal)
                 End If
             End If
-            If Not Util.IsBlank(AdditionalWhere) Then sql = SQLUtilities.AddWhere(sql, AdditionalWhere, True)
+            If Not Util.IsBlank(AdditionalWhere) Then sql = SQLUtilities.AddWhere(sql, cifrador.DeCrypt(AdditionalWhere), True)
             Return SQLUtilities.DataTableToList(dao.DataTable(sql, Page, pageSize, prms), GlobalVars.ConfToken)
         Catch ex As Exception
             Sentinel.logControllerErrors(ex, Sentinel.eErrorSeverity.Error, CONTROLLER_STATUS, ObjectName, "", "", ERR_GET_COMBO_DATA, GlobalVars.ConfToken.UserSecurity.UserName, GlobalVars.ConfToken.UserSecurity.UserId, PROPERTY_NAME & PropertyName & " SQL: " & sql)
@@ -841,7 +841,7 @@ Public Class Edit
                 prms.Add(pEqual)
 
                 sql = SQLUtilities.AddWhere(sql, In_filter, True)
-                If Not Util.IsBlank(AdditionalWhere) Then sql = SQLUtilities.AddWhere(sql, AdditionalWhere, True)
+                If Not Util.IsBlank(AdditionalWhere) Then sql = SQLUtilities.AddWhere(sql, cifrador.DeCrypt(AdditionalWhere), True)
 
                 Dim dt As DataTable = dao.DataTable(sql, Page, pageSize, prms)
                 If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
@@ -902,11 +902,12 @@ Public Class Edit
                 End If
             Else
                 If Not (Util.IsBlank(Value)) AndAlso Not (Util.IsBlank(DisplayField)) Then
-                    CurrentWhere = StringTable.GetText100() & DisplayField & StringTable.GetText101() & Value.Replace(ApostDB, DBApostImage) & StringTable.GetText102()
+                    CurrentWhere = StringTable.GetText100() & obj.Properties(DisplayField).Name & StringTable.GetText101() & Value.Replace(ApostDB, DBApostImage) & StringTable.GetText102()
                 End If
             End If
 
             If Not Util.IsBlank(AdditionalWhere) Then
+                AdditionalWhere = New Encryption().DeCrypt(AdditionalWhere)
                 If Not Util.IsBlank(CurrentWhere) Then
                     CurrentWhere = CurrentWhere & StringTable.GetText103() & AdditionalWhere & ")"
                 Else

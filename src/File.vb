@@ -24,7 +24,7 @@ Public Class File
             Dim allowFiles As String
             allowFiles = Convert.ToString(dbManager.GetValue(String.Format(StringTable.LookupString703(), prop.ExtensionId), Nothing))
             Dim allowFilesArr() As String = allowFiles.ToLower.Split(New Char() {"|"})
-            Dim FileExt As String = Name.Substring(Name.LastIndexOf(StringTable.GetText287())).ToLower
+            Dim FileExt As String = If(Name.Contains(StringTable.GetText287()), Name.Substring(Name.LastIndexOf(StringTable.GetText287())).ToLower, StringTable.GetText002())
             If allowFilesArr.Contains(FileExt) Or allowFiles = StringTable.GetText288() Then
 
                 Dim FileResult As New FileResult

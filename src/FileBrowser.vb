@@ -221,9 +221,9 @@ Public Class FileBrowser
             CheckOnDirectoryExceape(CurrentPath & DocumentName)
             Dim BasePath As String = GetPath(ObjectName, ObjectWhere, ModuleName) & CurrentPath & DocumentName
             Dim bytearraycontent = System.Convert.FromBase64String(Base64)
-            Dim fs As New FileStream(BasePath, FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
-            fs.Write(bytearraycontent, 0, bytearraycontent.Length)
-            fs.Close()
+            Using fs As New FileStream(BasePath, FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
+                fs.Write(bytearraycontent, 0, bytearraycontent.Length)
+            End Using
             Return True
         Catch ex As Exception
             Throw New LocalizedException(ex, StringTable.GetText242() & ex.Message, LocalizedException.SeverityTypes.Error, Nothing)

@@ -111,6 +111,8 @@ Public Class Image
                         retValue.Value = StringTable.LookupString710()
                         Return retValue
                     End If
+                ElseIf HasParentSegment(CurrentValue) OrElse (IO.Path.IsPathRooted(CurrentValue) AndAlso (Util.IsBlank(RootPath) OrElse Not CurrentValue.StartsWith(ConfToken.UserSecurity.ParseDefaultVars(RootPath)))) Then
+                    Throw New LocalizedException(StringTable.LookupString709(), LocalizedException.SeverityTypes.Exclamation, Nothing)
                 Else
                     retValue.Value = CurrentValue
                 End If

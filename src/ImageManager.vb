@@ -23,6 +23,7 @@ Public Class ImageManager
 
         '# tratamiento caracteres especiales
         If Not IsNothing(AdditionalWhere) Then
+            AdditionalWhere = New Cryptography.Encryption().DeCrypt(AdditionalWhere)
             If AdditionalWhere.Contains(Chr(40)) Then
                 AdditionalWhere = AdditionalWhere.Replace(Chr(40), C_WHERE_SQL_DELIMITER)
             End If
@@ -173,6 +174,7 @@ Public Class ImageManager
     End Function
 
     Public Shared Function SetImage(ObjectName As String, ObjectId As String, Name As String, Base64 As String, Optional IgnoreIfExists As Boolean = False, Optional ConfToken As ConfToken = Nothing, Optional imageClassId As String = "", Optional creationDate As String = "") As ImageResult
+        If ConfToken Is Nothing Then ConfToken = OBRIVIA.Web.GlobalVars.ConfToken
         Dim objEntInstance As ObjectMapping = GetInstance(ObjectName)
 
         If objEntInstance.ObjectType = C_EMPTY_STR Then
@@ -183,6 +185,7 @@ Public Class ImageManager
     End Function
 
     Public Shared Function SetImageELVAVEL(ObjectName As String, ObjectId As String, Name As String, Base64 As String, Optional IgnoreIfExists As Boolean = False, Optional ConfToken As ConfToken = Nothing, Optional imageClassId As String = "", Optional creationDate As String = "", Optional Descrip As String = "") As ImageResult
+        If ConfToken Is Nothing Then ConfToken = OBRIVIA.Web.GlobalVars.ConfToken
 
         Dim internalCounter As Integer
         Dim SecImpersonator As New Impersonate
@@ -771,6 +774,7 @@ Public Class ImageManager
 
         '# tratamiento caracteres especiales
         If Not IsNothing(AdditionalWhere) Then
+            AdditionalWhere = New Cryptography.Encryption().DeCrypt(AdditionalWhere)
             If AdditionalWhere.Contains(Chr(40)) Then
                 AdditionalWhere = AdditionalWhere.Replace(Chr(40), C_WHERE_SQL_DELIMITER)
             End If
@@ -914,6 +918,7 @@ Public Class ImageManager
 
         '# tratamiento caracteres especiales
         If Not IsNothing(AdditionalWhere) Then
+            AdditionalWhere = New Cryptography.Encryption().DeCrypt(AdditionalWhere)
             If AdditionalWhere.Contains(Chr(40)) Then
                 AdditionalWhere = AdditionalWhere.Replace(Chr(40), C_WHERE_SQL_DELIMITER)
             End If

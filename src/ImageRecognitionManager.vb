@@ -14,6 +14,7 @@ Public Class ImageRecognitionManager
     Private Shared _lock As New Object
 
     Public Shared Function GetImages(ByVal ObjectId As String, ByVal ObjectName As String, Optional ImageId As String = Nothing, Optional AdditionalWhere As String = Nothing, Optional imageClassId As String = "") As ImageResult()
+        If Not IsNothing(AdditionalWhere) Then AdditionalWhere = New Cryptography.Encryption().DeCrypt(AdditionalWhere)
         If Not IsNothing(AdditionalWhere) AndAlso AdditionalWhere.Contains("__ID__") Then
             AdditionalWhere = AdditionalWhere.Replace("__ID__", "'")
         End If
@@ -98,6 +99,7 @@ Public Class ImageRecognitionManager
     End Function
 
     Public Shared Function SetImageELVAVEL(ObjectName As String, ObjectId As String, Name As String, Base64 As String, Optional IgnoreIfExists As Boolean = False, Optional ConfToken As Configuration.Tokens.ConfToken = Nothing, Optional imageClassId As String = "") As ImageResult
+        If ConfToken Is Nothing Then ConfToken = OBRIVIA.Web.GlobalVars.ConfToken
 
         Dim impersonate As New Impersonate
         Try
@@ -332,7 +334,7 @@ Public Class ImageRecognitionManager
                 objEntityImage.Item("orderNumber") = OrderNumber
 
                 If (objEntityImage.Update(True, Nothing, Nothing)) Then
-                    imgResult.imageId = Convert.ToString(objEntityImage.DataManager.GetValue($"SELECT [id] FROM Image where ownerObjectName='{Replace(imageName, "'", "''")}' and ownerObjectId='{Replace(ownerId, "'", "''")}'", Nothing))
+                    imgResult.imageId = objEntityImage.Item("id").ToString
                     Return imgResult
                 Else
                     imgResult.imageError = True
@@ -350,6 +352,7 @@ Public Class ImageRecognitionManager
     End Function
 
     Public Shared Function RemoveAllImages(ObjectName As String, ObjectId As String, Optional AdditionalWhere As String = Nothing, Optional imageClassId As String = "") As ImageResult
+        If Not IsNothing(AdditionalWhere) Then AdditionalWhere = New Cryptography.Encryption().DeCrypt(AdditionalWhere)
         If Not IsNothing(AdditionalWhere) AndAlso AdditionalWhere.Contains("__ID__") Then
             AdditionalWhere = AdditionalWhere.Replace("__ID__", "'")
         End If
@@ -413,6 +416,7 @@ Public Class ImageRecognitionManager
 
 
     Public Shared Function DownloadAllImages(ObjectName As String, ObjectId As String, Optional AdditionalWhere As String = Nothing, Optional imageClassId As String = "") As ImageResult
+        If Not IsNothing(AdditionalWhere) Then AdditionalWhere = New Cryptography.Encryption().DeCrypt(AdditionalWhere)
         If Not IsNothing(AdditionalWhere) AndAlso AdditionalWhere.Contains("__ID__") Then
             AdditionalWhere = AdditionalWhere.Replace("__ID__", "'")
         End If

@@ -269,7 +269,8 @@ Public Class Kanban
                 If Util.IsBlank(cardFilter) Then
                     cardFilter = Filtering.Search.GetSearchWhere(CStr(searchId), searchObject.Item("CM_TLE").ToString(), filterValues, cardObjectCollection.Name, ConfToken.UserSecurity.UserId)
                 Else
-                    cardFilter &= " AND (" & Filtering.Search.GetSearchWhere(CStr(searchId), searchObject.Item("CM_TLE").ToString(), filterValues, cardObjectCollection.Name, ConfToken.UserSecurity.UserId) & ")"
+                    Dim searchWhere As String = Filtering.Search.GetSearchWhere(CStr(searchId), searchObject.Item("CM_TLE").ToString(), filterValues, cardObjectCollection.Name, ConfToken.UserSecurity.UserId)
+                    If Not Util.IsBlank(searchWhere) Then cardFilter &= " AND (" & searchWhere & ")"
                 End If
             End If
             If Not Util.IsBlank(AdditionalWhere) Then

@@ -49,11 +49,11 @@ Public Class List
                                    Optional GroupsInfo As Dictionary(Of String, TemplateGroup) = Nothing, Optional Defaults As KeyValuePairs() = Nothing) As ListHelper
         Try
             Dim enc As New Encryption
-            'try to decrypt the expression received
-            If Not Util.IsBlank(ObjectWhere) AndAlso enc.IsEncrypted(ObjectWhere) Then
+            'the expressions received are accepted only encrypted: DeCrypt refuses plain text
+            If Not Util.IsBlank(ObjectWhere) Then
                 ObjectWhere = enc.DeCrypt(ObjectWhere)
             End If
-            If Not Util.IsBlank(AdditionalWhere) AndAlso enc.IsEncrypted(AdditionalWhere) Then
+            If Not Util.IsBlank(AdditionalWhere) Then
                 AdditionalWhere = enc.DeCrypt(AdditionalWhere)
             End If
             'get moduleinfo
@@ -134,6 +134,9 @@ Public Class List
                 result.CanUpdate = Collection.CanUpdate
                 result.CanDelete = Collection.CanDelete
             ElseIf Util.IsBlank(ModuleDef.SQLSentence) Then
+                If Collection Is Nothing Then
+                    Throw New LocalizedException(My.Resources.InvalidModuleDefinition, LocalizedException.SeverityTypes.Warning, Nothing)
+                End If
                 If Util.IsBlank(TemplateId) Then
                     If Util.IsBlank(ViewId) Then
                         If Not Util.IsBlank(ModuleDef.TemplateId) Then
@@ -208,7 +211,7 @@ Public Class List
                         Throw New LocalizedException(My.Resources.InvalidModuleDefinition, LocalizedException.SeverityTypes.Warning, Nothing)
                     End If
                     result.Template = Collection.GetTemplate(ModuleDef.TemplateId, True, Page, PageSize.Value, AdditionalWhere, OrderInfo, Nothing)
-                    Dim dtData As DataTable = GetTemplateDataTable(sql, ModuleDef.ConnStringID, 0, PageSize.Value, OrderInfo)
+                    Dim dtData As DataTable = GetTemplateDataTable(sql, ModuleDef.ConnStringID, Page, PageSize.Value, OrderInfo)
                     result.Template.TableColumns = ColumnUtils.TranslateColumnNames(ObjectName, dtData, GlobalVars.ConfToken)
                     result.Template.TableData = SQLUtilities.DataTableToList(dtData, GlobalVars.ConfToken)
                     result.Template.TableSQL = enc1.Encrypt(sql)
@@ -241,7 +244,6 @@ Public Class List
 
             If Not Util.IsBlank(AdditionalWhere) AndAlso Not Util.IsBlank(origWhere) Then
                 result.ObjectWhere = String.Format(ConstantData.Brackets, origWhere, AdditionalWhere)
-                result.ObjectWhere = origWhere
             ElseIf Not Util.IsBlank(AdditionalWhere) Then
                 result.ObjectWhere = AdditionalWhere
             Else
@@ -284,11 +286,11 @@ Public Class List
     Public Shared Function GetSearch(ObjectName As String, ObjectWhere As String, ModuleName As String, PageName As String, Page As Integer, OrderInfo As List(Of PropertyOrder), AdditionalWhere As String, Mode As String, SearchId As Object, FilterValues() As filterHelper) As ListHelper
         Try
             Dim enc As New Encryption
-            'try to decrypt the expression received
-            If Not Util.IsBlank(ObjectWhere) AndAlso enc.IsEncrypted(ObjectWhere) Then
+            'the expressions received are accepted only encrypted: DeCrypt refuses plain text
+            If Not Util.IsBlank(ObjectWhere) Then
                 ObjectWhere = enc.DeCrypt(ObjectWhere)
             End If
-            If Not Util.IsBlank(AdditionalWhere) AndAlso enc.IsEncrypted(AdditionalWhere) Then
+            If Not Util.IsBlank(AdditionalWhere) Then
                 AdditionalWhere = enc.DeCrypt(AdditionalWhere)
             End If
             'get moduleinfo
@@ -319,6 +321,9 @@ Public Class List
             If Not Util.IsBlank(origInfo) AndAlso GlobalVars.ConfToken.ObjectsConfiguration(origInfo).IsCollection Then
                 Collection = New Objects.EntityCollection(origInfo, origWhere, GlobalVars.ConfToken)
                 result.ViewList = Collection.GetBasicViewList()
+            End If
+            If Collection Is Nothing Then
+                Throw New LocalizedException(My.Resources.InvalidModuleDefinition, LocalizedException.SeverityTypes.Warning, Nothing)
             End If
             result.Template = Collection.GetTemplateType(TemplateType.Search, Page, PageSize, AdditionalWhere, OrderInfo, "", False, Nothing)
             result.SearchSettings = If(Not Util.IsBlank(origInfo), LoadFilters(origInfo), New SearchSettingsCollection)
@@ -505,7 +510,7 @@ Public Class List
                 Return rst
             End If
         Catch ex As Exception
-            Return Nothing
+            LocalizedException.ThrowLocalizedException(ex, LocalizedException.SeverityTypes.Warning, Nothing)
         Finally
             If Not dm Is Nothing Then dm.Close()
         End Try
@@ -531,7 +536,7 @@ Public Class List
             End If
             Return dm.RecordCount(enc.DeCrypt(CryptedSql), Nothing)
         Catch ex As Exception
-            Return 0
+            LocalizedException.ThrowLocalizedException(ex, LocalizedException.SeverityTypes.Warning, Nothing)
         Finally
             If Not dm Is Nothing Then dm.Close()
         End Try

@@ -231,6 +231,7 @@ Public Class Network
                    sqlData.Add(StringTable.GetText365(), ObjectWhere)
                    sqlData.Add(StringTable.LookupString692(), MaxId)
                    oDataManager.ExecuteStoredResult(StringTable.LookupString693(), sqlData, ds, StringTable.LookupString694())
+                   oDataManager.Close()
                    response.Nodes = SQLUtilities.DataTableToList(ds.Tables(StringTable.LookupString695()),GlobalVars.ConfToken)
                    response.Edges = SQLUtilities.DataTableToList(ds.Tables(StringTable.LookupString696()),GlobalVars.ConfToken)
                Else

@@ -40,7 +40,7 @@ Public Class Menu
     ' Input: sArray() <>
     ' Returns: Boolean
     Public Shared Function setFavorites(sArray() As String) As Boolean
-        Dim dm = New DataManager(GlobalVars.ConfToken.UserSecurity.ConnectionStrings(GlobalVars.ConfToken.UserSecurity.EntityDbConnId).ConnString, GlobalVars.ConfToken.UserSecurity.ConnectionStrings(GlobalVars.ConfToken.UserSecurity.EntityDbConnId).DBType)
+        Using dm = New DataManager(GlobalVars.ConfToken.UserSecurity.ConnectionStrings(GlobalVars.ConfToken.UserSecurity.EntityDbConnId).ConnString, GlobalVars.ConfToken.UserSecurity.ConnectionStrings(GlobalVars.ConfToken.UserSecurity.EntityDbConnId).DBType)
 
         Dim delallCommand As String = ConstantData.SQLDeleteFromFavorites
         dm.Execute(delallCommand, Nothing)
@@ -55,6 +55,7 @@ Public Class Menu
             End If
         Next
         Return success
+        End Using
     End Function
 
     Public Shared Function setFavorite(id As String, modulename As String) As Boolean
@@ -64,8 +65,8 @@ Public Class Menu
         Try
             dm = New DataManager(GlobalVars.ConfToken.UserSecurity.ConnectionStrings(GlobalVars.ConfToken.UserSecurity.EntityDbConnId).ConnString, GlobalVars.ConfToken.UserSecurity.ConnectionStrings(GlobalVars.ConfToken.UserSecurity.EntityDbConnId).DBType)
 
-            Dim delallCommand As String = ConstantData.SQLDeleteFromFavorites
-            dm.Execute(delallCommand, Nothing)
+            Dim delallCommand As String = ConstantData.SQLDeleteFromFavorites & " and [modulename] = @ModuleName"
+            dm.Execute(delallCommand, New BaseCollection From {{"ModuleName", modulename}})
 
             insertCommand = ConstantData.SQLInsertFavorite & SQLUtilities.FormatField(GetType(String), modulename) & ConstantData.SQLClose
             If Not dm.Execute(insertCommand, Nothing) = True Then
@@ -86,7 +87,7 @@ Public Class Menu
     ' Returns: BaseCollection
     Public Shared Function LoadFavDBData() As BaseCollection
         Dim favs As New BaseCollection
-        Dim dm = New DataManager(GlobalVars.ConfToken.ConfConnString, GlobalVars.ConfToken.ConfDBType)
+        Using dm = New DataManager(GlobalVars.ConfToken.ConfConnString, GlobalVars.ConfToken.ConfDBType)
         Dim dt = New DataTable()
         Dim collection = New BaseCollection()
         collection.Add("Matrix", GlobalVars.ConfToken.UserSecurity.Profile.GetSeIdString)
@@ -103,6 +104,7 @@ Public Class Menu
                 Throw New LocalizedException(My.Resources.ErrorGettingFavorites)
             End If
         End If
+        End Using
         'Favs is a list of String.
         'I don't need anything else for favs. No need for big objetc with DB data or badge counts.
         Return favs

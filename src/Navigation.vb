@@ -89,7 +89,7 @@ Public Class Navigation
     ''' <returns>Collection with process</returns>
     Public Shared Function GetProcessesNodes(AreaId As String, Source As String, Target As String) As List(Of OBRIVIA.Utilities.General.BaseCollection)
         Try
-            Dim d_Mgr As New OBRIVIA.Data.DataManager(StringTable.GetText022(), False, Nothing)
+            Using d_Mgr As New OBRIVIA.Data.DataManager(StringTable.GetText022(), False, Nothing)
             Dim d_Parms As New OBRIVIA.Utilities.General.BaseCollection()
             d_Parms.Add(StringTable.LookupString471(), AreaId)
             d_Parms.Add(StringTable.LookupString472(), Source)
@@ -108,6 +108,7 @@ Public Class Navigation
                 ' wraps as critical.
                 Throw d_Mgr.LastException
             End If
+            End Using
         Catch ex As Exception
             Exceptions.LocalizedException.ThrowLocalizedException(ex, Exceptions.LocalizedException.SeverityTypes.Critical, Nothing)
         End Try

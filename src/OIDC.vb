@@ -230,10 +230,11 @@ Public Class Rss
                 If Not IsNothing(obj) Then
                     modParams = obj.ParseString(modParams, False)
                 End If
-                Dim parArray As String() = modParams.Split(" "c)
+                Dim parArray As String() = modParams.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
                 For i As Integer = 0 To parArray.Count - 1
                     Dim parVal As String = parArray(i)
                     Dim pairArray As String() = parVal.Split("="c)
+                    If pairArray.Length < 2 Then Continue For
                     args.AddParam(pairArray(0).Trim, StringTable.GetText002(), pairArray(1).Replace(StringTable.GetText246(), StringTable.GetText002()).Trim)
                 Next
             End If
@@ -363,10 +364,11 @@ Public Class SQLFeed
                 If Not IsNothing(obj) Then
                     modParams = obj.ParseString(modParams, False)
                 End If
-                Dim parArray As String() = modParams.Split(" "c)
+                Dim parArray As String() = modParams.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
                 For i As Integer = 0 To parArray.Count - 1
                     Dim parVal As String = parArray(i)
                     Dim pairArray As String() = parVal.Split("="c)
+                    If pairArray.Length < 2 Then Continue For
                     args.AddParam(pairArray(0).Trim, StringTable.GetText002(), pairArray(1).Replace(StringTable.GetText246(), StringTable.GetText002()).Trim)
                 Next
             End If
@@ -520,6 +522,7 @@ Public Class Test
     ''' Load the test configuration
     ''' </summary>
     Private Shared Sub LoadTestCollection()
+        SyncLock Tests
         If Tests.Count = 0 Then
             Dim dm As New DataManager(GlobalVars.ConfToken.ConfConnString, GlobalVars.ConfToken.ConfDBType)
             Try
@@ -537,6 +540,7 @@ Public Class Test
                     End If
                 End If
             Catch ex As Exception
+                Tests.Clear()
                 Throw New LocalizedException(ex, StringTable.LookupString663(), LocalizedException.SeverityTypes.Error, Nothing)
             Finally
                 If Not dm Is Nothing Then
@@ -544,6 +548,7 @@ Public Class Test
                 End If
             End Try
         End If
+        End SyncLock
     End Sub
 
 End Class

@@ -141,7 +141,7 @@ Public Class Page
             ' For view and edit requests on a collection, the page is resolved for the
             ' collection's default child instead. Other request types keep the collection.
             If objSettigns.IsCollection Then
-                If StrType = StringTable.GetText368() OrElse StrType = StringTable.GetText017() Then
+                If StrType.ToLower = StringTable.GetText368() OrElse StrType.ToLower = StringTable.GetText017() Then
                     ObjectName = objSettigns.DefaultChild
                     ObjectParent = ObjectName
                     objSettigns = ConfToken.ObjectsConfiguration.Item(ObjectName)
@@ -164,7 +164,7 @@ Public Class Page
                 If StrType.ToLower = StringTable.GetText017() AndAlso (objObject.IsNew Or IsClone) Then If Not objObject.CanInsert Then Throw New LocalizedException(StringTable.GetText371(), LocalizedException.SeverityTypes.Warning, StringTable.GetText122())
                 ' Update permission is checked only for an existing, non-cloned record, and
                 ' administrators bypass it. No other check here has an administrator bypass.
-                If StrType.ToLower = StringTable.GetText017() AndAlso IsClone = False AndAlso Not objObject.CanUpdate AndAlso Not ConfToken.UserSecurity.IsAdministrator Then Throw New LocalizedException(StringTable.GetText372(), LocalizedException.SeverityTypes.Warning, StringTable.GetText122())
+                If StrType.ToLower = StringTable.GetText017() AndAlso IsClone = False AndAlso Not objObject.IsNew AndAlso Not objObject.CanUpdate AndAlso Not ConfToken.UserSecurity.IsAdministrator Then Throw New LocalizedException(StringTable.GetText372(), LocalizedException.SeverityTypes.Warning, StringTable.GetText122())
                 If StrType.ToLower = StringTable.GetText368() AndAlso Not objObject.CanView Then Throw New LocalizedException(StringTable.GetText355(), LocalizedException.SeverityTypes.Warning, StringTable.GetText122())
                 If StrType.ToLower = StringTable.GetText227() AndAlso Not objObject.CanViewCollection Then Throw New LocalizedException(StringTable.GetText370(), LocalizedException.SeverityTypes.Warning, StringTable.GetText122())
                 If StrType.ToLower = StringTable.GetText369() AndAlso Not objObject.CanViewCollection Then Throw New LocalizedException(StringTable.GetText370(), LocalizedException.SeverityTypes.Warning, StringTable.GetText122())
@@ -268,8 +268,9 @@ Public Class Page
         Try
             Dim objObject As New EntityObject(ObjectName, ObjectWhere, ConfToken)
 
-            ' Unlike GetPageByObject, no permission checks run here. Modules are only given their
-            ' ObjectDefaults from the record's relations.
+            ' As in GetPageByObject, the record must be one the user may view. Modules are only given
+            ' their ObjectDefaults from the record's relations.
+            If Not objObject.CanView Then Throw New LocalizedException(StringTable.GetText355(), LocalizedException.SeverityTypes.Warning, StringTable.GetText122())
             Dim p As OBRIVIA.Environment.Page = ConfToken.EnvironmentSettings.FindPage(StringEnum.Parse(GetType(ePageType), StrType, True), ObjectName, objObject.ParentName, ConfToken.UserSecurity.Profile.ActiveInterface.InterfaceName, ConfToken.UserSecurity)
             If p Is Nothing Then Throw New LocalizedException(StringTable.GetText354(), LocalizedException.SeverityTypes.Warning, StringTable.GetText122())
             CheckAccess(p.Modules, objObject)
@@ -504,6 +505,7 @@ Public Class Page
             Dim alreadyIn As New ArrayList
 
 
+            SyncLock observersLock
             While observersUsers.Count > 0
                 If observersUsers.TryTake(o) AndAlso Not Util.IsBlank(o) Then
                     If o.moduleName <> ModuleName OrElse o.objectName <> ObjectName OrElse o.objectWhere <> ObjectWhere OrElse o.userId <> UserId Then 'eval not this module
@@ -536,6 +538,7 @@ Public Class Page
 
 
             observersUsers.Add(newModuleObserver)
+            End SyncLock
 
 
             If eventRaised Then
@@ -573,6 +576,7 @@ Public Class Page
     End Function
 
     Public Shared Property observersUsers As New ConcurrentBag(Of moduleObserver)
+    Private Shared ReadOnly observersLock As New Object
     ''' <summary>
     ''' One entry per user viewing a given module, object and where. lastView drives the 25-second
     ''' expiry in GetSetModuleViewers.

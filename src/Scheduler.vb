@@ -299,7 +299,7 @@ Public Class Scheduler
                     If ((Duration <> StringTable.GetText002() AndAlso EndTime = StringTable.GetText002() AndAlso EndDate = StringTable.GetText002()) OrElse (Duration <> StringTable.GetText002() AndAlso EndTime = StringTable.GetText002()) OrElse (Duration <> StringTable.GetText002() AndAlso EndDate = StringTable.GetText002())) Then
 
                         Dim datevalue As Date = CDate(row(StartDate).ToString)
-                        Dim startvalue As Integer = ConvertTime(row(StartTime).ToString)
+                        Dim startvalue As Integer = ConvertTime(schedulerresult.StartTime)
                         Dim durationnum As Integer
 
                         If row(Duration).ToString = StringTable.GetText002() Then

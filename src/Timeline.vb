@@ -359,8 +359,8 @@ readProps:
                 ' The integer is stored in a String property. For example, 30 becomes "30".
                 _DefaultTime = Convert.ToInt32(oDT.Rows(0)(TIMELINES.C_FLD_SETTING_DEFAULTTIME))
                 ' MaxItems falls back to 5000 when the column is missing.
-                If oDT.Columns.Contains(TIMELINES.C_FLD_SETTING_MAXITEMS) AndAlso Not Util.IsBlank(oDT.Columns(TIMELINES.C_FLD_SETTING_MAXITEMS)) Then
-                    Me._MaxItems = Convert.ToInt16(oDT.Rows(0)(TIMELINES.C_FLD_SETTING_MAXITEMS))
+                If oDT.Columns.Contains(TIMELINES.C_FLD_SETTING_MAXITEMS) AndAlso Not Util.IsBlank(oDT.Rows(0)(TIMELINES.C_FLD_SETTING_MAXITEMS)) Then
+                    Me._MaxItems = Convert.ToInt32(oDT.Rows(0)(TIMELINES.C_FLD_SETTING_MAXITEMS))
                 Else
                     Me._MaxItems = 5000
                 End If

@@ -31,14 +31,14 @@ Public Class Utils
             Dim mdef As OBRIVIA.Environment.ModuleDefinition = GlobalVars.ConfToken.EnvironmentSettings.GetModule(ModuleName)
 
             'Get the Module sql sentence
-            Kanban_sqlSentence = mdef.SQLSentence
+            Kanban_sqlSentence = If(mdef.SQLSentence, StringTable.GetText002())
             Dim FinalWhere As String = StringTable.GetText002()
             If ObjectName Is Nothing Then ObjectName = StringTable.GetText002()
             If ObjectWhere Is Nothing Then ObjectWhere = StringTable.GetText002()
 
             'Check if the Module defines an object an a filter for the object
             If Not IsBlank(mdef.ObjectName) Then Kanban_ObjectName = mdef.ObjectName
-            If Not IsBlank(PageName) Then FinalWhere = mdef.GetPageFilter(PageName)
+            If Not IsBlank(PageName) Then FinalWhere = If(mdef.GetPageFilter(PageName), StringTable.GetText002())
             If Not IsBlank(mdef.ObjectFilter) Then Kanban_ObjectWhere = mdef.ObjectFilter
 
             'If we do not find a definition the inherit the variables from parent object.
@@ -132,6 +132,7 @@ Public Class Utils
             Next
         End If
         RootPath = GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(RootPathMod)
+        Dim extensionAt As Integer = If(Name.Contains(StringTable.GetText287()), Name.LastIndexOf(StringTable.GetText287()), Name.Length)
         Select Case RootPathType
             Case StringTable.LookupString707() ' *** in this case we're going to write to real physical disk
                 ' *** Check to see if the directory exists, and if not create it
@@ -142,9 +143,9 @@ Public Class Utils
                 fileName = Name
                 Do While IO.File.Exists(GlobalVars.ConfToken.MapPath(RootPath + fileName))
                     Count += 1
-                    fileName = Name.Substring(0, Name.LastIndexOf(StringTable.GetText287())) +
+                    fileName = Name.Substring(0, extensionAt) +
                            StringTable.GetText294() + CStr(Count) +
-                           Name.Substring(Name.LastIndexOf(StringTable.GetText287())).ToLower()
+                           Name.Substring(extensionAt).ToLower()
                 Loop
                 fileByteArray = Convert.FromBase64String(Base64)
                 IO.File.WriteAllBytes(GlobalVars.ConfToken.MapPath(RootPath + fileName), fileByteArray)
@@ -158,9 +159,9 @@ Public Class Utils
                 fileName = Name
                 Do While IO.File.Exists(GlobalVars.ConfToken.MapDocumentPath(RootPath + fileName))
                     Count += 1
-                    fileName = Name.Substring(0, Name.LastIndexOf(StringTable.GetText287())) +
+                    fileName = Name.Substring(0, extensionAt) +
                            StringTable.GetText294() + CStr(Count) +
-                           Name.Substring(Name.LastIndexOf(StringTable.GetText287())).ToLower()
+                           Name.Substring(extensionAt).ToLower()
                 Loop
                 fileByteArray = Convert.FromBase64String(Base64)
                 IO.File.WriteAllBytes(GlobalVars.ConfToken.MapDocumentPath(RootPath + fileName), fileByteArray)
@@ -175,7 +176,7 @@ Public Class Utils
                 fileName = Name
                 Do While IO.File.Exists(GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(RootPath) + fileName)
                     Count += 1
-                    fileName = Name.Substring(0, Name.LastIndexOf(StringTable.GetText287())) + StringTable.GetText294() + CStr(Count) + Name.Substring(Name.LastIndexOf(StringTable.GetText287())).ToLower()
+                    fileName = Name.Substring(0, extensionAt) + StringTable.GetText294() + CStr(Count) + Name.Substring(extensionAt).ToLower()
                 Loop
                 fileByteArray = Convert.FromBase64String(Base64)
                 IO.File.WriteAllBytes(GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(RootPath) + fileName, fileByteArray)
@@ -238,7 +239,7 @@ Public Class Upload
 
         Dim impersonator As OBRIVIA.Security.Impersonate = New OBRIVIA.Security.Impersonate
         Dim dm As Data.DataManager = Nothing
-        Dim filteredOut As Boolean = True
+        Dim filteredOut As Boolean = False
         Try
 
             If ObjectName IsNot Nothing Then

@@ -229,7 +229,7 @@ Public Class SparkLine
         For Each dr As DataRow In dtResult.Rows
           item = New ArrayList
           For Each dc As DataColumn In dtResult.Columns
-            item.Add(CInt(dr.Item(dc.ColumnName)).ToString)
+            item.Add(Convert.ToString(dr.Item(dc.ColumnName), Globalization.CultureInfo.InvariantCulture))
           Next
           If item.Count > 1 Then
             result.Add(item)

@@ -74,6 +74,9 @@ Public Class BoardTests
         Dim args = New With {.ObjectName = "Project", .ObjectWhere = "projectid=1", .ModuleName = "ProjectBoard", .AdditionalWhere = "", .ColumnId = "2",
                              .searchId = CStr(Nothing), .filterValues = CType(Nothing, filterHelper())}
         Assert.Equal({2, 3}, Ids(Job("Kanban/GetKanbanColumn", args).Cards, "taskid"))
+        args.searchId = "5e1a0c3b-7d2f-4a61-9b84-1c0d2e3f4a01" : args.filterValues = {New filterHelper With {.PropertyName = "title", .Values = {"the"}}}
+        Assert.Equal({2, 3}, Ids(Job("Kanban/GetKanbanColumn", args).Cards, "taskid"))
+        args.searchId = Nothing : args.filterValues = Nothing
         args.ObjectWhere = "projectid=2" : args.ColumnId = "1"
         Assert.Equal({5}, Ids(Job("Kanban/GetKanbanColumn", args).Cards, "taskid"))
         SignIn("user", "user123")

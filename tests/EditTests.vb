@@ -66,10 +66,14 @@ Public Class EditTests
         SignIn()
         Dim countries = Edit.GetComboData("", "Customer", "country", Edit.GetPropConfig("", "Customer", "country").SQLSentence, "", "", 0, "")
         Assert.Equal({"France", "Germany", "Portugal", "Spain"}, countries.Select(Function(r) r("country").ToString()).ToArray())
+        Dim spain = New Encryption().Encrypt("[country] = 'Spain'")
+        Assert.Single(Edit.GetComboData("", "Customer", "country", Edit.GetPropConfig("", "Customer", "country").SQLSentence, "", "", 0, spain))
+        Assert.Throws(Of LocalizedException)(Function() Edit.GetComboData("", "Customer", "country", Edit.GetPropConfig("", "Customer", "country").SQLSentence, "", "", 0, "[country] = 'Spain'"))
         Dim byView = DirectCast(Edit.GetComboTextByView("Customer", "Countries", "country", "Spain"), List(Of BaseCollection))
         Assert.Equal("Spain", Assert.Single(byView)("country"))
         Assert.Equal(4, Edit.GetComboDataView("Customer", "Countries", "country", "", 0, "", "", "", "").Count)
-        Assert.Equal({"Portugal"}, Edit.GetComboDataView("Customer", "Countries", "country", "", 0, "", "[country] like 'P%'", "", "").Select(Function(r) r("country").ToString()).ToArray())
+        Assert.Equal({"Portugal"}, Edit.GetComboDataView("Customer", "Countries", "country", "", 0, "", New Encryption().Encrypt("[country] like 'P%'"), "", "").Select(Function(r) r("country").ToString()).ToArray())
+        Assert.Throws(Of LocalizedException)(Function() Edit.GetComboDataView("Customer", "Countries", "country", "", 0, "", "[country] like 'P%'", "", ""))
     End Sub
 
     <Fact>

@@ -2,6 +2,7 @@ Imports System.IO.Compression
 Imports System.Text.RegularExpressions
 Imports OBRIVIA.Data
 Imports OBRIVIA.Exceptions
+Imports OBRIVIA.Utilities.Cryptography
 Imports OBRIVIA.Utilities.General
 Imports OBRIVIA.Web
 
@@ -94,14 +95,15 @@ Public Class ImageManagerTests
     <Fact>
     Public Sub GetImagesListsTheRecordsImagesWithLinksToTheirFiles()
         Fresh()
-        ImageManager.SetImage("Customer", "3", "a.png", ImagePng, False, Token())
+        ImageManager.SetImage("Customer", "3", "a.png", ImagePng)
         Dim b = ImageManager.SetImageELVAVEL("Customer", "3", "b.png", ImagePng, False, Token(), "2")
         Dim all = ImageManager.GetImages("3", "Customer")
         Assert.Equal({"a", "b"}, Names(all))
         Assert.Equal(Convert.FromBase64String(ImagePng), Downloaded(all(0).path))
         Assert.Equal(b.imageId, ImageManager.GetImages("3", "Customer", b.imageId).Single().imageId)
         Assert.Equal("b", ImageManager.GetImages("3", "Customer", imageClassId:="2").Single().name)
-        Assert.Equal("a", ImageManager.GetImages("3", "Customer", AdditionalWhere:="name=(a(").Single().name)
+        Assert.Equal("a", ImageManager.GetImages("3", "Customer", AdditionalWhere:=New Encryption().Encrypt("name=(a(")).Single().name)
+        Assert.Throws(Of LocalizedException)(Function() ImageManager.GetImages("3", "Customer", AdditionalWhere:="name=(a("))
         Assert.Equal({"catalogue", "storefront"}, Names(ImageManager.GetImages("1", "Customer")))
     End Sub
 
@@ -278,7 +280,8 @@ Public Class ImageManagerRecognitionTests
         Save("side.png")
         Assert.Equal({"face", "side"}, ImageRecognitionManager.GetImages("4", "Customer").Select(Function(i) i.name).OrderBy(Function(n) n))
         Assert.Equal("face", ImageRecognitionManager.GetImages("4", "Customer", saved.imageId).Single().name)
-        Assert.Equal("side", ImageRecognitionManager.GetImages("4", "Customer", AdditionalWhere:="name=__ID__side__ID__").Single().name)
+        Assert.Equal("side", ImageRecognitionManager.GetImages("4", "Customer", AdditionalWhere:=New Encryption().Encrypt("name=__ID__side__ID__")).Single().name)
+        Assert.Throws(Of LocalizedException)(Function() ImageRecognitionManager.GetImages("4", "Customer", AdditionalWhere:="name=__ID__side__ID__"))
     End Sub
 
     ''' <summary>Called as the browser calls it, the configured process gives the images their encodings and logs the run.</summary>
@@ -307,8 +310,10 @@ Public Class ImageManagerRecognitionTests
     Public Sub UpdateImageSetsThePlace()
         Fresh()
         Dim saved = Save("face.png")
+        Dim other = Encoded(Function() ImageRecognitionManager.SetImage("Customer", "4", "side.png", ImagePng))
         Assert.Equal(saved.imageId, ImageRecognitionManager.UpdateImage(saved.imageId, True, 7, "Customer").imageId)
-        Assert.Equal(7, ImageRecognitionManager.GetImages("4", "Customer").Single().orderNumber)
+        Assert.Equal(other.imageId, ImageRecognitionManager.UpdateImage(other.imageId, True, 8, "Customer").imageId)
+        Assert.Equal({7, 8}, ImageRecognitionManager.GetImages("4", "Customer").Select(Function(i) CInt(i.orderNumber)).OrderBy(Function(n) n))
     End Sub
 
     <Fact>
@@ -316,7 +321,8 @@ Public Class ImageManagerRecognitionTests
         Fresh()
         Save("face.png")
         Save("side.png")
-        Assert.False(ImageRecognitionManager.RemoveAllImages("Customer", "4", "name=__ID__face__ID__").imageError)
+        Assert.Throws(Of LocalizedException)(Function() ImageRecognitionManager.RemoveAllImages("Customer", "4", "name=__ID__face__ID__"))
+        Assert.False(ImageRecognitionManager.RemoveAllImages("Customer", "4", New Encryption().Encrypt("name=__ID__face__ID__")).imageError)
         Assert.Equal("side", ImageRecognitionManager.GetImages("4", "Customer").Single().name)
         Assert.False(ImageRecognitionManager.RemoveAllImages("Customer", "4").imageError)
         Assert.Empty(ImageRecognitionManager.GetImages("4", "Customer"))
@@ -328,5 +334,7 @@ Public Class ImageManagerRecognitionTests
         Save("face.png")
         Save("side.png")
         Assert.Equal({"face.png", "side.png"}, ZippedNames(ImageRecognitionManager.DownloadAllImages("Customer", "4").javacode))
+        Assert.Equal({"face.png"}, ZippedNames(ImageRecognitionManager.DownloadAllImages("Customer", "4", New Encryption().Encrypt("name=__ID__face__ID__")).javacode))
+        Assert.Throws(Of LocalizedException)(Function() ImageRecognitionManager.DownloadAllImages("Customer", "4", "name=__ID__face__ID__"))
     End Sub
 End Class

@@ -29,7 +29,8 @@ Public Class ListTests
         Assert.Equal({"Blue Harbor", "Acme Tools"}, Names(nextPage))
         Assert.False(nextPage(0).ContainsKey("customerid"))
         Assert.Equal(5, List.GetCount("Customers", found.Template.TableSQL, Nothing, "", ""))
-        Assert.Equal(0, List.GetCount("Customers", "not encrypted", Nothing, "", ""))
+        Assert.Throws(Of OBRIVIA.Exceptions.LocalizedException)(Function() List.GetCount("Customers", "not encrypted", Nothing, "", ""))
+        Assert.Throws(Of OBRIVIA.Exceptions.LocalizedException)(Function() List.GetPageList("Customers", "not encrypted", 1, 3, True, Nothing, "", ""))
     End Sub
 
     <Fact>
@@ -46,6 +47,7 @@ Public Class ListTests
         SignIn()
         Dim enc As New Encryption()
         Assert.Equal({"Blue Harbor"}, Names(CustomersList(where:=enc.Encrypt("[city] = 'Lisbon'")).Template.TableData))
+        Assert.Throws(Of OBRIVIA.Exceptions.LocalizedException)(Function() CustomersList(where:="[city] = 'Lisbon'"))
         Dim spanish = CustomersList(presetId:="Spanish")
         Assert.Equal({"Acme Tools", "Delta Foods"}, Names(spanish.Template.TableData))
         Assert.True(spanish.Presets.ContainsKey("Spanish"))
@@ -67,6 +69,8 @@ Public Class ListTests
                                    {New filterHelper With {.ObjectName = "Customer", .PropertyName = "country", .Values = {"Spain"}}})
         Assert.Equal({"Acme Tools", "Delta Foods"}, Names(found.Template.TableData))
         Assert.Equal(TemplateType.Search, found.Template.TemplateType)
+        Dim noCollection = Assert.Throws(Of OBRIVIA.Exceptions.LocalizedException)(Function() List.GetSearch("", "", "UsersList", "", 0, Nothing, "", "", Nothing, Nothing))
+        Assert.IsType(Of OBRIVIA.Exceptions.LocalizedException)(noCollection.InnerException)
     End Sub
 
     <Fact>
@@ -110,5 +114,23 @@ Public Class ListTests
         Dim toolbars = List.ParseToolbars(template, New EntityCollection("Customers", Nothing, GlobalVars.ConfToken))
         Assert.Equal({"CustomersRow", "OrdersList"}, toolbars.Keys.OrderBy(Function(k) k).ToArray())
         Assert.Empty(toolbars("CustomersRow").Toolbar)
+    End Sub
+End Class
+
+Public Class ListModuleTests
+    Inherits RestoresTables
+
+    Public Sub New()
+        MyBase.New("modules")
+    End Sub
+
+    <Fact>
+    Public Sub AModuleWithItsOwnQueryAndATemplateGivesThePageAsked()
+        SignIn()
+        Using dm As New OBRIVIA.Data.DataManager(OBRIVIA.Data.ConnectionStringCollection.ConfigurationId)
+            Assert.True(dm.Execute("update [modules] set [sqlsentence] = 'select [customerid], [name] from [customers] order by [customerid]', [templateid] = 'CustomerCards' where [modulename] = 'CustomersList'", Nothing))
+        End Using
+        Dim second = List.GetList("", "", "CustomersList", "", 1, Nothing, "", "", Nothing, Nothing, "", "")
+        Assert.Equal({"Delta Foods", "Evergreen Labs"}, second.Template.TableData.Select(Function(r) r("name").ToString()).ToArray())
     End Sub
 End Class

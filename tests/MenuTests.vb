@@ -23,7 +23,7 @@ Public Class MenuTests
         Assert.True(Menu.setFavorites({"CustomersMap", "UsersList"}))
         Assert.Equal({"CustomersMap"}, Menu.LoadFavDBData().Values.Cast(Of String)().ToArray())
         Assert.True(Menu.setFavorite("2", "CustomersList"))
-        Assert.Equal({"CustomersList"}, Menu.LoadFavDBData().Values.Cast(Of String)().ToArray())
+        Assert.Equal({"CustomersList", "CustomersMap"}, Menu.LoadFavDBData().Values.Cast(Of String)().OrderBy(Function(m) m).ToArray())
         SignIn()
         Assert.Equal({"CustomersList", "UsersList"}, Menu.LoadFavDBData().Values.Cast(Of String)().ToArray())
     End Sub

@@ -83,3 +83,20 @@ Public Class PageTests
         Assert.Throws(Of ArgumentException)(Function() Page.ParseStringByValues("Hello {name}", {New KeyValuePairs("name", "Ann")}))
     End Sub
 End Class
+
+Public Class PageRightsTests
+    Inherits RestoresTables
+
+    Public Sub New()
+        MyBase.New("objectrights")
+    End Sub
+
+    <Fact>
+    Public Sub ObjectDefaultsNeedTheRightToViewTheRecord()
+        Using dm As New OBRIVIA.Data.DataManager(OBRIVIA.Data.ConnectionStringCollection.ConfigurationId)
+            Assert.True(dm.Execute("update [objectrights] set [canview] = 0 where [profileid] = 2 and [objectname] = 'Customer'", Nothing))
+        End Using
+        SignIn("user", "user123")
+        Assert.Throws(Of LocalizedException)(Function() Page.GetPageObjectDefaults("Edit", "Customer", "customerid=4"))
+    End Sub
+End Class

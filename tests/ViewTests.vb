@@ -7,7 +7,7 @@ Public Class ViewTests
     Inherits RestoresTables
 
     Public Sub New()
-        MyBase.New("noticereads")
+        MyBase.New("noticereads", "modules")
     End Sub
 
     Private Shared Function Inner(Of T As Exception)(call_ As Func(Of Object)) As T
@@ -37,10 +37,14 @@ Public Class ViewTests
     End Sub
 
     <Fact>
-    Public Sub SparkLineGivesTheQuerysValuesAsWholeNumbers()
+    Public Sub SparkLineGivesTheQuerysValuesAsTheyAre()
         SignIn()
         Dim s = Job("SparkLine/GetHTML", New With {.ObjectName = "Project", .ObjectWhere = "projectid=1", .ModuleName = "TaskPriorities", .PageName = ""})
         Assert.Equal({"2", "1", "3", "2"}, CType(s.Values, ArrayList).Cast(Of String)().ToArray())
+        Using dm As New DataManager(ConnectionStringCollection.ConfigurationId)
+            Assert.True(dm.Execute("update [modules] set [sqlsentence] = 'select [priority] * 0.5 from [tasks] order by [startdate]' where [modulename] = 'TaskPriorities'", Nothing))
+        End Using
+        Assert.Equal({"1.0", "0.5", "1.5", "1.0"}, CType(Job("SparkLine/GetHTML", New With {.ObjectName = "Project", .ObjectWhere = "projectid=1", .ModuleName = "TaskPriorities", .PageName = ""}).Values, ArrayList).Cast(Of String)().ToArray())
         Assert.Equal("{""type"":""bar""}", s.Options)
         Assert.True(s.Buttons.ContainsKey("New"))
         Assert.Throws(Of LocalizedException)(Function() Job("SparkLine/GetHTML", New With {.ObjectName = "", .ObjectWhere = "", .ModuleName = "WelcomeNote", .PageName = ""}))
