@@ -358,7 +358,7 @@ readProps:
                 _CustomOptions = GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(oDT.Rows(0)(TIMELINES.C_FLD_TIMELINE_CUSTOMOPTIONS).ToString)
                 ' The integer is stored in a String property. For example, 30 becomes "30".
                 _DefaultTime = Convert.ToInt32(oDT.Rows(0)(TIMELINES.C_FLD_SETTING_DEFAULTTIME))
-                ' MaxItems falls back to 5000 when the column is missing.
+                ' MaxItems falls back to 5000 when the column is missing or holds no value.
                 If oDT.Columns.Contains(TIMELINES.C_FLD_SETTING_MAXITEMS) AndAlso Not Util.IsBlank(oDT.Rows(0)(TIMELINES.C_FLD_SETTING_MAXITEMS)) Then
                     Me._MaxItems = Convert.ToInt32(oDT.Rows(0)(TIMELINES.C_FLD_SETTING_MAXITEMS))
                 Else
