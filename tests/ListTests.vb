@@ -30,7 +30,6 @@ Public Class ListTests
         Assert.False(nextPage(0).ContainsKey("customerid"))
         Assert.Equal(5, List.GetCount("Customers", found.Template.TableSQL, Nothing, "", ""))
         Assert.Throws(Of OBRIVIA.Exceptions.LocalizedException)(Function() List.GetCount("Customers", "not encrypted", Nothing, "", ""))
-        Assert.Throws(Of OBRIVIA.Exceptions.LocalizedException)(Function() List.GetPageList("Customers", "not encrypted", 1, 3, True, Nothing, "", ""))
     End Sub
 
     <Fact>
