@@ -134,10 +134,10 @@ Public Class List
                 result.CanUpdate = Collection.CanUpdate
                 result.CanDelete = Collection.CanDelete
             ElseIf Util.IsBlank(ModuleDef.SQLSentence) Then
-                If Collection Is Nothing Then
-                    Throw New LocalizedException(My.Resources.InvalidModuleDefinition, LocalizedException.SeverityTypes.Warning, Nothing)
-                End If
                 If Util.IsBlank(TemplateId) Then
+                    If Collection Is Nothing Then
+                        Throw New LocalizedException(My.Resources.InvalidModuleDefinition, LocalizedException.SeverityTypes.Warning, Nothing)
+                    End If
                     If Util.IsBlank(ViewId) Then
                         If Not Util.IsBlank(ModuleDef.TemplateId) Then
                             result.Template = Collection.GetTemplate(ModuleDef.TemplateId, False, Page, PageSize.Value, AdditionalWhere, OrderInfo, GroupsInfo)
