@@ -278,7 +278,7 @@ Public Class List
             End If
             Return result
         Catch ex As Exception
-            Sentinel.logControllerErrors(ex, Sentinel.eErrorSeverity.Warning, My.Resources.List, ObjectName, ObjectWhere, My.Resources.ActionLoad, ConstantData.Gen_String_GetList, GlobalVars.ConfToken.UserSecurity.UserName, GlobalVars.ConfToken.UserSecurity.UserId, String.Format(My.Resources.List_GetList__1, PageName, ModuleName, SearchId, AdditionalWhere))
+            Sentinel.logControllerErrors(ex, Sentinel.eErrorSeverity.Warning, My.Resources.List, ObjectName, ObjectWhere, My.Resources.ActionLoad, ConstantData.Gen_String_GetList, GlobalVars.ConfToken.UserSecurity.UserName, GlobalVars.ConfToken.UserSecurity.UserId, String.Format(My.Resources.List_GetList, PageName, ModuleName, SearchId, AdditionalWhere))
             LocalizedException.ThrowLocalizedException(ex, LocalizedException.SeverityTypes.Warning, Nothing)
         End Try
     End Function
@@ -346,7 +346,7 @@ Public Class List
 
             Return result
         Catch ex As Exception
-            Sentinel.logControllerErrors(ex, Sentinel.eErrorSeverity.Warning, My.Resources.List, ObjectName, ObjectWhere, My.Resources.ActionLoad, ConstantData.Gen_String_GetList, GlobalVars.ConfToken.UserSecurity.UserName, GlobalVars.ConfToken.UserSecurity.UserId, String.Format(My.Resources.List_GetList__1, PageName, ModuleName, SearchId, AdditionalWhere))
+            Sentinel.logControllerErrors(ex, Sentinel.eErrorSeverity.Warning, My.Resources.List, ObjectName, ObjectWhere, My.Resources.ActionLoad, ConstantData.Gen_String_GetList, GlobalVars.ConfToken.UserSecurity.UserName, GlobalVars.ConfToken.UserSecurity.UserId, String.Format(My.Resources.List_GetList, PageName, ModuleName, SearchId, AdditionalWhere))
             LocalizedException.ThrowLocalizedException(ex, LocalizedException.SeverityTypes.Warning, Nothing)
         End Try
     End Function
@@ -444,7 +444,7 @@ Public Class List
             Return result
         Catch ex As Exception
             Sentinel.logControllerErrors(ex, Sentinel.eErrorSeverity.Error, My.Resources.List, objectname, "", My.Resources.ActionLoad, My.Resources.ErrorGettingProperty, GlobalVars.ConfToken.UserSecurity.UserName, GlobalVars.ConfToken.UserSecurity.UserId, My.Resources.PropertyNameSpace + propertyName)
-            Throw New LocalizedException(ex, My.Resources.CSC_ErrorLoadingPropertyConfig_0, objectname)
+            Throw New LocalizedException(ex, My.Resources.CSCErrorLoadingPropertyConfig, objectname)
         End Try
     End Function
 
@@ -578,7 +578,7 @@ Public Class List
             Return ds.Tables(0)
 
         Catch ex As Exception
-            Sentinel.logControllerErrors(ex, Sentinel.eErrorSeverity.Warning, My.Resources.List, String.Empty, String.Empty, connectionId, My.Resources.List_GetTemplateDataTable_vb, GlobalVars.ConfToken.UserSecurity.UserName, GlobalVars.ConfToken.UserSecurity.UserId, My.Resources.ErrorGettingTemplateDT + sql)
+            Sentinel.logControllerErrors(ex, Sentinel.eErrorSeverity.Warning, My.Resources.List, String.Empty, String.Empty, connectionId, My.Resources.List_GetTemplateDataTable, GlobalVars.ConfToken.UserSecurity.UserName, GlobalVars.ConfToken.UserSecurity.UserId, My.Resources.ErrorGettingTemplateDT + sql)
             LocalizedException.ThrowLocalizedException(ex, LocalizedException.SeverityTypes.Warning, Nothing)
         Finally
             If Not dm Is Nothing Then dm.Close()

@@ -31,7 +31,7 @@ Public Class Walkthrough
             Next
         Else
             If Not dm.LastException Is Nothing Then
-                OBRIVIA.Environment.Sentinel.logControllerErrors(Exception:=dm.LastException, severityType:=OBRIVIA.Environment.Sentinel.eErrorSeverity.Warning, environment:=My.Resources.Walkthrough, objectName:=ConstantData.Empty, where:=ConstantData.Empty, method:=My.Resources.DBGetWalkthroughList, action:=My.Resources.EntityObject_vb__19, userId:=GlobalVars.ConfToken.UserSecurity.UserName, object_id:=GlobalVars.ConfToken.UserSecurity.UserId, description:=ConstantData.Empty)
+                OBRIVIA.Environment.Sentinel.logControllerErrors(Exception:=dm.LastException, severityType:=OBRIVIA.Environment.Sentinel.eErrorSeverity.Warning, environment:=My.Resources.Walkthrough, objectName:=ConstantData.Empty, where:=ConstantData.Empty, method:=My.Resources.DBGetWalkthroughList, action:=My.Resources.ActionRead, userId:=GlobalVars.ConfToken.UserSecurity.UserName, object_id:=GlobalVars.ConfToken.UserSecurity.UserId, description:=ConstantData.Empty)
             End If
         End If
 
@@ -62,7 +62,7 @@ Public Class Walkthrough
             Next
         Else
             If Not dm.LastException Is Nothing Then
-                OBRIVIA.Environment.Sentinel.logControllerErrors(Exception:=dm.LastException, severityType:=OBRIVIA.Environment.Sentinel.eErrorSeverity.Warning, environment:=My.Resources.Walkthrough, objectName:=ConstantData.Empty, where:=ConstantData.Empty, method:=My.Resources.DBGetUserPreferences, action:=My.Resources.EntityObject_vb__19, userId:=GlobalVars.ConfToken.UserSecurity.UserName, object_id:=GlobalVars.ConfToken.UserSecurity.UserId, description:=ConstantData.Empty)
+                OBRIVIA.Environment.Sentinel.logControllerErrors(Exception:=dm.LastException, severityType:=OBRIVIA.Environment.Sentinel.eErrorSeverity.Warning, environment:=My.Resources.Walkthrough, objectName:=ConstantData.Empty, where:=ConstantData.Empty, method:=My.Resources.DBGetUserPreferences, action:=My.Resources.ActionRead, userId:=GlobalVars.ConfToken.UserSecurity.UserName, object_id:=GlobalVars.ConfToken.UserSecurity.UserId, description:=ConstantData.Empty)
             End If
         End If
 

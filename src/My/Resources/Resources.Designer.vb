@@ -76,9 +76,9 @@ Namespace My.Resources
             End Get
         End Property
         
-        Friend ReadOnly Property CSC_ErrorLoadingPropertyConfig_0() As String
+        Friend ReadOnly Property CSCErrorLoadingPropertyConfig() As String
             Get
-                Return ResourceManager.GetString("CSC_ErrorLoadingPropertyConfig_0", resourceCulture)
+                Return ResourceManager.GetString("CSCErrorLoadingPropertyConfig", resourceCulture)
             End Get
         End Property
         
@@ -94,9 +94,9 @@ Namespace My.Resources
             End Get
         End Property
         
-        Friend ReadOnly Property EntityObject_vb__19() As String
+        Friend ReadOnly Property ActionRead() As String
             Get
-                Return ResourceManager.GetString("EntityObject_vb__19", resourceCulture)
+                Return ResourceManager.GetString("ActionRead", resourceCulture)
             End Get
         End Property
         
@@ -142,9 +142,9 @@ Namespace My.Resources
             End Get
         End Property
         
-        Friend ReadOnly Property List_GetList__1() As String
+        Friend ReadOnly Property List_GetList() As String
             Get
-                Return ResourceManager.GetString("List_GetList__1", resourceCulture)
+                Return ResourceManager.GetString("List_GetList", resourceCulture)
             End Get
         End Property
         
@@ -154,9 +154,9 @@ Namespace My.Resources
             End Get
         End Property
         
-        Friend ReadOnly Property List_GetTemplateDataTable_vb() As String
+        Friend ReadOnly Property List_GetTemplateDataTable() As String
             Get
-                Return ResourceManager.GetString("List_GetTemplateDataTable_vb", resourceCulture)
+                Return ResourceManager.GetString("List_GetTemplateDataTable", resourceCulture)
             End Get
         End Property
         
