@@ -64,7 +64,7 @@ Public Class Page
             'check access
             If ConfToken.UserSecurity.CanViewPage(PageName) = False Then Throw New LocalizedException(StringTable.GetText354(), LocalizedException.SeverityTypes.Warning, StringTable.GetText122())
 
-            ReplaceModuleDefaults(p.Modules, objSettigns, ObjectWhere, StringTable.GetText002())
+            FilterModulesByTabAndRights(p.Modules, objSettigns, ObjectWhere, StringTable.GetText002())
 
             ' Only a single object with a where clause is loaded, logged and used to fill module
             ' defaults. A single object without a where is treated as new, so modules not flagged
@@ -73,14 +73,14 @@ Public Class Page
                 If Not Util.IsBlank(ObjectWhere) Then
                     Dim ent As EntityObject = New EntityObject(ObjectName, ObjectWhere, ConfToken)
                     ent.LogView()
-                    ReplaceModuleDefaults(p.Modules, ent)
-                    CheckAccess(p.Modules, ent)
+                    RemoveDisabledModules(p.Modules, ent)
+                    SetModuleObjectDefaults(p.Modules, ent)
                 Else
-                    ReplaceModuleDefaults(p.Modules, Nothing)
-                    CheckAccess(p)
+                    RemoveDisabledModules(p.Modules, Nothing)
+                    HideModulesNotShownWhenNew(p)
                 End If
             Else
-                ReplaceModuleDefaults(p.Modules, Nothing)
+                RemoveDisabledModules(p.Modules, Nothing)
             End If
 
 
@@ -191,14 +191,14 @@ Public Class Page
             Dim p As OBRIVIA.Environment.Page = ConfToken.EnvironmentSettings.FindPage(StringEnum.Parse(GetType(ePageType), StrType, True), ObjectParent, ParentName, ConfToken.UserSecurity.Profile.ActiveInterface.InterfaceName, ConfToken.UserSecurity)
             If p Is Nothing Then Throw New LocalizedException(StringTable.GetText354(), LocalizedException.SeverityTypes.Warning, StringTable.GetText122())
 
-            ReplaceModuleDefaults(p.Modules, objEntity.Configuration, ObjectWhere, StringTable.GetText002())
-            ReplaceModuleDefaults(p.Modules, objEntity)
+            FilterModulesByTabAndRights(p.Modules, objEntity.Configuration, ObjectWhere, StringTable.GetText002())
+            RemoveDisabledModules(p.Modules, objEntity)
 
-            CheckAccess(p.Modules, objEntity)
+            SetModuleObjectDefaults(p.Modules, objEntity)
 
             ' New and cloned records hide every module not flagged ShowWhenNew.
             If IsNew OrElse IsClone Then
-                CheckAccess(p)
+                HideModulesNotShownWhenNew(p)
             End If
             For Each m As PageModule In p.Modules.Values
                 ' Modules carrying this icon marker take the object's own icon and image.
@@ -273,7 +273,7 @@ Public Class Page
             If Not objObject.CanView Then Throw New LocalizedException(StringTable.GetText355(), LocalizedException.SeverityTypes.Warning, StringTable.GetText122())
             Dim p As OBRIVIA.Environment.Page = ConfToken.EnvironmentSettings.FindPage(StringEnum.Parse(GetType(ePageType), StrType, True), ObjectName, objObject.ParentName, ConfToken.UserSecurity.Profile.ActiveInterface.InterfaceName, ConfToken.UserSecurity)
             If p Is Nothing Then Throw New LocalizedException(StringTable.GetText354(), LocalizedException.SeverityTypes.Warning, StringTable.GetText122())
-            CheckAccess(p.Modules, objObject)
+            SetModuleObjectDefaults(p.Modules, objObject)
             returnPage = p
         Catch ex As Exception
             LocalizedException.ThrowLocalizedException(ex, LocalizedException.SeverityTypes.Error, Nothing)
@@ -282,7 +282,7 @@ Public Class Page
         GetPageObjectDefaults = returnPage
     End Function
 
-    Private Shared Sub ReplaceModuleDefaults(ByVal modules As PageModules, ByVal entity As IEntity)
+    Private Shared Sub RemoveDisabledModules(ByVal modules As PageModules, ByVal entity As IEntity)
         Dim index As Integer
         Dim pm As PageModule
         Dim dm As DataManager
@@ -347,7 +347,7 @@ Public Class Page
             ' evaluated against the loaded entity, and given defaults. A new record additionally
             ' hides modules not flagged ShowWhenNew.
             If Not Util.IsBlank(ObjectName) AndAlso Not Util.IsBlank(ObjectWhere) Then
-                ReplaceModuleDefaults(pr, ConfToken.ObjectsConfiguration.Item(ObjectName), ObjectWhere, ModuleName)
+                FilterModulesByTabAndRights(pr, ConfToken.ObjectsConfiguration.Item(ObjectName), ObjectWhere, ModuleName)
                 Dim objEntity As IEntity = Nothing
 
                 If ConfToken.ObjectsConfiguration.Item(ObjectName).IsCollection Then
@@ -357,21 +357,21 @@ Public Class Page
                     IsNew = CType(objEntity, EntityObject).IsNew
                 End If
 
-                ReplaceModuleDefaults(pr, objEntity)
-                CheckAccess(pr, objEntity)
+                RemoveDisabledModules(pr, objEntity)
+                SetModuleObjectDefaults(pr, objEntity)
 
                 If IsNew Then
-                    CheckAccess(pr)
+                    HideModulesNotShownWhenNew(pr)
                 Else
-                    CheckAccess(pr, objEntity)
+                    SetModuleObjectDefaults(pr, objEntity)
                 End If
             ElseIf Not Util.IsBlank(ObjectName) Then
                 If ConfToken.ObjectsConfiguration.Item(ObjectName).IsCollection = False Then
-                    CheckAccess(pr)
+                    HideModulesNotShownWhenNew(pr)
                 End If
-                ReplaceModuleDefaults(pr, Nothing)
+                RemoveDisabledModules(pr, Nothing)
             Else
-                ReplaceModuleDefaults(pr, Nothing)
+                RemoveDisabledModules(pr, Nothing)
             End If
 
             returnModules = pr
@@ -383,7 +383,7 @@ Public Class Page
         GetPageTabModules = returnModules
     End Function
 
-    Private Shared Sub ReplaceModuleDefaults(ByVal modules As PageModules, ByVal settings As IObjectSettings, ByVal objectWhere As String, ByVal tabModuleName As String)
+    Private Shared Sub FilterModulesByTabAndRights(ByVal modules As PageModules, ByVal settings As IObjectSettings, ByVal objectWhere As String, ByVal tabModuleName As String)
         Dim index As Integer
         Dim tabModules As ArrayList
         If modules IsNot Nothing Then
@@ -413,7 +413,7 @@ Public Class Page
         End If
     End Sub
 
-    Private Shared Sub CheckAccess(ByVal modules As PageModules, ByVal entity As IEntity)
+    Private Shared Sub SetModuleObjectDefaults(ByVal modules As PageModules, ByVal entity As IEntity)
         Try
             ' entity must not be Nothing, because it is dereferenced before any test. Collections
             ' carry no parent defaults, so they are skipped.
@@ -448,7 +448,7 @@ Public Class Page
     ''' Used for new or cloned records. Every module not flagged ShowWhenNew starts hidden. This
     ''' only ever sets InitHidden and never clears it.
     ''' </summary>
-    Private Shared Sub CheckAccess(ByVal targetPage As OBRIVIA.Environment.Page)
+    Private Shared Sub HideModulesNotShownWhenNew(ByVal targetPage As OBRIVIA.Environment.Page)
         For index As Integer = 0 To targetPage.Modules.Count - 1
             If Not targetPage.Modules.Values.ElementAt(index).ShowWhenNew Then
                 targetPage.Modules.Values.ElementAt(index).InitHidden = True
@@ -459,7 +459,7 @@ Public Class Page
     ''' <summary>
     ''' Same rule as the page overload, applied to a bare module collection.
     ''' </summary>
-    Private Shared Sub CheckAccess(ByVal modules As PageModules)
+    Private Shared Sub HideModulesNotShownWhenNew(ByVal modules As PageModules)
         For index As Integer = 0 To modules.Count - 1
             If Not modules.Values.ElementAt(index).ShowWhenNew Then
                 modules.Values.ElementAt(index).InitHidden = True
@@ -655,17 +655,16 @@ Public Class Page
             ' A blank object name is written as a database NULL, not an empty string.
             argColl.Add(StringTable.GetText033(), IIf(Util.IsBlank(ObjectName), DBNull.Value, ObjectName))
             argColl.Add(StringTable.LookupString380(), LayoutName)
-            Dim params As BaseCollection = argColl
             ' The module list is passed as a table parameter only when supplied.
-            If Not Modules Is Nothing Then params.Add(StringTable.LookupString381(), SQLUtilities.ArrayToDatatable(Modules))
+            If Not Modules Is Nothing Then argColl.Add(StringTable.LookupString381(), SQLUtilities.ArrayToDatatable(Modules))
 
-            If dm.ExecuteStored(StringTable.LookupString382(), params) Then
+            If dm.ExecuteStored(StringTable.LookupString382(), argColl) Then
 
                 Dim _EndTime As Date = Now
-                ProcessManager.LogExternalAction(ConfToken, _StartTime, _EndTime, StringTable.LookupString383(), StringTable.LookupString384(), StringTable.LookupString385(), StringTable.LookupString386() & params.Item(StringTable.LookupString379()).ToString & StringTable.GetText081())
-                ' The returned name is read back from params after the call, not taken from the
+                ProcessManager.LogExternalAction(ConfToken, _StartTime, _EndTime, StringTable.LookupString383(), StringTable.LookupString384(), StringTable.LookupString385(), StringTable.LookupString386() & argColl.Item(StringTable.LookupString379()).ToString & StringTable.GetText081())
+                ' The returned name is read back from argColl after the call, not taken from the
                 ' PageName argument.
-                pageName2 = params.Item(StringTable.LookupString379())
+                pageName2 = argColl.Item(StringTable.LookupString379())
             Else
                 ' A failed stored call surfaces the data manager's last exception, which is then
                 ' wrapped by the catch below.
