@@ -11,7 +11,6 @@ Public Class Basket
         ' the basket will make an error without messages.
         Dim dm As New DataManager(HttpContext.Current.Session(GlobalVars.OBRIVIAGlobalConfig.TokenName), Nothing)
         Dim td As New DataTable()
-        Dim cm As New DataTable()
         If dm.TestSQL("select * from ftcBasketDef where value='" & Replace(sArray(0), "'", "''") & "'", td) Then
             dm.Execute("insert into ftcBasketDef(value) values ('" & Replace(sArray(0), "'", "''") & "')", Nothing)
             result = True
@@ -21,7 +20,6 @@ Public Class Basket
     Public Shared Function RemoveFromBasket(Id As String) As Boolean
         Dim result As Boolean = False
         Dim dm As New DataManager(HttpContext.Current.Session(GlobalVars.OBRIVIAGlobalConfig.TokenName), Nothing)
-        Dim td As New DataTable()
         If dm.Execute("delete from ftcBasketDef where value='" & Replace(Id, "'", "''") & "'", Nothing) Then
             result = True
         End If

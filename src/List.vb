@@ -65,13 +65,12 @@ Public Class List
                 ViewId = "" ' reset viewid to ensure it is not used later
             End If
 
-            Dim origInfo As String = ObjectName
             Dim origWhere As String = ObjectWhere
             Dim onlyWhere As String = ConstantData.Empty
             'load preset values
             Dim objCollection As EntityCollection = Nothing
             If Not Util.IsBlank(PresetId) AndAlso Not Util.IsBlank(ObjectName) Then
-                objCollection = New EntityCollection(origInfo, Nothing, GlobalVars.ConfToken)
+                objCollection = New EntityCollection(ObjectName, Nothing, GlobalVars.ConfToken)
                 Dim p As New EntityObject(PresetToken.PresetsCollection, PresetToken.PresetName & SQLUtilities.FormatField(GetType(String), PresetId, 0, True, True, "") & PresetToken.PresetsOwner & SQLUtilities.FormatField(GetType(String), objCollection.ChildConfiguration.ObjectName, 0, True, True, ""), GlobalVars.ConfToken)
                 onlyWhere = GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(p(PresetToken.PresetsWhere).ToString())
                 If Not Util.IsBlank(onlyWhere) Then
@@ -85,7 +84,7 @@ Public Class List
 
             If Not Util.IsBlank(SearchId) AndAlso Not FilterValues Is Nothing Then
                 Dim SearchObject = New EntityObject(SearchToken.Searches, SearchToken.SearchIdFilter & SQLUtilities.FormatField(GetType(String), SearchId, 0, True, True, ""), GlobalVars.ConfToken) 'the search id is carried as string, not as integer
-                onlyWhere = Search.GetSearchWhere(CStr(SearchId), SearchObject(SearchToken.SearchWhere).ToString(), FilterValues, origInfo, GlobalVars.ConfToken.UserSecurity.UserId)
+                onlyWhere = Search.GetSearchWhere(CStr(SearchId), SearchObject(SearchToken.SearchWhere).ToString(), FilterValues, ObjectName, GlobalVars.ConfToken.UserSecurity.UserId)
                 If Not Util.IsBlank(onlyWhere) Then
                     If Util.IsBlank(origWhere) Then
                         origWhere = onlyWhere
@@ -106,8 +105,8 @@ Public Class List
             Dim result As New ListHelper
             Dim Collection As EntityCollection = Nothing
             'Load List of templates
-            If Not Util.IsBlank(origInfo) AndAlso GlobalVars.ConfToken.ObjectsConfiguration(origInfo).IsCollection Then
-                Collection = New Objects.EntityCollection(origInfo, origWhere, GlobalVars.ConfToken)
+            If Not Util.IsBlank(ObjectName) AndAlso GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).IsCollection Then
+                Collection = New Objects.EntityCollection(ObjectName, origWhere, GlobalVars.ConfToken)
                 Dim dm As New DataManager(Collection.Configuration.ConnStringId, False, Nothing)
 
                 If Util.IsBlank(ModuleDef.TemplateId) Then
@@ -126,8 +125,8 @@ Public Class List
             End If
             If Mode = "edit" Then
                 result.Template = Collection.GetDefaultEditListTemplate(Page, PageSize.Value, AdditionalWhere, OrderInfo, "")
-                For Each Property1 As ObjectProperty In Collection.Properties.Values
-                    Property1.LoadListValues(GlobalVars.ConfToken)
+                For Each prop As ObjectProperty In Collection.Properties.Values
+                    prop.LoadListValues(GlobalVars.ConfToken)
                 Next
                 result.Properties = Collection.Properties
                 result.CanInsert = Collection.CanInsert
@@ -163,7 +162,7 @@ Public Class List
                     sql = SQLUtilities.AddWhere(sql, AdditionalWhere, True)
                 End If
 
-                If ModuleDef.TypeId.ToLower() = "collection" AndAlso Not Util.IsBlank(origWhere) AndAlso Not Util.IsBlank(origInfo) Then
+                If ModuleDef.TypeId.ToLower() = "collection" AndAlso Not Util.IsBlank(origWhere) AndAlso Not Util.IsBlank(ObjectName) Then
                     sql = SQLUtilities.AddWhere(sql, origWhere, True)
                 End If
 
@@ -222,8 +221,8 @@ Public Class List
                     .Description = ModuleDef.Descrip
                 End With
             End If
-            result.SearchSettings = If(Not Util.IsBlank(origInfo), LoadFilters(origInfo), New SearchSettingsCollection)
-            result.SavedSearches = LoadUserSavedSearches(origInfo)
+            result.SearchSettings = If(Not Util.IsBlank(ObjectName), LoadFilters(ObjectName), New SearchSettingsCollection)
+            result.SavedSearches = LoadUserSavedSearches(ObjectName)
             result.Pager = ModuleDef.Pager
             If Not ModuleDef.Toolbar Is Nothing AndAlso Not Collection Is Nothing Then result.Buttons = Collection.GetToolBar(ModuleDef.Toolbar, Defaults)
             If Not ModuleDef.GridBar Is Nothing AndAlso Not Collection Is Nothing Then
@@ -232,7 +231,7 @@ Public Class List
             If Not ModuleDef.Toolbar Is Nothing AndAlso Not Collection Is Nothing Then result.Presets = GetPresetForToolbar(Collection)
             If Not result.Template Is Nothing AndAlso Not Collection Is Nothing Then result.TemplateToolbarCollection = ParseToolbars(result.Template, Collection)
 
-            result.ObjectName = origInfo
+            result.ObjectName = ObjectName
             If Not result.Buttons Is Nothing AndAlso ModuleDef.TypeId.ToLower() = "collection" AndAlso Util.IsBlank(result.ObjectName) Then
                 For Each button As ToolBarButton In result.Buttons.Values
                     If button.TypeId = ToolbarToken.Create Then
@@ -254,14 +253,14 @@ Public Class List
             If Not Collection Is Nothing Then result.Title = tr.Translate(Collection.Description, eTranslation_Areas.Title)
             result.Searcher = ModuleDef.Searcher
             'Clean-up tabledata
-            If Not Util.IsBlank(origInfo) Then
-                result.Template.TableData = SetTableDataKeys(result.Template.TableData, origInfo, result.Template.IsDefaultGrid)
+            If Not Util.IsBlank(ObjectName) Then
+                result.Template.TableData = SetTableDataKeys(result.Template.TableData, ObjectName, result.Template.IsDefaultGrid)
                 result.Template.RemoveKeys = result.Template.IsDefaultGrid
                 'get childobjectname in case the origname is a collection in order to use it for new 
-                If GlobalVars.ConfToken.ObjectsConfiguration(origInfo).IsCollection Then
-                    result.ChildObjectName = GlobalVars.ConfToken.ObjectsConfiguration(origInfo).DefaultChild
+                If GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).IsCollection Then
+                    result.ChildObjectName = GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).DefaultChild
                 Else
-                    result.ChildObjectName = origInfo
+                    result.ChildObjectName = ObjectName
                 End If
             End If
 
@@ -295,12 +294,11 @@ Public Class List
             End If
             'get moduleinfo
             Dim ModuleDef As ModuleDefinition = Utils.GetModuleInfo(ObjectName, ObjectWhere, ModuleName, PageName, Nothing)
-            Dim origInfo As String = ObjectName
             Dim origWhere As String = ObjectWhere
             Dim onlyWhere As String = ConstantData.Empty
             If Not Util.IsBlank(SearchId) AndAlso Not FilterValues Is Nothing Then
                 Dim SearchObject = New EntityObject(SearchToken.Searches, SearchToken.SearchIdFilter & SQLUtilities.FormatField(GetType(String), SearchId, 0, True, True, ""), GlobalVars.ConfToken) 'the search id is carried as string, not as integer
-                onlyWhere = Search.GetSearchWhere(CStr(SearchId), SearchObject(SearchToken.SearchWhere).ToString(), FilterValues, origInfo, GlobalVars.ConfToken.UserSecurity.UserId)
+                onlyWhere = Search.GetSearchWhere(CStr(SearchId), SearchObject(SearchToken.SearchWhere).ToString(), FilterValues, ObjectName, GlobalVars.ConfToken.UserSecurity.UserId)
                 If Not Util.IsBlank(onlyWhere) Then
                     If Util.IsBlank(origWhere) Then
                         origWhere = onlyWhere
@@ -318,29 +316,29 @@ Public Class List
             Dim result As New ListHelper
             Dim Collection As EntityCollection = Nothing
             'Load List of templates
-            If Not Util.IsBlank(origInfo) AndAlso GlobalVars.ConfToken.ObjectsConfiguration(origInfo).IsCollection Then
-                Collection = New Objects.EntityCollection(origInfo, origWhere, GlobalVars.ConfToken)
+            If Not Util.IsBlank(ObjectName) AndAlso GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).IsCollection Then
+                Collection = New Objects.EntityCollection(ObjectName, origWhere, GlobalVars.ConfToken)
                 result.ViewList = Collection.GetBasicViewList()
             End If
             If Collection Is Nothing Then
                 Throw New LocalizedException(My.Resources.InvalidModuleDefinition, LocalizedException.SeverityTypes.Warning, Nothing)
             End If
             result.Template = Collection.GetTemplateType(TemplateType.Search, Page, PageSize, AdditionalWhere, OrderInfo, "", False, Nothing)
-            result.SearchSettings = If(Not Util.IsBlank(origInfo), LoadFilters(origInfo), New SearchSettingsCollection)
+            result.SearchSettings = If(Not Util.IsBlank(ObjectName), LoadFilters(ObjectName), New SearchSettingsCollection)
             result.Pager = ModuleDef.Pager
             If Not ModuleDef.Toolbar Is Nothing AndAlso Not Collection Is Nothing Then result.Buttons = Collection.GetToolBar(ModuleDef.Toolbar, Nothing)
             If Not ModuleDef.GridBar Is Nothing AndAlso Not Collection Is Nothing Then
                 result.RowButtons = Collection.GetToolBar(ModuleDef.GridBar, Nothing)
             End If
             If Not ModuleDef.Toolbar Is Nothing AndAlso Not Collection Is Nothing Then result.Presets = GetPresetForToolbar(Collection)
-            result.ObjectName = origInfo
+            result.ObjectName = ObjectName
             result.ObjectWhere = origWhere
             result.Title = ModuleDef.Title
             If Not Collection Is Nothing Then result.Title = Collection.Description
             result.Searcher = ModuleDef.Searcher
             'Clean-up tabledata
-            If Not Util.IsBlank(origInfo) Then
-                result.Template.TableData = SetTableDataKeys(result.Template.TableData, origInfo, False)
+            If Not Util.IsBlank(ObjectName) Then
+                result.Template.TableData = SetTableDataKeys(result.Template.TableData, ObjectName, False)
                 result.Template.RemoveKeys = False
             End If
 
@@ -369,10 +367,10 @@ Public Class List
             Dim i As Integer = 0
             For Each setting As SearchSettings In result.Values
                 Dim properties As New SearchPropertyCollection
-                For Each property1 As KeyValuePair(Of String, SearchProperty) In setting.Properties
-                    If GlobalVars.ConfToken.UserSecurity.CanViewFilterProperty(setting.SearchId, property1.Value.ObjectName, property1.Value.PropertyName) Then
-                        properties.Add(property1.Key, property1.Value)
-                        If Util.IsBlank(property1.Value.Config) Then property1.Value.Config = GetObjectPropertyConfiguration(property1.Value.ObjectName, property1.Value.PropertyName)
+                For Each prop As KeyValuePair(Of String, SearchProperty) In setting.Properties
+                    If GlobalVars.ConfToken.UserSecurity.CanViewFilterProperty(setting.SearchId, prop.Value.ObjectName, prop.Value.PropertyName) Then
+                        properties.Add(prop.Key, prop.Value)
+                        If Util.IsBlank(prop.Value.Config) Then prop.Value.Config = GetObjectPropertyConfiguration(prop.Value.ObjectName, prop.Value.PropertyName)
                     End If
                 Next
                 localResult.Values.ElementAtOrDefault(i).Properties = properties
@@ -592,11 +590,11 @@ Public Class List
         Dim connId As String = ConstantData.Empty
         Try
             Dim enc As New Encryption
-            Dim Property1 As Object
+            Dim uniqueIdProperty As Object
             If GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).IsCollection Then
-                Property1 = GlobalVars.ConfToken.ObjectsConfiguration(GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).DefaultChild).UniqueIdentifier
+                uniqueIdProperty = GlobalVars.ConfToken.ObjectsConfiguration(GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).DefaultChild).UniqueIdentifier
             Else
-                Property1 = GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).UniqueIdentifier
+                uniqueIdProperty = GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).UniqueIdentifier
             End If
             For Each basecol As BaseCollection In TableData
                 Dim FinalObject As String = ConstantData.Empty
@@ -612,8 +610,8 @@ Public Class List
                     FinalObject = ObjectName
                 End If
                 Dim UniqueIdValue As Object = Nothing
-                If Not Util.IsBlank(Property1) AndAlso basecol.Keys.Contains(Property1.ToString) Then
-                    UniqueIdValue = basecol(Property1.ToString)
+                If Not Util.IsBlank(uniqueIdProperty) AndAlso basecol.Keys.Contains(uniqueIdProperty.ToString) Then
+                    UniqueIdValue = basecol(uniqueIdProperty.ToString)
                 End If
 
                 Dim sb As New StringBuilder()
@@ -686,8 +684,8 @@ Public Class List
             parts.Add(ConstantData.GroupFooter & grouping.Key, regexps.Matches(template.GroupList(grouping.Key).Footer))
         Next
 
-        For Each basse As KeyValuePair(Of String, Object) In parts
-            For Each match As Text.RegularExpressions.Match In basse.Value
+        For Each part As KeyValuePair(Of String, Object) In parts
+            For Each match As Text.RegularExpressions.Match In part.Value
                 Dim var As String = match.Value.TrimStart("{"c).TrimEnd("}"c)
                 If var.Contains(ConstantData.Toolbar) Then
                     Dim modid As String = var.Split("|"c)(1)

@@ -42,8 +42,7 @@ Public Class Menu
     Public Shared Function setFavorites(sArray() As String) As Boolean
         Using dm = New DataManager(GlobalVars.ConfToken.UserSecurity.ConnectionStrings(GlobalVars.ConfToken.UserSecurity.EntityDbConnId).ConnString, GlobalVars.ConfToken.UserSecurity.ConnectionStrings(GlobalVars.ConfToken.UserSecurity.EntityDbConnId).DBType)
 
-        Dim delallCommand As String = ConstantData.SQLDeleteFromFavorites
-        dm.Execute(delallCommand, Nothing)
+        dm.Execute(ConstantData.SQLDeleteFromFavorites, Nothing)
 
         Dim insertCommand As String = ConstantData.Empty
         Dim success As Boolean = True
@@ -59,7 +58,6 @@ Public Class Menu
     End Function
 
     Public Shared Function setFavorite(id As String, modulename As String) As Boolean
-        Dim result As Boolean
         Dim dm As DataManager = Nothing
         Dim insertCommand As String = ConstantData.Empty
         Try

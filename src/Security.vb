@@ -9,17 +9,13 @@ Imports OBRIVIA.Objects.Settings
 
 Public Class Security
     Public Shared Function checkUserPassword(ByVal ChangePassword As Boolean, ByVal ConPassword As String) As Boolean
-        Dim Result As Boolean
         GlobalVars.ConfToken.UserSecurity.checkUserPassword(ChangePassword, ConPassword)
-        Result = True
-        Return Result
+        Return True
     End Function
     Public Shared Function getChangePasswordScript(ByVal Current As String, ByVal Pass1 As String, ByVal Pass2 As String) As BaseCollection
-        Dim Result As BaseCollection = GlobalVars.ConfToken.UserSecurity.getChangePasswordScript(Current, Pass1, Pass2)
-        Return Result
+        Return GlobalVars.ConfToken.UserSecurity.getChangePasswordScript(Current, Pass1, Pass2)
     End Function
     Public Shared Function getUserEditScript(ByVal NewMode As Boolean, ByVal Password1 As String, ByVal Password2 As String, ByVal Tpl As String) As BaseCollection
-        Dim Result As BaseCollection = GlobalVars.ConfToken.UserSecurity.getEditUserScript(NewMode, Password1, Password2, Tpl)
-        Return Result
+        Return GlobalVars.ConfToken.UserSecurity.getEditUserScript(NewMode, Password1, Password2, Tpl)
     End Function
 End Class

@@ -239,7 +239,7 @@ Public Class Upload
 
         Dim impersonator As OBRIVIA.Security.Impersonate = New OBRIVIA.Security.Impersonate
         Dim dm As Data.DataManager = Nothing
-        Dim filteredOut As Boolean = False
+        Dim extensionAllowed As Boolean = False
         Try
 
             If ObjectName IsNot Nothing Then
@@ -251,12 +251,12 @@ Public Class Upload
                 Dim ext As String = Name.Substring(Name.LastIndexOf(StringTable.GetText287())).ToLower
 
                 If allowedExts.Contains(ext) Or exts = StringTable.GetText288() Then
-                    filteredOut = True
+                    extensionAllowed = True
                 Else
-                    filteredOut = False
+                    extensionAllowed = False
                 End If
 
-                If filteredOut Then
+                If extensionAllowed Then
                     Dim result As New UploadResult
                     If Name.EndsWith(StringTable.CachedString892()) Then
                         Throw New LocalizedException(StringTable.CachedString893(), LocalizedException.SeverityTypes.High, Nothing)
@@ -275,7 +275,7 @@ Public Class Upload
                 End If
 
             Else ' *** FN para subir a rutas de proyecto
-                If filteredOut Then
+                If extensionAllowed Then
                     Dim result As New UploadResult
                     If Name.EndsWith(StringTable.CachedString892()) Then
                         Throw New LocalizedException(StringTable.CachedString893(), LocalizedException.SeverityTypes.High, Nothing)
