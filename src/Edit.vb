@@ -271,11 +271,11 @@ Public Class Edit
                 Return lst
 
             Case eProcessType.SQL
-                Dim Mode As String
+                Dim objName As String
                 If Not IsNothing(Action.Entity) Then
-                    Mode = Action.Entity.Name
+                    objName = Action.Entity.Name
                 Else
-                    Mode = Action.ObjectName
+                    objName = Action.ObjectName
                 End If
 
 
@@ -283,7 +283,7 @@ Public Class Edit
                 Dim w As XmlWriter = XmlWriter.Create(sb)
 
                 w.WriteStartElement("form")
-                w.WriteAttributeString(KEYWORD_NAME, Mode)
+                w.WriteAttributeString(KEYWORD_NAME, objName)
 
 
                 For Each item As KeyValuePair(Of String, Object) In Action.FormValues
@@ -393,7 +393,6 @@ Public Class Edit
 
             If Not Util.IsBlank(ObjectName) Then
 
-                Dim objcleanName As String = ObjectName
                 If ObjectWhere Is Nothing Then ObjectWhere = ""
 
                 Dim objName As String = Module_Config.ObjectName
@@ -403,7 +402,7 @@ Public Class Edit
 
 
                 If objName.ToLower = StringTable.GetText014() Then
-                    objName = objcleanName
+                    objName = ObjectName
                 End If
 
                 If objWhere.ToLower = ParentWhereVar Then objWhere = ObjectWhere
@@ -412,7 +411,7 @@ Public Class Edit
                     If GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).IsCollection Then
                         If objName.Contains(ParentCurrentOwnerVar) Then objName = GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(objName)
                     Else
-                        Dim ent As New EntityObject(objcleanName, ObjectWhere, GlobalVars.ConfToken)
+                        Dim ent As New EntityObject(ObjectName, ObjectWhere, GlobalVars.ConfToken)
                         If objName.Contains(ParentCurrentOwnerVar) Then objName = ent.ParseString(objName, False)
                     End If
 
@@ -495,15 +494,15 @@ Public Class Edit
     End Function
 
     Private Shared Function GetReportTemplate(obj As EntityObject) As Template
-        Dim Mode As String = ""
+        Dim objName As String = ""
 
         Try
-            If Not Util.IsBlank(obj) Then Mode = obj.Name
+            If Not Util.IsBlank(obj) Then objName = obj.Name
 
             Dim basicGeneric As DefaultTemplate = GlobalVars.ConfToken.EnvironmentSettings.DefaultTemplates("BasicGeneric")
 
             Dim newTemplate As New Template With {.Id = "basic_generic_template",
-                                                   .ObjectName = Mode,
+                                                   .ObjectName = objName,
                                                    .TemplateType = basicGeneric.TemplateType,
                                                    .Body = basicGeneric.Body,
                                                    .Footer = basicGeneric.Footer,
@@ -514,7 +513,7 @@ Public Class Edit
 
             Return newTemplate
         Catch ex As Exception
-            Throw New LocalizedException(ex, StringTable.GetText065(), New String() {Mode})
+            Throw New LocalizedException(ex, StringTable.GetText065(), New String() {objName})
         End Try
     End Function
 
@@ -539,7 +538,6 @@ Public Class Edit
 
             If Not Util.IsBlank(ObjectName) Then
 
-                Dim objcleanName As String = ObjectName
                 If ObjectWhere Is Nothing Then ObjectWhere = ""
 
                 Dim objName As String = Module_Config.ObjectName
@@ -549,7 +547,7 @@ Public Class Edit
 
 
                 If objName.ToLower = StringTable.GetText014() Then
-                    objName = objcleanName
+                    objName = ObjectName
                 End If
 
                 If objWhere.ToLower = ParentWhereVar Then objWhere = ObjectWhere
@@ -558,7 +556,7 @@ Public Class Edit
                     If GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).IsCollection Then
                         If objName.Contains(ParentCurrentOwnerVar) Then objName = GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(objName)
                     Else
-                        Dim ent As New EntityObject(objcleanName, ObjectWhere, GlobalVars.ConfToken)
+                        Dim ent As New EntityObject(ObjectName, ObjectWhere, GlobalVars.ConfToken)
                         If objName.Contains(ParentCurrentOwnerVar) Then objName = ent.ParseString(objName, False)
                     End If
 
@@ -702,13 +700,13 @@ Public Class Edit
     End Function
 
     Private Shared Function GetProcessTemplate(obj As EntityObject) As Template
-        Dim Mode As String = ""
+        Dim objName As String = ""
 
         Try
             Dim basicGeneric As DefaultTemplate = GlobalVars.ConfToken.EnvironmentSettings.DefaultTemplates(StringTable.GetText074())
-            If Not Util.IsBlank(obj) Then Mode = obj.Name
+            If Not Util.IsBlank(obj) Then objName = obj.Name
             Dim newTemplate As New Template With {.Id = "basic_generic_template",
-                                                   .ObjectName = Mode,
+                                                   .ObjectName = objName,
                                                    .TemplateType = basicGeneric.TemplateType,
                                                    .Body = basicGeneric.Body,
                                                    .Footer = basicGeneric.Footer,
@@ -719,7 +717,7 @@ Public Class Edit
 
             Return newTemplate
         Catch ex As Exception
-            Throw New LocalizedException(ex, StringTable.GetText075(), New String() {Mode})
+            Throw New LocalizedException(ex, StringTable.GetText075(), New String() {objName})
         End Try
     End Function
 
@@ -1182,12 +1180,12 @@ Public Class Edit
         Dim ConnString As String = ""
         Try
             If GlobalVars.ConfToken.UserSecurity.IsDesigner Then
-                Dim PosiYactual As Integer = 0
+                Dim PosiXactual As Integer = 0
                 Dim PosiIncremental As Integer = 0
                 If GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).IsCollection Then
                     For Each item1 As ObjectProperty In GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).Properties.Values
-                        If item1.HasDefinition AndAlso item1.PositionX > PosiYactual Then
-                            PosiYactual = item1.PositionX + 1
+                        If item1.HasDefinition AndAlso item1.PositionX > PosiXactual Then
+                            PosiXactual = item1.PositionX + 1
                         End If
                     Next
                 Else
@@ -1210,9 +1208,9 @@ Public Class Edit
                 dao.Item("Offline") = GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).Offline
 
                 If GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).IsCollection Then
-                    dao.Item("PositionX") = PosiYactual
+                    dao.Item("PositionX") = PosiXactual
                     dao.Item("PositionY") = 0
-                    PosiYactual += 1
+                    PosiXactual += 1
                 Else
                     dao.Item("PositionX") = 0
                     dao.Item("PositionY") = PosiIncremental
@@ -1239,12 +1237,12 @@ Public Class Edit
     Public Shared Function AddNewProperties(ObjectName As String, Properties() As String) As Boolean
         Try
             If GlobalVars.ConfToken.UserSecurity.IsDesigner Then
-                Dim PosiYactual As Integer = 0
+                Dim PosiXactual As Integer = 0
                 Dim PosiIncremental As Integer = 0
                 If GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).IsCollection Then
                     For Each item1 As ObjectProperty In GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).Properties.Values
-                        If item1.HasDefinition AndAlso item1.PositionX > PosiYactual Then
-                            PosiYactual = item1.PositionX + 1
+                        If item1.HasDefinition AndAlso item1.PositionX > PosiXactual Then
+                            PosiXactual = item1.PositionX + 1
                         End If
                     Next
                 Else
@@ -1278,9 +1276,9 @@ Public Class Edit
 
                         GetAddFieldInfo(SetupDao, dao, ObjectName, p)
 
-                        dao.Item("PositionX") = PosiYactual
+                        dao.Item("PositionX") = PosiXactual
                         dao.Item("PositionY") = 0
-                        PosiYactual += 1
+                        PosiXactual += 1
                     Else
                         dao.Item("PositionX") = 0
                         dao.Item("PositionY") = PosiIncremental
@@ -1466,9 +1464,9 @@ Public Class Edit
 
 
                 Dim Enc As New Encryption
-                For Each pca As FormAction In mylist
-                    If pca.changeSQL AndAlso Not Util.IsBlank(pca.newSQL) Then
-                        pca.newSQL = Enc.Encrypt(pca.newSQL)
+                For Each act As FormAction In mylist
+                    If act.changeSQL AndAlso Not Util.IsBlank(act.newSQL) Then
+                        act.newSQL = Enc.Encrypt(act.newSQL)
                     End If
                 Next
 
