@@ -313,7 +313,7 @@ Public Class DocumentManager
             Dim _uniqueName As Integer
             Dim DocumentBoxPath As String
             Dim DocumentExtension As String
-            Dim DocumentNameWithExt As String
+            Dim DocumentNameWithoutExt As String
             Dim DocumentPath As String
             Dim _suffix As String
             Dim _regexChars As New System.Text.RegularExpressions.Regex(RemoveCharsRegex)
@@ -347,7 +347,7 @@ Public Class DocumentManager
 
                         DocumentExtension = DocumentName.Substring(DocumentName.LastIndexOf(ClsDOT)).ToLower
                         DocumentName = _regexChars.Replace(DocumentName.Substring(0, DocumentName.LastIndexOf(ClsDOT)), ClsEmptyString)
-                        DocumentNameWithExt = DocumentName
+                        DocumentNameWithoutExt = DocumentName
 
                         Select Case DocumentType
                             Case eDocumentType.eLocal, eDocumentType.ePhoto
@@ -391,16 +391,16 @@ Public Class DocumentManager
                                     Call System.IO.Directory.CreateDirectory(ConfToken.MapDocumentPath(DocumentBoxPath))
                                 End If
 
-                                While System.IO.File.Exists(ConfToken.MapDocumentPath(DocumentBoxPath & DocumentNameWithExt & DocumentExtension))
+                                While System.IO.File.Exists(ConfToken.MapDocumentPath(DocumentBoxPath & DocumentNameWithoutExt & DocumentExtension))
                                     If IgnoreIfExists Then
                                         Return Doc
                                     End If
 
                                     _uniqueName += 1
-                                    DocumentNameWithExt = DocumentName & ClsUNDERSCORE & _uniqueName
+                                    DocumentNameWithoutExt = DocumentName & ClsUNDERSCORE & _uniqueName
                                 End While
 
-                                DocumentPath = DocumentBoxPath & DocumentNameWithExt & DocumentExtension
+                                DocumentPath = DocumentBoxPath & DocumentNameWithoutExt & DocumentExtension
                                 DownloadLink = DocumentPath
 
                             Case eDocumentType.eAttachment, eDocumentType.eLink, eDocumentType.eCloud, eDocumentType.eWebLink
@@ -412,7 +412,7 @@ Public Class DocumentManager
                         End Select
 
                         Dim _Params As New OBRIVIA.Utilities.General.BaseCollection
-                        _Params.Add(OBRIVIA.Globals.Consts.ClsDOCNAME, DocumentNameWithExt)
+                        _Params.Add(OBRIVIA.Globals.Consts.ClsDOCNAME, DocumentNameWithoutExt)
                         _Params.Add(OBRIVIA.Globals.Consts.DOCEXT, DocumentExtension)
                         _Params.Add(OBRIVIA.Globals.Consts.ClsOBJECTNAME, ObjectName)
                         _Params.Add(OBRIVIA.Globals.Consts.ClsDOCTYPE, DocumentType)
@@ -441,7 +441,7 @@ Public Class DocumentManager
                             End If
 
                             If (DownloadLink.Contains(ClsDOT)) Then
-                                Doc.extension = DownloadLink.ToString().Substring(DownloadLink.ToString().LastIndexOf(ClsDOT))
+                                Doc.extension = DownloadLink.Substring(DownloadLink.LastIndexOf(ClsDOT))
                             End If
 
                             Dim _download As New Download With {
@@ -452,7 +452,7 @@ Public Class DocumentManager
 
                             Doc.downloadLink = _download.GetLink()
                             Doc.path = _download.GetLink()
-                            Doc.name = DocumentNameWithExt
+                            Doc.name = DocumentNameWithoutExt
                             Doc.documentType = DocumentType
 
                             For Each dr As DataRow In _ret.Rows
@@ -514,9 +514,9 @@ Public Class DocumentManager
                 Dim _ext As String = DocumentName.Substring(DocumentName.LastIndexOf(OBRIVIA.Globals.Consts.ClsDOT)).ToLower
 
                 If arrAllowedFiles.Contains(_ext) Or _allowedFiles = ClsEmptyExtension Then
-                    Dim names As String = DocumentName.Substring(DocumentName.LastIndexOf(OBRIVIA.Globals.Consts.ClsDOT) + 1)
+                    Dim extension As String = DocumentName.Substring(DocumentName.LastIndexOf(OBRIVIA.Globals.Consts.ClsDOT) + 1)
                     docERP.Field(OBRIVIA.Globals.Consts.ClsDOCNAME) = DocumentName
-                    docERP.Field(OBRIVIA.Globals.Consts.ClsDOCEXTENSION) = GetDocExt(oTrans, names)
+                    docERP.Field(OBRIVIA.Globals.Consts.ClsDOCEXTENSION) = GetDocExt(oTrans, extension)
                     docERP.Field(OBRIVIA.Globals.Consts.ClsCreateDate) = DateAndTime.Now
                     If Not Util.IsBlank(CategoryId) Then
                         docERP.Field(OBRIVIA.Globals.Consts.ClsCateg) = CategoryId
@@ -528,7 +528,7 @@ Public Class DocumentManager
 
                     If docERP.Insert Then
                         Dim docFlex As New EntityObject(OBRIVIA.Globals.Consts.ClsEntityDocumentFlex, ConfToken, oTrans)
-                        Dim docBoxID As String = (docERP.Field(OBRIVIA.Globals.Consts.ClsDOCGUID)).ToString & ClsUniqueSeparator & names
+                        Dim docBoxID As String = (docERP.Field(OBRIVIA.Globals.Consts.ClsDOCGUID)).ToString & ClsUniqueSeparator & extension
                         docFlex.Field(OBRIVIA.Globals.Consts.ClsDOCGUID) = docERP.Field(OBRIVIA.Globals.Consts.ClsDOCGUID)
                         docFlex.Field(OBRIVIA.Globals.Consts.ClsDOCORIGIN) = ClsDocOrigin
                         docFlex.Field(OBRIVIA.Globals.Consts.ClsInProgress) = True
@@ -544,12 +544,12 @@ Public Class DocumentManager
                             If docBoxFlexChild.Insert() Then
                                 Dim documentPath As String = GetDocWithExt(oTrans, docBoxID)
                                 Try
-                                    Dim dbBoxParentId As String = documentPath.Substring(0, documentPath.LastIndexOf(OBRIVIA.Globals.Consts.ClsSlash) + 1)
+                                    Dim documentFolder As String = documentPath.Substring(0, documentPath.LastIndexOf(OBRIVIA.Globals.Consts.ClsSlash) + 1)
                                     Dim _base64bytes As Byte() = System.Convert.FromBase64String(Base64)
                                     _SupraUser.startImpersonation()
 
-                                    If Not IO.Directory.Exists(dbBoxParentId) Then
-                                        Call System.IO.Directory.CreateDirectory(dbBoxParentId)
+                                    If Not IO.Directory.Exists(documentFolder) Then
+                                        Call System.IO.Directory.CreateDirectory(documentFolder)
                                     End If
 
                                     IO.File.WriteAllBytes(documentPath, _base64bytes)
@@ -718,10 +718,10 @@ Public Class DocumentManager
             Dim objDocERP As New EntityObject(OBRIVIA.Globals.Consts.ClsEntityDocumentErp, OBRIVIA.Globals.Consts.DocumentBoxes & SqlEscape(DocumentId) & OBRIVIA.Globals.Consts.OBJECTNAME & objDoc(OBRIVIA.Globals.Consts.ClsOBJECT).ToString & OBRIVIA.Globals.Consts.ClsANDCODOBJERP & SqlEscape(ObjectId) & "'", OBRIVIA.Web.GlobalVars.ConfToken)
 
             If objDocERP.CanDelete() Then
-                Dim _path As DataTable = objDocERP.DataManager.DataTable(String.Format(ClsSQL_RemoveDocumentERP001, SqlEscape(DocumentId)))
+                Dim docPaths As DataTable = objDocERP.DataManager.DataTable(String.Format(ClsSQL_RemoveDocumentERP001, SqlEscape(DocumentId)))
 
                 If objDocERP.Delete Then
-                    For Each dr As DataRow In _path.Rows
+                    For Each dr As DataRow In docPaths.Rows
                         Dim targetFile As String = dr(OBRIVIA.Globals.Consts.ClsDOCPATH).ToString()
 
                         If Util.IsBlank(targetFile) = False AndAlso IO.File.Exists(targetFile) Then My.Computer.FileSystem.DeleteFile(targetFile)
@@ -885,11 +885,8 @@ Public Class DocumentManager
 
     Shared Function GetCategories(Mode As String, Objectname As String) As DocumentManager.CategoryResult()
 
-        Dim _Categories() As CategoryResult
-
         If Objectname = ClsEmptyString Then
-            _Categories = New CategoryResult() {}
-            Return _Categories
+            Return New CategoryResult() {}
         End If
 
         If Mode = DocumentMode.eFLX Then
@@ -971,11 +968,10 @@ Public Class DocumentManager
         Try
 
             Dim _ret As DataTable = New DataManager(OBRIVIA.Globals.Consts.ClsDataManager, False).DataTable(String.Concat(ClsSQL_GetConfiguration001, SqlEscape(ObjectName), ClsParenthesis))
-            Dim result As DocumentManager.ConfigResult
 
             If _ret.Rows.Count > 0 Then
                 With _ret.Rows(0)
-                    result = New ConfigResult With {
+                    Return New ConfigResult With {
                         .StorageMode = _ret.Rows(0)(App.Strings.StringTable.GetText144()).ToString().ToLower(),
                         .dropboxFolderCreate = Convert.ToBoolean(_ret.Rows(0)(ClsdropboxFolderCreate)),
                         .dropboxFolderLink = Convert.ToBoolean(_ret.Rows(0)(ClsdropboxFolderLink)),
@@ -995,7 +991,6 @@ Public Class DocumentManager
                         .ExtensionId = _ret.Rows(0)(ClsExtensionId).ToString().ToLower(),
                         .Extensions = _ret.Rows(0)(ClsExtensions).ToString().ToLower()
                     }
-                    Return result
                 End With
             Else
                 Return Nothing

@@ -31,10 +31,8 @@ Public Class File
 
                 imp.startImpersonation()
 
-                Dim RootPath As String = prop.RootPath
-
-                If Not String.IsNullOrEmpty(RootPath) Then
-                    FileResult.path = Utils.RoothPath(RootPath, prop.RootPathType, Base64, Name, FormValues)
+                If Not String.IsNullOrEmpty(prop.RootPath) Then
+                    FileResult.path = Utils.RoothPath(prop.RootPath, prop.RootPathType, Base64, Name, FormValues)
                 Else
                     FileResult.fileError = True
                     Return FileResult

@@ -44,7 +44,7 @@ Public Class FileBrowser
     End Class
 
     Private Shared Sub Zip(BasePath As String, Path As String, listOfFilesToZip As List(Of String))
-        CheckOnDIrectoryEscape(listOfFilesToZip)
+        CheckOnDirectoryEscape(listOfFilesToZip)
         Dim docGuid = StringTable.GetText229()
         Dim tempFolder = BasePath & Path & docGuid
         Dim tempZip = BasePath & Path & StringTable.GetText230()
@@ -75,10 +75,10 @@ Public Class FileBrowser
         If Directory.Exists(tempFolder) Then Directory.Delete(tempFolder, True)
     End Sub
 
-    Private Shared Sub CheckOnDIrectoryEscape(listOfFilesToZip As List(Of String))
+    Private Shared Sub CheckOnDirectoryEscape(listOfFiles As List(Of String))
         Dim found = 0
-        For Each fileToZip In listOfFilesToZip
-            If fileToZip.Contains(StringTable.GetText232()) Then
+        For Each fileToCheck In listOfFiles
+            If fileToCheck.Contains(StringTable.GetText232()) Then
                 found = found + 1
             End If
         Next
@@ -87,9 +87,9 @@ Public Class FileBrowser
         End If
     End Sub
 
-    Private Shared Sub RemoveDoc(BasePath As String, listOfFilesToZip As List(Of String))
-        CheckOnDIrectoryEscape(listOfFilesToZip)
-        For Each fileToDelete In listOfFilesToZip
+    Private Shared Sub RemoveDoc(BasePath As String, listOfFilesToDelete As List(Of String))
+        CheckOnDirectoryEscape(listOfFilesToDelete)
+        For Each fileToDelete In listOfFilesToDelete
             Dim FullPath = BasePath & fileToDelete
             If IO.File.Exists(FullPath) Then
                 IO.File.Delete(FullPath)
@@ -102,7 +102,7 @@ Public Class FileBrowser
     End Sub
 
     Private Shared Sub CreateFolder(ByVal BasePath As String, ByVal NewFolderName As String)
-        CheckOnDirectoryExceape(NewFolderName)
+        CheckOnDirectoryEscape(NewFolderName)
         Try
             Dim createFullPath = BasePath & StringTable.GetText234() & NewFolderName
             If Directory.Exists(createFullPath) Then
@@ -114,7 +114,7 @@ Public Class FileBrowser
         End Try
     End Sub
 
-    Private Shared Sub CheckOnDirectoryExceape(ByVal Path As String)
+    Private Shared Sub CheckOnDirectoryEscape(ByVal Path As String)
         If Path.Contains(StringTable.GetText232()) Then
             Throw New LocalizedException(StringTable.GetText233(), LocalizedException.SeverityTypes.Error, Nothing)
         End If
@@ -151,7 +151,7 @@ Public Class FileBrowser
                                     ByVal NewFolderName As String,
                                     Optional ByVal Path As String = "") As List(Of DirEntriesResult)
         Try
-            CheckOnDirectoryExceape(Path)
+            CheckOnDirectoryEscape(Path)
             Dim BasePath = GetPath(ObjectName, ObjectWhere, ModuleName)
             If Not Directory.Exists(BasePath) Then
                 Directory.CreateDirectory(BasePath)
@@ -192,7 +192,7 @@ Public Class FileBrowser
             Dim FileResult = New DocumentResult
 
             Dim bytearraycontent As Byte() = Nothing
-            CheckOnDirectoryExceape(CurrentPath & DocumentName)
+            CheckOnDirectoryEscape(CurrentPath & DocumentName)
             Dim BasePath As String = GetPath(ObjectName, ObjectWhere, ModuleName)
             Select Case DocumentType
                 Case StringTable.GetText239(), StringTable.GetText240()
@@ -218,10 +218,10 @@ Public Class FileBrowser
         Dim _impersonate As New Impersonate
         Try
             _impersonate.startImpersonation()
-            CheckOnDirectoryExceape(CurrentPath & DocumentName)
-            Dim BasePath As String = GetPath(ObjectName, ObjectWhere, ModuleName) & CurrentPath & DocumentName
+            CheckOnDirectoryEscape(CurrentPath & DocumentName)
+            Dim FullPath As String = GetPath(ObjectName, ObjectWhere, ModuleName) & CurrentPath & DocumentName
             Dim bytearraycontent = System.Convert.FromBase64String(Base64)
-            Using fs As New FileStream(BasePath, FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
+            Using fs As New FileStream(FullPath, FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                 fs.Write(bytearraycontent, 0, bytearraycontent.Length)
             End Using
             Return True
