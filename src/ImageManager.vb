@@ -37,18 +37,18 @@ Public Class ImageManager
 
     End Function
 
-    Private Shared Function GetImagesELVAVEL(ctObjectId As String, objectName As String, Optional ImageId As String = Nothing, Optional AdditionalWhere As String = Nothing, Optional imageClassId As String = "") As ImageResult()
+    Private Shared Function GetImagesELVAVEL(ObjectId As String, objectName As String, Optional ImageId As String = Nothing, Optional AdditionalWhere As String = Nothing, Optional imageClassId As String = "") As ImageResult()
         Try
             Dim result(-1) As ImageResult
             Dim objImage As New EntityObject(Entities.IMAGES, GlobalVars.ConfToken)
             Dim objEntity As New EntityObject(Entities.ENTITIES, Entities.IMAGES_467 & SqlValue(objectName) & C_WHERE_SQL_DELIMITER, GlobalVars.ConfToken)
             Dim strWhere As String
             Dim objRelation As EntityObject
-            Dim desirableColl As List(Of BaseCollection)
+            Dim tableData As List(Of BaseCollection)
 
-            objRelation = New EntityObject(objectName, objEntity(C_KEY_ID).ToString & C_EQUAL_STR & SqlValue(ctObjectId) & C_WHERE_SQL_DELIMITER, GlobalVars.ConfToken)
+            objRelation = New EntityObject(objectName, objEntity(C_KEY_ID).ToString & C_EQUAL_STR & SqlValue(ObjectId) & C_WHERE_SQL_DELIMITER, GlobalVars.ConfToken)
             If objImage.CanViewCollection AndAlso objRelation.CanView Then
-                strWhere = C_TABLE_ID_COLUMN & C_EQUAL_STR & SqlValue(ctObjectId) & C_WHERE_SQL_DELIMITER & C_AND_LOGIC_OPERATOR & C_COLUMN_ENTITY_NAME & C_EQUAL_STR & SqlValue(objectName) & C_WHERE_SQL_DELIMITER
+                strWhere = C_TABLE_ID_COLUMN & C_EQUAL_STR & SqlValue(ObjectId) & C_WHERE_SQL_DELIMITER & C_AND_LOGIC_OPERATOR & C_COLUMN_ENTITY_NAME & C_EQUAL_STR & SqlValue(objectName) & C_WHERE_SQL_DELIMITER
 
                 If Not IsNothing(ImageId) Then
                     strWhere &= C_AND_LOGIC_OPERATOR & C_COLUMN_IMAGE_IDENTIFIER & C_EQUAL_STR & SqlValue(ImageId) & C_WHERE_SQL_DELIMITER
@@ -61,9 +61,9 @@ Public Class ImageManager
                 Dim objImageColl As New EntityCollection(Entities.IMAGES, strWhere, GlobalVars.ConfToken)
                 Dim counter As Integer = 0
 
-                desirableColl = objImageColl.GetDefaultEditListTemplate(0, 100, C_EMPTY_STR, Nothing, C_EMPTY_STR).TableData
+                tableData = objImageColl.GetDefaultEditListTemplate(0, 100, C_EMPTY_STR, Nothing, C_EMPTY_STR).TableData
 
-                For Each item In desirableColl
+                For Each item In tableData
                     Dim resultItem As New ImageResult
 
                     resultItem.imageId = item(C_COLUMN_IMAGE_IDENTIFIER).ToString
@@ -92,7 +92,7 @@ Public Class ImageManager
                 Return result
             End If
         Catch ex As Exception
-            Sentinel.logControllerErrors(ex, Sentinel.eErrorSeverity.Error, NameOf(GetImages), objectName, ctObjectId, C_DB_MODULE_NAME, Strings.getImages, GlobalVars.ConfToken.UserSecurity.UserName, GlobalVars.ConfToken.UserSecurity.UserId, C_EMPTY_STR)
+            Sentinel.logControllerErrors(ex, Sentinel.eErrorSeverity.Error, NameOf(GetImages), objectName, ObjectId, C_DB_MODULE_NAME, Strings.getImages, GlobalVars.ConfToken.UserSecurity.UserName, GlobalVars.ConfToken.UserSecurity.UserId, C_EMPTY_STR)
             Throw New LocalizedException(ex, Strings.IMAGES_GET_IMAGE, LocalizedException.SeverityTypes.Error, Nothing)
         End Try
     End Function
@@ -105,7 +105,7 @@ Public Class ImageManager
             Dim objEntity As New EntityObject(Entities.ENTITIES, Entities.IMAGES_467 & SqlValue(objectName) & C_WHERE_SQL_DELIMITER, GlobalVars.ConfToken)
             Dim strWhere As String
             Dim objRelation As EntityObject
-            Dim desirableColl As List(Of BaseCollection)
+            Dim tableData As List(Of BaseCollection)
 
             objRelation = New EntityObject(objectName, objEntity(C_KEY_ID).ToString & C_EQUAL_STR & SqlValue(ObjectId) & C_WHERE_SQL_DELIMITER, GlobalVars.ConfToken)
             If objImage.CanViewCollection AndAlso objRelation.CanView Then
@@ -137,9 +137,9 @@ Public Class ImageManager
                 Dim objImageColl As New EntityCollection(Entities.IMAGES_375, strWhere, GlobalVars.ConfToken)
                 Dim counter As Integer = 0
 
-                desirableColl = objImageColl.GetDefaultEditListTemplate(0, 100, C_EMPTY_STR, Nothing, C_EMPTY_STR).TableData
+                tableData = objImageColl.GetDefaultEditListTemplate(0, 100, C_EMPTY_STR, Nothing, C_EMPTY_STR).TableData
 
-                For Each item In desirableColl
+                For Each item In tableData
                     Dim resultItem As New ImageResult
 
                     resultItem.imageId = item(Entities.IMAGES_375_ID).ToString
@@ -147,7 +147,7 @@ Public Class ImageManager
                     resultItem.objectId = item(Entities.IMAGES_375_INT_ID).ToString
                     resultItem.name = item(Entities.IMAGES_375_NAME).ToString
                     resultItem.descrip = item(C_COLUMN_DESCRIPTION).ToString
-                    resultItem.classId = Convert.ToString(item(Entities.IMAGES_375_IMG_CLS).ToString)
+                    resultItem.classId = item(Entities.IMAGES_375_IMG_CLS).ToString
                     resultItem.classDescrip = Convert.ToString(objImage.DataManager.GetValue(String.Format(Enumerations.Entities.IMAGES_CLASSIFICATION_375, SqlValue(item(Entities.IMAGES_375_IMG_CLS).ToString)), Nothing))
                     resultItem.mainImage = Convert.ToBoolean(item(Entities.IMAGES_375_IS_MAIN_IMG).ToString)
                     resultItem.orderNumber = Convert.ToInt16(item(Entities.IMAGES_375_ORDER).ToString)
@@ -200,7 +200,7 @@ Public Class ImageManager
             Dim BinImgContent As Byte()
             Dim fullPath As String
             Dim col As New BaseCollection
-            Dim desirable As New DataTable
+            Dim dt As New DataTable
             Dim result As New ImageResult
             Dim regex As New Regex(STR_REG_EX_NON_ALFN)
 
@@ -306,8 +306,8 @@ Public Class ImageManager
                             col.Add(C_COLUMN_IMAGE_CLASS_IDENTIFIER, imageClassId)
                             col.Add(C_AUX_CREATION_DATE, creationDate)
 
-                            If objZE_IMAGES.DataManager.ExecuteStoredResult(Entities.IMAGES_SET_IMAGE, col, desirable) Then
-                                For Each row As DataRow In desirable.Rows
+                            If objZE_IMAGES.DataManager.ExecuteStoredResult(Entities.IMAGES_SET_IMAGE, col, dt) Then
+                                For Each row As DataRow In dt.Rows
 
                                     result.imageId = row(C_COLUMN_IMAGE_IDENTIFIER).ToString
                                     result.objectName = row(C_COLUMN_ENTITY_NAME).ToString
@@ -524,7 +524,7 @@ Public Class ImageManager
 
             Dim path As String
             Dim col As New BaseCollection
-            Dim desirable As New DataTable
+            Dim dt As New DataTable
             Dim result As New ImageResult
 
             SecImpersonator.startImpersonation()
@@ -537,8 +537,8 @@ Public Class ImageManager
 
                 col.Add(C_COLUMN_IMAGE_IDENTIFIER, Guid.Parse(ImageId))
 
-                If objImages.DataManager.ExecuteStoredResult(IMAGES_DELETE, col, desirable) Then
-                    For Each row As DataRow In desirable.Rows
+                If objImages.DataManager.ExecuteStoredResult(IMAGES_DELETE, col, dt) Then
+                    For Each row As DataRow In dt.Rows
                         result.imageId = row(C_COLUMN_IMAGE_IDENTIFIER).ToString
                         result.imageError = False
 
@@ -569,8 +569,6 @@ Public Class ImageManager
         Dim intdbMgr As DataManager = Nothing
 
         Try
-            Dim col As New BaseCollection
-            Dim desirable As New DataTable
             Dim objImages As EntityObject
             Dim objEntity As EntityObject
             Dim objImg As String
@@ -658,13 +656,13 @@ Public Class ImageManager
             objRelation = New EntityObject(objImages.Item(C_COLUMN_ENTITY_NAME).ToString, objEntity.Item(C_KEY_ID).ToString & C_EQUAL_STR & SqlValue(objImages.Item(C_COLUMN_TABLE_IDENTIFIER).ToString) & C_WHERE_SQL_DELIMITER, GlobalVars.ConfToken)
 
             If objImages.CanUpdate AndAlso objRelation.CanView Then
-                Dim objImageName = objImages.Item(C_COLUMN_ENTITY_NAME).ToString
+                Dim ownerObjectName = objImages.Item(C_COLUMN_ENTITY_NAME).ToString
                 Dim tableId = objImages.Item(C_COLUMN_TABLE_IDENTIFIER).ToString
 
                 objImages(C_COLUMN_MAIN_IMAGE) = MainImage
                 objImages(C_COLUMN_ORDER_NUMBER) = OrderNumber
                 If objImages.Update(True, Nothing, Nothing) Then
-                    result.imageId = Convert.ToString(objImages.DataManager.GetValue(String.Format(Enumerations.Entities.IMAGES_469, SqlValue(objImageName), SqlValue(tableId)), Nothing))
+                    result.imageId = Convert.ToString(objImages.DataManager.GetValue(String.Format(Enumerations.Entities.IMAGES_469, SqlValue(ownerObjectName), SqlValue(tableId)), Nothing))
                     Return result
                 Else
                     result.imageError = True
@@ -1086,11 +1084,9 @@ Public Class ImageManager
             Dim intdbMgr As New DataManager(C_DB_MODULE_NAME, False, Nothing)
 
             Dim objResult As DataTable = intdbMgr.DataTable(ENTITYINSTANCE_SELECT & SqlValue(objectName) & C_AND_CLAUSE_NOT_INTERNAL_USER, Nothing)
-            Dim objEntInstance As ObjectMapping = Nothing
 
             If objResult.Rows.Count > 0 Then
-                objEntInstance = New ObjectMapping With {.ObjectType = objResult.Rows.Item(0).Item(Entities.ENTITIES_INT_NAME).ToString().ToLower(), .EntityName = objResult.Rows.Item(0).Item(C_COLUMN_TABLE_NAME).ToString().ToLower}
-                Return objEntInstance
+                Return New ObjectMapping With {.ObjectType = objResult.Rows.Item(0).Item(Entities.ENTITIES_INT_NAME).ToString().ToLower(), .EntityName = objResult.Rows.Item(0).Item(C_COLUMN_TABLE_NAME).ToString().ToLower}
             Else
                 Return Nothing
             End If

@@ -123,28 +123,28 @@ Public Class ImageRecognitionManager
 
             If objCfgEntity.CanInsert AndAlso objCfgEntityToMap.CanView Then
 
-                Dim ext As String = Convert.ToString(objCfgEntity.DataManager.GetValue($"SELECT [allowedExtensions] FROM ImageEntityConfiguration where name='{Replace(ObjectName, "'", "''")}'", Nothing))
+                Dim allowedExtensions As String = Convert.ToString(objCfgEntity.DataManager.GetValue($"SELECT [allowedExtensions] FROM ImageEntityConfiguration where name='{Replace(ObjectName, "'", "''")}'", Nothing))
 
-                Dim allExt As String() = ext.ToLower().Split("|"c)
-                Dim tmpName As String
+                Dim allExt As String() = allowedExtensions.ToLower().Split("|"c)
+                Dim extension As String
                 If Name.LastIndexOf(".") = -1 Then
-                    tmpName = ".png"
+                    extension = ".png"
                 Else
-                    tmpName = Name.Substring(Name.LastIndexOf(".")).ToLower()
+                    extension = Name.Substring(Name.LastIndexOf(".")).ToLower()
                 End If
 
-                If allExt.Contains(tmpName) Or ext = "*" Then
+                If allExt.Contains(extension) Or allowedExtensions = "*" Then
 
                     Dim imageBytes As Byte() = Convert.FromBase64String(Base64)
 
-                    Dim tmp As String
+                    Dim fileExt As String
                     Dim filename As String
                     If Name.LastIndexOf(".") = -1 Then
-                        tmp = ".png"
+                        fileExt = ".png"
                         If Util.IsBlank(Name) Then Name = "NameMissed"
                         filename = Name
                     Else
-                        tmp = Name.Substring(Name.LastIndexOf(".")).ToLower()
+                        fileExt = Name.Substring(Name.LastIndexOf(".")).ToLower()
                         Name = regexName.Replace(Name.Substring(0, Name.LastIndexOf(".")), "")
                         filename = Name
                     End If
@@ -179,7 +179,7 @@ Public Class ImageRecognitionManager
                         End If
 
                         Dim count As Integer
-                        While IO.File.Exists(ConfToken.MapImagePath(dir & filename & tmp))
+                        While IO.File.Exists(ConfToken.MapImagePath(dir & filename & fileExt))
 
                             If IgnoreIfExists Then
                                 imgResult.imageError = False
@@ -191,7 +191,7 @@ Public Class ImageRecognitionManager
 
                         End While
 
-                        Dim fileToWrite As String = dir & filename & tmp
+                        Dim fileToWrite As String = dir & filename & fileExt
                         imageBytes = Utilities.General.Util.RotateAndDeleteExif(imageBytes)
                         IO.File.WriteAllBytes(ConfToken.MapImagePath(fileToWrite), imageBytes)
 
@@ -276,7 +276,7 @@ Public Class ImageRecognitionManager
 
             Dim objEntityImage As New EntityObject("Image", $"id='{Replace(ImageId, "'", "''")}'", ConfToken)
 
-            Dim objEntityToView As New EntityObject("SubentityConfiguration", "name='" & objEntityImage.Item("ownerObjectName").ToString() & "'", ConfToken)
+            Dim objSubEntity As New EntityObject("SubentityConfiguration", "name='" & objEntityImage.Item("ownerObjectName").ToString() & "'", ConfToken)
 
             If objEntityImage.CanDelete() Then
 
@@ -328,9 +328,6 @@ Public Class ImageRecognitionManager
 
             If objEntityImage.CanUpdate AndAlso objEntityToView.CanView Then
 
-                Dim imageName As String = objEntityImage.Item("ownerObjectName").ToString
-                Dim ownerId As String = objEntityImage.Item("ownerObjectId").ToString
-
                 objEntityImage.Item("orderNumber") = OrderNumber
 
                 If (objEntityImage.Update(True, Nothing, Nothing)) Then
@@ -374,9 +371,9 @@ Public Class ImageRecognitionManager
 
             Dim objColImages As New EntityCollection("ImageCollection", strWhere, ConfToken)
 
-            Dim objEntityImage As New EntityObject("SubentityConfiguration", "name='" & Replace(ObjectName.ToString, "'", "''") & "'", ConfToken)
+            Dim objSubEntity As New EntityObject("SubentityConfiguration", "name='" & Replace(ObjectName.ToString, "'", "''") & "'", ConfToken)
 
-            Dim objEntityToView As New EntityObject(ObjectName.ToString, objEntityImage.Item("PrimaryKey").ToString & "='" & Replace(ObjectId.ToString, "'", "''") & "'", ConfToken)
+            Dim objEntityToView As New EntityObject(ObjectName.ToString, objSubEntity.Item("PrimaryKey").ToString & "='" & Replace(ObjectId.ToString, "'", "''") & "'", ConfToken)
 
             For Each objToDelete As EntityObject In objColImages
 
@@ -438,9 +435,9 @@ Public Class ImageRecognitionManager
 
             Dim objColImages As New EntityCollection("ImageCollection", strWhere, ConfToken)
 
-            Dim objEntityImage As New EntityObject("SubentityConfiguration", "name='" & Replace(ObjectName.ToString, "'", "''") & "'", ConfToken)
+            Dim objSubEntity As New EntityObject("SubentityConfiguration", "name='" & Replace(ObjectName.ToString, "'", "''") & "'", ConfToken)
 
-            Dim objEntityToView As New EntityObject(ObjectName.ToString, objEntityImage.Item("PrimaryKey").ToString & "='" & Replace(ObjectId.ToString, "'", "''") & "'", ConfToken)
+            Dim objEntityToView As New EntityObject(ObjectName.ToString, objSubEntity.Item("PrimaryKey").ToString & "='" & Replace(ObjectId.ToString, "'", "''") & "'", ConfToken)
 
             Dim folder As String = ConfToken.MapPath("~/temp_download/")
             Dim filename As String = "Images_" & Format(Now, "ddMMyyyy") & "_" & Format(Now, "HHmmss") & ".zip"
@@ -448,11 +445,11 @@ Public Class ImageRecognitionManager
             Using compressedFileStream As New MemoryStream()
                 Using zipArchive As New System.IO.Compression.ZipArchive(compressedFileStream, System.IO.Compression.ZipArchiveMode.Create, True)
 
-                    For Each objToDelete As EntityObject In objColImages
+                    For Each objToDownload As EntityObject In objColImages
 
-                        If objToDelete.CanView() AndAlso objEntityToView.CanView() Then
+                        If objToDownload.CanView() AndAlso objEntityToView.CanView() Then
 
-                            filePath = ConfToken.MapImagePath(objToDelete.Item("path").ToString())
+                            filePath = ConfToken.MapImagePath(objToDownload.Item("path").ToString())
 
                             If IO.File.Exists(filePath) Then
                                 zipArchive.CreateEntryFromFile(filePath, Path.GetFileName(filePath))
