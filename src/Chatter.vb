@@ -41,7 +41,7 @@ Public Class Chatter
                 For Each ch As DataRow In dt.Rows
                     If IsDBNull(ch(StringTable.LookupString717())) Then
                         ch(StringTable.LookupString718()) = Convert.ToString(ch(StringTable.LookupString719()))
-                        ch(StringTable.LookupString720()) = Convert.ToString(StringTable.LookupString721())
+                        ch(StringTable.LookupString720()) = StringTable.LookupString721()
                     End If
 
                     result.Add(New MessageResult() With {
@@ -103,7 +103,7 @@ Public Class Chatter
                         Next
                     End If
 
-                    Dim dt As DataTable = data.GetDataView(StringTable.LookupString715(), 0, 5000, String.Format(StringTable.LookupString733(), CType(data(StringTable.LookupString722()), Object).ToString), StringTable.GetText002(), StringTable.GetText002(), Nothing)
+                    Dim dt As DataTable = data.GetDataView(StringTable.LookupString715(), 0, 5000, String.Format(StringTable.LookupString733(), data(StringTable.LookupString722()).ToString), StringTable.GetText002(), StringTable.GetText002(), Nothing)
                     Dim ch As New MessageResult
                     If dt.Rows.Count > 0 Then
                         ch = New MessageResult() With {
@@ -214,7 +214,7 @@ Public Class Chatter
                             DocumentManager.SetDocument(StringTable.LookupString714(), data(StringTable.LookupString722()).ToString, att.name, StringTable.GetText239(), att.base64, Nothing, Nothing, Nothing, StringTable.LookupString732(), False, False, GlobalVars.ConfToken, StringTable.GetText002())
                         Next
                     End If
-                    Dim dt As DataTable = data.GetDataView(StringTable.LookupString715(), 0, 5000, String.Format(StringTable.LookupString733(), CType(data(StringTable.LookupString722()), Object).ToString), StringTable.GetText002(), StringTable.GetText002(), Nothing)
+                    Dim dt As DataTable = data.GetDataView(StringTable.LookupString715(), 0, 5000, String.Format(StringTable.LookupString733(), data(StringTable.LookupString722()).ToString), StringTable.GetText002(), StringTable.GetText002(), Nothing)
                     Dim ch As New MessageResult
                     If dt.Rows.Count > 0 Then
                         ch = New MessageResult() With {
@@ -232,7 +232,7 @@ Public Class Chatter
                     End If
 
                     Dim sqlUpdare As String = String.Format(StringTable.CachedString772(), DestinationObjectName, tblName & StringTable.GetText287() & concfg(StringTable.LookupString713()).ToString & StringTable.CachedString773() & Replace(DestinationObjectId, "'", "''") & StringTable.GetText082(), Replace(currContent, "'", "''"))
-                    CType(data, EntityObject).DataManager.ExecuteSql(sqlUpdare)
+                    data.DataManager.ExecuteSql(sqlUpdare)
 
                     Dim objMentions As New List(Of Object)
                     If concfg(StringTable.LookupString734()) OrElse concfg(StringTable.LookupString735()) Then
@@ -326,7 +326,7 @@ Public Class Chatter
 
                 If data.Delete(True, Nothing, Nothing) Then
                     Dim sqlUpdare As String = String.Format(StringTable.CachedString772(), DestinationObjectName, tblName & StringTable.GetText287() & concfg(StringTable.LookupString713()).ToString & StringTable.CachedString773() & Replace(DestinationObjectId, "'", "''") & StringTable.GetText082(), Replace(currContent, "'", "''"))
-                    CType(data, EntityObject).DataManager.ExecuteSql(sqlUpdare)
+                    data.DataManager.ExecuteSql(sqlUpdare)
                     Return True
                 Else
                     Throw New LocalizedException(StringTable.CachedString774(), LocalizedException.SeverityTypes.ERR, Nothing)

@@ -308,11 +308,10 @@ Public Class Kanban
         Dim kanbanSetting As New KanbanSettingsHelper
         Dim dt_kanbanSetting As New DataTable
         Dim dmSett As DataManager = New DataManager(ConfToken.UserSecurity.ConnectionStrings(Constants.SysDB))
-        Dim sStoredSETT As String = Constants.GETKANBANSETTING
         Dim oParamSETT As New BaseCollection
         oParamSETT.Add("KanbanSettingsName", KanbanSettingsName)
 
-        dmSett.ExecuteStoredResult(sStoredSETT, oParamSETT, dt_kanbanSetting)
+        dmSett.ExecuteStoredResult(Constants.GETKANBANSETTING, oParamSETT, dt_kanbanSetting)
         kanbanSetting.KanbanSettingsName = dt_kanbanSetting.Rows(0)("KanbanSettingsName").ToString
         kanbanSetting.BoardTitleTemplate = trans.TranslateMarker(dt_kanbanSetting.Rows(0)("BoardTitleTemplate").ToString)
         kanbanSetting.BoardDescripTemplate = trans.TranslateMarker(dt_kanbanSetting.Rows(0)("BoardDescripTemplate").ToString)
@@ -342,15 +341,13 @@ Public Class Kanban
     End Function
 
     Private Shared Function LoadKanbanSettingOrders(KanbanSettingsName As String) As List(Of KanbanSettingOrdersHelper)
-        Dim trans As New Translator
         Dim dt_kanbanSettingOrders As New DataTable
         Dim orders As New List(Of KanbanSettingOrdersHelper)
         Dim dmSett As DataManager = New DataManager(ConfToken.UserSecurity.ConnectionStrings(Constants.SysDB))
-        Dim sStoredSETT As String = Constants.GETKANBANSETTINGSORDER
         Dim oParamSETT As New BaseCollection
         oParamSETT.Add("KanbanSettingsName", KanbanSettingsName)
 
-        dmSett.ExecuteStoredResult(sStoredSETT, oParamSETT, dt_kanbanSettingOrders)
+        dmSett.ExecuteStoredResult(Constants.GETKANBANSETTINGSORDER, oParamSETT, dt_kanbanSettingOrders)
 
         For Each row As DataRow In dt_kanbanSettingOrders.Rows()
             orders.Add(New KanbanSettingOrdersHelper With {

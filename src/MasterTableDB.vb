@@ -322,8 +322,8 @@ As FunnelHelper
            Dim retVal As ArrayList
 
            Dim sql As String = oMod.SQLSentence
-           Dim noParseWhere As String = StringTable.GetText002()
-           Dim oDataset As DataTable
+           Dim objFilter As String = StringTable.GetText002()
+           Dim oDataTable As DataTable
            Dim oDataManager As DataManager = Nothing
 
            Dim response As New ArrayList
@@ -339,24 +339,24 @@ As FunnelHelper
 
                If Not Util.IsBlank(oMod.ObjectFilter) Then
                    If Not oEntity Is Nothing Then
-                       noParseWhere = oEntity.ParseString(oMod.ObjectFilter, False)
+                       objFilter = oEntity.ParseString(oMod.ObjectFilter, False)
                    Else
-                       noParseWhere = oMod.ObjectFilter
+                       objFilter = oMod.ObjectFilter
                    End If
                End If
-               If Not Util.IsBlank(noParseWhere) Then _
-                   sql = SQLUtilities.AddWhere(sql, noParseWhere, True)
+               If Not Util.IsBlank(objFilter) Then _
+                   sql = SQLUtilities.AddWhere(sql, objFilter, True)
 
                If Not Util.IsBlank(AdditionalWhere) Then _
                    sql = SQLUtilities.AddWhere(sql, AdditionalWhere, True)
 
                oDataManager = New DataManager(oMod.ConnStringID, False, Nothing)
 
-               oDataset = oDataManager.DataTable(sql, Nothing)
-               If oDataset.Rows.Count > 0 Then
-                   For Each oRow As DataRow In oDataset.Rows
+               oDataTable = oDataManager.DataTable(sql, Nothing)
+               If oDataTable.Rows.Count > 0 Then
+                   For Each oRow As DataRow In oDataTable.Rows
                        Dim oData As New FunnelData
-                       For Each oColumn As DataColumn In oDataset.Columns
+                       For Each oColumn As DataColumn In oDataTable.Columns
                            Select Case oColumn.ToString.ToLower
                                Case StringTable.LookupString462()
                                    oData.label = oRow(oColumn).ToString

@@ -50,8 +50,6 @@ Public Class OrgChart
             Dim ObjectData As EntityObject
             Dim result As New OrgChartHelper
 
-            Dim objecto As String = tmpObjectName
-            Dim objectw As String = ObjectWhere
             'Prepare information for HTMLTemplate
             result.Options = modInfo.JsonOptions
 
@@ -72,8 +70,8 @@ Public Class OrgChart
             templDef.Empty = modInfo.Empty
             templDef.ScriptText = modInfo.ScriptText
             templDef.CSSText = modInfo.CssText
-            If Not Util.IsBlank(objecto) AndAlso Not Util.IsBlank(objectw) Then
-                ObjectData = New EntityObject(objecto, objectw, GlobalVars.ConfToken)
+            If Not Util.IsBlank(tmpObjectName) AndAlso Not Util.IsBlank(ObjectWhere) Then
+                ObjectData = New EntityObject(tmpObjectName, ObjectWhere, GlobalVars.ConfToken)
                 templDef.TableData = SQLUtilities.DataTableToList(GetBaseData(ObjectData, modInfo), GlobalVars.ConfToken)
             Else
                 templDef.TableData = SQLUtilities.DataTableToList(GetBaseData(Nothing, modInfo), GlobalVars.ConfToken)
@@ -174,14 +172,12 @@ Public Class Rss
                 tmpObjectName = GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).DefaultChild
             End If
             Dim modInfo As ModuleDefinition = Utils.GetModuleInfo(tmpObjectName, ObjectWhere, ModuleName, PageName, Nothing)
-            Dim objecto As String = tmpObjectName
-            Dim objectw As String = ObjectWhere
 
             Dim ObjectData As EntityObject
             Dim result As New RssHelper
 
-            If Not Util.IsBlank(objecto) AndAlso Not Util.IsBlank(objectw) Then
-                ObjectData = New EntityObject(objecto, objectw, GlobalVars.ConfToken)
+            If Not Util.IsBlank(tmpObjectName) AndAlso Not Util.IsBlank(ObjectWhere) Then
+                ObjectData = New EntityObject(tmpObjectName, ObjectWhere, GlobalVars.ConfToken)
                 result.Html = GetTransformedFeed(ObjectData, modInfo)
                 result.Buttons = ObjectData.GetToolBar(modInfo.Toolbar, Nothing)
             Else
@@ -288,14 +284,12 @@ Public Class SQLFeed
                 tmpObjectName = GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).DefaultChild
             End If
             Dim modInfo As ModuleDefinition = Utils.GetModuleInfo(tmpObjectName, ObjectWhere, ModuleName, PageName, Nothing)
-            Dim objecto As String = tmpObjectName
-            Dim objectw As String = ObjectWhere
 
             Dim ObjectData As EntityObject
             Dim result As New SQLFeedHelper
 
-            If Not Util.IsBlank(objecto) AndAlso Not Util.IsBlank(objectw) Then
-                ObjectData = New EntityObject(objecto, objectw, GlobalVars.ConfToken)
+            If Not Util.IsBlank(tmpObjectName) AndAlso Not Util.IsBlank(ObjectWhere) Then
+                ObjectData = New EntityObject(tmpObjectName, ObjectWhere, GlobalVars.ConfToken)
                 result.Html = GetTransformedData(ObjectData, modInfo)
                 result.Buttons = ObjectData.GetToolBar(modInfo.Toolbar, Nothing)
             Else

@@ -24,17 +24,15 @@ Public Class View
   Shared Function GetViewTemplate(ObjectName As String, ObjectWhere As String, ModuleName As String, PageName As String, TemplateId As String) As ViewHelper
     Dim connstring As String = StringTable.GetText002()
     Try
-      Dim modName As String = ObjectName
-      If Not Utilities.General.Util.IsBlank(ObjectName) AndAlso Web.GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).IsCollection Then modName = Web.GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).DefaultChild
+      Dim loadObjectName As String = ObjectName
+      If Not Utilities.General.Util.IsBlank(ObjectName) AndAlso Web.GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).IsCollection Then loadObjectName = Web.GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).DefaultChild
 
       Dim cryp As New Utilities.Cryptography.Encryption
       If Not Utilities.General.Util.IsBlank(ObjectWhere) AndAlso cryp.IsEncrypted(ObjectWhere) Then ObjectWhere = cryp.DeCrypt(ObjectWhere)
 
-      Dim modInfo As Environment.ModuleDefinition = Utils.GetModuleInfo(modName, ObjectWhere, ModuleName, PageName, Nothing)
+      Dim modInfo As Environment.ModuleDefinition = Utils.GetModuleInfo(loadObjectName, ObjectWhere, ModuleName, PageName, Nothing)
 
-      Dim TmpModName As String = modName
-      Dim TmpModWhere As String = ObjectWhere
-      Dim modView As New Objects.EntityObject(TmpModName, TmpModWhere, Web.GlobalVars.ConfToken)
+      Dim modView As New Objects.EntityObject(loadObjectName, ObjectWhere, Web.GlobalVars.ConfToken)
       connstring = modView.Configuration.ConnStringId
 
       Dim result As New ViewHelper With {.TemplateList = modView.GetBasicTemplateList(StringTable.GetText368())}
@@ -64,10 +62,10 @@ Public Class View
         End If
       End If
 
-      result.ObjectName = TmpModName
+      result.ObjectName = loadObjectName
       result.Properties = modView.Properties
       result.IsNew = modView.IsNew
-      result.ObjectWhere = TmpModWhere
+      result.ObjectWhere = ObjectWhere
       result.Buttons = If(Not Utilities.General.Util.IsBlank(modView), modView.GetToolBar(modInfo.Toolbar, Nothing), modInfo.Toolbar)
       result.Title = modView.Description
 
@@ -171,19 +169,16 @@ Public Class SparkLine
   ''' </summary>
   Public Shared Function GetHTML(ObjectName As String, ObjectWhere As String, ModuleName As String, PageName As String) As SparkLineHelper
     Try
-      Dim modName As String = ObjectName
-      If Not Utilities.General.Util.IsBlank(ObjectName) AndAlso Web.GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).IsCollection Then modName = Web.GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).DefaultChild
+      Dim loadObjectName As String = ObjectName
+      If Not Utilities.General.Util.IsBlank(ObjectName) AndAlso Web.GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).IsCollection Then loadObjectName = Web.GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).DefaultChild
 
-      Dim modinfo As Environment.ModuleDefinition = Utils.GetModuleInfo(modName, ObjectWhere, ModuleName, PageName, Nothing)
-
-      Dim TmpModName As String = modName
-      Dim TmpModWhere As String = ObjectWhere
+      Dim modinfo As Environment.ModuleDefinition = Utils.GetModuleInfo(loadObjectName, ObjectWhere, ModuleName, PageName, Nothing)
 
       Dim modView As Objects.EntityObject
       Dim result As New SparkLineHelper
 
-      If Not Utilities.General.Util.IsBlank(TmpModName) AndAlso Not Utilities.General.Util.IsBlank(TmpModWhere) Then
-        modView = New Objects.EntityObject(TmpModName, TmpModWhere, Web.GlobalVars.ConfToken)
+      If Not Utilities.General.Util.IsBlank(loadObjectName) AndAlso Not Utilities.General.Util.IsBlank(ObjectWhere) Then
+        modView = New Objects.EntityObject(loadObjectName, ObjectWhere, Web.GlobalVars.ConfToken)
         result.Values = GetData(modView, modinfo)
         result.Buttons = If(Not Utilities.General.Util.IsBlank(modView), modView.GetToolBar(modinfo.Toolbar, Nothing), modinfo.Toolbar)
       Else
@@ -296,8 +291,7 @@ Public Class Notify
       Dim args As New Utilities.General.BaseCollection
       args.Add("UserId", Web.GlobalVars.ConfToken.UserSecurity.UserId)
       args.Add("ReferenceId", Web.GlobalVars.ConfToken.UserSecurity.Reference)
-      Dim params As Utilities.General.BaseCollection = args
-      dm.ExecuteStoredResult("sp_Notification_GetBadgeValue", params, resultTable)
+      dm.ExecuteStoredResult("sp_Notification_GetBadgeValue", args, resultTable)
 
       Return resultTable.Rows(0)(0)
     Catch ex As Exception
@@ -328,15 +322,12 @@ Public Class ObjectsRelations
   ''' <remarks>Return a properties hypertext class</remarks>
   Shared Function GetHTML(ObjectName As String, ObjectWhere As String, ModuleName As String, PageName As String, Mode As String) As Html.HtmlHelper
     Try
-      Dim modName As String = ObjectName
-      Dim test As New Localization.Translator
+      Dim loadObjectName As String = ObjectName
+      Dim translator As New Localization.Translator
 
-      If Not Utilities.General.Util.IsBlank(ObjectName) AndAlso Web.GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).IsCollection Then modName = Web.GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).DefaultChild
+      If Not Utilities.General.Util.IsBlank(ObjectName) AndAlso Web.GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).IsCollection Then loadObjectName = Web.GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).DefaultChild
 
-      Dim modinfo As Environment.ModuleDefinition = Utils.GetModuleInfo(modName, ObjectWhere, ModuleName, PageName, Nothing)
-
-      Dim TmpModName As String = modName
-      Dim TmpModWhere As String = ObjectWhere
+      Dim modinfo As Environment.ModuleDefinition = Utils.GetModuleInfo(loadObjectName, ObjectWhere, ModuleName, PageName, Nothing)
 
       Dim modView As Objects.EntityObject
       Dim sHtml As String = StringTable.GetText002()
@@ -349,7 +340,7 @@ Public Class ObjectsRelations
               "    <tbody>" &
               "    <tr>" &
               "        <td style = 'width: 100px;height: 20px;' >" &
-              "        <div style='float: left; width: 48px;'><i class='" & modinfo.IconClass & "'></i></div><div style='overflow: hidden'>" & test.Translate(modinfo.Title.ToString, Localization.eTranslation_Areas.UI) & "</div>" &
+              "        <div style='float: left; width: 48px;'><i class='" & modinfo.IconClass & "'></i></div><div style='overflow: hidden'>" & translator.Translate(modinfo.Title.ToString, Localization.eTranslation_Areas.UI) & "</div>" &
               "        </td >" &
               "    </tr>" &
               "    </tbody>" &
@@ -362,8 +353,8 @@ Public Class ObjectsRelations
 
       Dim result As New Html.HtmlHelper
 
-      If Not Utilities.General.Util.IsBlank(TmpModName) AndAlso Not Utilities.General.Util.IsBlank(TmpModWhere) Then
-        modView = New Objects.EntityObject(TmpModName, TmpModWhere, Web.GlobalVars.ConfToken)
+      If Not Utilities.General.Util.IsBlank(loadObjectName) AndAlso Not Utilities.General.Util.IsBlank(ObjectWhere) Then
+        modView = New Objects.EntityObject(loadObjectName, ObjectWhere, Web.GlobalVars.ConfToken)
 
         If Utilities.General.Util.IsBlank(modinfo.HTMLText) Then
           If Mode.ToLower = "create" Then
@@ -387,7 +378,7 @@ Public Class ObjectsRelations
         Select Case Mode.ToLower
           Case "view"
             For Each relationCol In modView.RelatedMenuVisibleObjects.Values
-              strHtml.Append(sText.Replace("@@xMenuText", test.Translate(relationCol.Description, Localization.eTranslation_Areas.Modules)).Replace("@@vwObjectName", relationCol.Name) _
+              strHtml.Append(sText.Replace("@@xMenuText", translator.Translate(relationCol.Description, Localization.eTranslation_Areas.Modules)).Replace("@@vwObjectName", relationCol.Name) _
                                        .Replace("@@xIconClass", relationCol.Configuration.IconClass).Replace(StringTable.LookupString685(), relationCol.Name) _
                                        .Replace("@@vwObjectWhere", relationCol.GetWhere(Utilities.SQL.eWhereType.Encrypted).Replace("###", StringTable.LookupString687())) _
                                        .Replace("@@xParentDefaults", relationCol.ParentDefaults.ToJSon.Replace("#replace#", StringTable.LookupString687())))
@@ -396,16 +387,16 @@ Public Class ObjectsRelations
             Dim rel_proc As Objects.Settings.ObjectProcess
             For Each rel_proc In modView.ProcessCollection(Nothing).Values
               strHtml.Append(sText.Replace("@@xMenuText", rel_proc.MenuText).Replace("@@xProcessName", rel_proc.ProcessName) _
-                            .Replace("@@xIconClass", rel_proc.IconClass).Replace("@@vwObjectName", TmpModName) _
-                            .Replace("@@vwObjectWhere", TmpModWhere.Replace(StringTable.GetText234(), StringTable.GetText234()).Replace("###", StringTable.LookupString687())).Replace("@@xTargetId", rel_proc.TargetId) _
+                            .Replace("@@xIconClass", rel_proc.IconClass).Replace("@@vwObjectName", loadObjectName) _
+                            .Replace("@@vwObjectWhere", ObjectWhere.Replace(StringTable.GetText234(), StringTable.GetText234()).Replace("###", StringTable.LookupString687())).Replace("@@xTargetId", rel_proc.TargetId) _
                             .Replace("@@xParentDefaults", rel_proc.Defaults.Replace("###", StringTable.LookupString687())))
             Next
           Case "edit"
             Dim rel_rep As Objects.Settings.ObjectReport
             For Each rel_rep In modView.Reports(Nothing).Values
-              strHtml.Append(sText.Replace("@@xMenuText", test.Translate(rel_rep.ReportDescrip, Localization.eTranslation_Areas.Reports)).Replace("@@xReportName", rel_rep.ReportName) _
-                            .Replace("@@xIconClass", rel_rep.IconClass).Replace("@@vwObjectName", TmpModName) _
-                            .Replace("@@vwObjectWhere", TmpModWhere.Replace(StringTable.GetText234(), StringTable.GetText234()).Replace("###", StringTable.LookupString687())).Replace("@@xTargetId", rel_rep.ParamsTargetId))
+              strHtml.Append(sText.Replace("@@xMenuText", translator.Translate(rel_rep.ReportDescrip, Localization.eTranslation_Areas.Reports)).Replace("@@xReportName", rel_rep.ReportName) _
+                            .Replace("@@xIconClass", rel_rep.IconClass).Replace("@@vwObjectName", loadObjectName) _
+                            .Replace("@@vwObjectWhere", ObjectWhere.Replace(StringTable.GetText234(), StringTable.GetText234()).Replace("###", StringTable.LookupString687())).Replace("@@xTargetId", rel_rep.ParamsTargetId))
             Next
         End Select
 
