@@ -49,16 +49,13 @@ Public Class Chart
 
             Dim moduleInfo As ModuleDefinition = Utils.GetModuleInfo(ObjectName, ObjectWhere, ModuleName, PageName, Nothing)
 
-            Dim vObjectName As String = ObjectName
-            Dim vObjectWhere As String = ObjectWhere
-
             Dim obj As DataSet = New EntityObject(StringTable.GetText000(), StringTable.GetText001() & SQL.SQLUtilities.FormatField(GetType(String), moduleInfo.ChartSettingName, 0, True, True, StringTable.GetText002()), OBRIVIA.Web.GlobalVars.ConfToken).GetData
             Dim chartHelperObj As New Chart.ChartHelper
 
             Dim _translator As New Localization.Translator
 
-            If Not Util.IsBlank(vObjectName) AndAlso Not Util.IsBlank(vObjectWhere) Then
-                Dim ob As New EntityObject(vObjectName, vObjectWhere, OBRIVIA.Web.GlobalVars.ConfToken)
+            If Not Util.IsBlank(ObjectName) AndAlso Not Util.IsBlank(ObjectWhere) Then
+                Dim ob As New EntityObject(ObjectName, ObjectWhere, OBRIVIA.Web.GlobalVars.ConfToken)
                 chartHelperObj.Values = ChartLoadValues(ob, moduleInfo, AdditionalWhere)
                 chartHelperObj.Buttons = ob.GetToolBar(moduleInfo.Toolbar, Nothing)
             Else
@@ -102,7 +99,6 @@ Public Class Chart
 
 
         Dim querys As New List(Of Dictionary(Of String, String))()
-        Dim columnNames As New List(Of String)
         Dim resultTable As DataTable = Nothing
         Dim DB As Data.DataManager = Nothing
         Dim chartValues As New ArrayList

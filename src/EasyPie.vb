@@ -28,14 +28,12 @@ Public Class EasyPie
 
             ModuleInfo = Utils.GetModuleInfo(objName, ObjectWhere, ModuleName, PageName, Nothing)
 
-            Dim tmpName As String = objName
-            Dim tmpWhere As String = ObjectWhere
             Dim obj As EntityObject
             Dim ret As New EasyPieHelper
 
-            If Not Util.IsBlank(tmpName) AndAlso Not Util.IsBlank(tmpWhere) Then
+            If Not Util.IsBlank(objName) AndAlso Not Util.IsBlank(ObjectWhere) Then
 
-                obj = New EntityObject(tmpName, tmpWhere, ConfToken)
+                obj = New EntityObject(objName, ObjectWhere, ConfToken)
                 ret.Options = ModuleInfo.JsonOptions
                 ret.Data = SQLUtilities.DataTableToList(GetDataTable(obj, ModuleInfo), ConfToken)
                 ret.Buttons = obj.GetToolBar(ModuleInfo.Toolbar, Nothing)

@@ -18,28 +18,25 @@ Public Class Map
                     CurrentObjectName = GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).DefaultChild
                 End If
             End If
-            Dim gantt As ModuleDefinition = Utils.GetModuleInfo(CurrentObjectName, ObjectWhere, ModuleName, PageName, Nothing)
-
-            Dim ScheduleObject As String = CurrentObjectName
-            Dim ScheduleWhere As String = ObjectWhere
+            Dim ModuleInfo As ModuleDefinition = Utils.GetModuleInfo(CurrentObjectName, ObjectWhere, ModuleName, PageName, Nothing)
 
             Dim ret As New MapsHelper
-            If Not Util.IsBlank(ScheduleObject) AndAlso Not Util.IsBlank(ScheduleWhere) Then
-                Dim oBase As New EntityObject(ScheduleObject, ScheduleWhere, GlobalVars.ConfToken)
-                ret.Markers = LoadMarkers(oBase, gantt)
+            If Not Util.IsBlank(CurrentObjectName) AndAlso Not Util.IsBlank(ObjectWhere) Then
+                Dim oBase As New EntityObject(CurrentObjectName, ObjectWhere, GlobalVars.ConfToken)
+                ret.Markers = LoadMarkers(oBase, ModuleInfo)
             Else
-                ret.Markers = LoadMarkers(Nothing, gantt)
+                ret.Markers = LoadMarkers(Nothing, ModuleInfo)
             End If
-            ret.Options = gantt.JsonOptions
+            ret.Options = ModuleInfo.JsonOptions
             Return ret
         Catch ex As Exception
             LocalizedException.ThrowLocalizedException(ex, LocalizedException.SeverityTypes.Error, Nothing)
         End Try
     End Function
 
-    Private Shared Function LoadMarkers(ByVal oBase As EntityObject, ByVal gantt As ModuleDefinition) As ArrayList
+    Private Shared Function LoadMarkers(ByVal oBase As EntityObject, ByVal ModuleInfo As ModuleDefinition) As ArrayList
         Dim SQL, WhereClause As String
-        SQL = gantt.SQLSentence
+        SQL = ModuleInfo.SQLSentence
         WhereClause = StringTable.GetText002()
 
         Dim dtMarkers As DataTable
@@ -52,16 +49,16 @@ Public Class Map
                 SQL = oBase.ParseString(SQL, False)
             End If
 
-            If Not Util.IsBlank(gantt.ObjectFilter) Then
+            If Not Util.IsBlank(ModuleInfo.ObjectFilter) Then
                 If Not oBase Is Nothing Then
-                    WhereClause = oBase.ParseString(gantt.ObjectFilter, False)
+                    WhereClause = oBase.ParseString(ModuleInfo.ObjectFilter, False)
                 Else
-                    WhereClause = gantt.ObjectFilter
+                    WhereClause = ModuleInfo.ObjectFilter
                 End If
             End If
             If Not Util.IsBlank(WhereClause) Then SQL = SQLUtilities.AddWhere(SQL, WhereClause, True)
 
-            dm = New DataManager(gantt.ConnStringID, False, Nothing)
+            dm = New DataManager(ModuleInfo.ConnStringID, False, Nothing)
             dtMarkers = dm.DataTable(SQL, Nothing)
 
             For Each row As DataRow In dtMarkers.Rows

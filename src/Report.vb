@@ -61,12 +61,12 @@ Public Class Report
             End If
 
             If Util.DataSetToExcel(GlobalVars.ConfToken.MapPath(StringTable.GetText351() & objSettingsReport.Item(StringTable.GetText352()).ToString & StringTable.GetText353()), ds) Then
-                Dim fdf As New Utilities.Download
-                fdf.Path = GlobalVars.ConfToken.MapPath(StringTable.GetText351() & objSettingsReport.Item(StringTable.GetText352()).ToString & StringTable.GetText353())
-                fdf.DeleteAfterDownload = True
+                Dim download As New Utilities.Download
+                download.Path = GlobalVars.ConfToken.MapPath(StringTable.GetText351() & objSettingsReport.Item(StringTable.GetText352()).ToString & StringTable.GetText353())
+                download.DeleteAfterDownload = True
 
                 res.Success = True
-                res.Link = String.Format(StringTable.GetText315(), GlobalVars.ConfToken.ResolveUrl(fdf.GetLink(False, Nothing)))
+                res.Link = String.Format(StringTable.GetText315(), GlobalVars.ConfToken.ResolveUrl(download.GetLink(False, Nothing)))
             End If
 
             Return res

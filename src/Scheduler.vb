@@ -308,14 +308,14 @@ Public Class Scheduler
                             durationnum = Integer.Parse(row(Duration).ToString)
                         End If
 
-                        Dim duration2 As Integer = startvalue + durationnum
-                        While duration2 > XLS_MINUTES_PER_DAY
-                            duration2 = duration2 - XLS_MINUTES_PER_DAY
+                        Dim endvalue As Integer = startvalue + durationnum
+                        While endvalue > XLS_MINUTES_PER_DAY
+                            endvalue = endvalue - XLS_MINUTES_PER_DAY
                             datevalue = datevalue.AddDays(1)
                         End While
 
                         schedulerresult.EndDate = Format(datevalue, StringTable.GetText070())
-                        schedulerresult.EndTime = CStr(duration2 \ 60) + StringTable.LookupString445() + (duration2 Mod 60).ToString(StringTable.LookupString446())
+                        schedulerresult.EndTime = CStr(endvalue \ XLS_MINUTES_PER_HOUR) + StringTable.LookupString445() + (endvalue Mod XLS_MINUTES_PER_HOUR).ToString(StringTable.LookupString446())
                     End If
                 Catch ex As Exception
                     Throw New LocalizedException(ex, StringTable.LookupString447(), LocalizedException.SeverityTypes.Exception, Nothing)

@@ -54,7 +54,7 @@ Public Class SchedulerView
             Dim Table As String = StringTable.GetText002()
             Dim countCal As Integer = 0
             Dim SchedConfig As SchedulerConfigResult() = New SchedulerConfigResult() {}
-            Dim filter As String = StringTable.LookupString448() + currentModule.SchedulerName.ToString + StringTable.GetText081()
+            Dim sql As String = StringTable.LookupString448() + currentModule.SchedulerName.ToString + StringTable.GetText081()
             Dim pageType As String = eo.Item(StringTable.LookupString415()).ToString
             Dim target As String = eo.Item(StringTable.LookupString416()).ToString
             If pageType = StringTable.GetText002() Then
@@ -64,7 +64,7 @@ Public Class SchedulerView
                 target = StringTable.LookupString420()
             End If
 
-            Dim dt As DataTable = New DataManager(StringTable.GetText022(), False, Nothing).DataTable(filter, Nothing)
+            Dim dt As DataTable = New DataManager(StringTable.GetText022(), False, Nothing).DataTable(sql, Nothing)
             For Each dw As DataRow In dt.Rows
                 Dim lstId As New List(Of String)
                 Dim ObjName As String = dw(StringTable.GetText033()).ToString()
@@ -165,7 +165,7 @@ Public Class SchedulerView
                     .table = Table,
                     .eventName = t.TranslateMarker(EventTemplateDescrip),
                     .Row = SQLUtilities.DataRowToList(dw, GlobalVars.ConfToken),
-                    .Date = Format(st, StringTable.GetText070()).ToString(),
+                    .Date = Format(st, StringTable.GetText070()),
                     .color = dw(color).ToString(),
                     .pageType = pageType,
                     .target = target,

@@ -30,7 +30,7 @@ Public Class SchedulerYear
 
                     vDate = DateTime.Parse(row(oSMS(StringTable.LookupString464()).ToString).ToString)
 
-                    sch.Date = Format(vDate, "yyyy-MM-dd").ToString
+                    sch.Date = Format(vDate, "yyyy-MM-dd")
 
                     ReDim Preserve ListMarker(k)
                     ListMarker.SetValue(sch, k)
@@ -54,19 +54,19 @@ Public Class SchedulerYear
             Dim oSMS As New EntityObject(StringTable.LookupString395(), "[SchedulerName]='" & ModuleInfo.SchedulerName.ToString & "'", GlobalVars.ConfToken)
             Dim SchedulerValues(-1) As SchedulerYearResult
 
-            Dim ObjectName As String = StringTable.GetText002()
+            Dim TableName As String = StringTable.GetText002()
             Dim SQLMarkers As String
 
             SQLMarkers = "SELECT * FROM [SYS_SCHEDULER_CAT]  WHERE [SchedulerName]='" & ModuleInfo.SchedulerName.ToString & "'"
 
             Dim pageType As String
             Dim target As String
-            Dim TooltipMarker As String
+            Dim TokenDefault As String
             Dim OnClickJSMarker As String
 
             pageType = oSMS(StringTable.LookupString415()).ToString
             target = oSMS(StringTable.LookupString416()).ToString
-            TooltipMarker = oSMS(StringTable.LookupString412()).ToString
+            TokenDefault = oSMS(StringTable.LookupString412()).ToString
             OnClickJSMarker = oSMS(StringTable.LookupString410()).ToString
 
             If pageType = StringTable.GetText002() Then
@@ -82,29 +82,29 @@ Public Class SchedulerYear
             For Each row As DataRow In dtCat.Rows
 
                 Dim arrKey As New ArrayList
-                Dim key_cat As String = row(StringTable.GetText033()).ToString
-                Dim defValue As String = row(StringTable.GetText350()).ToString
+                Dim ObjectName As String = row(StringTable.GetText033()).ToString
+                Dim ViewName As String = row(StringTable.GetText350()).ToString
                 Dim PrefixKey As String = row(StringTable.LookupString422()).ToString
-                Dim no_document As String = row(StringTable.LookupString427()).ToString
-                Dim key_win As String = row(StringTable.LookupString428()).ToString
+                Dim ColorField As String = row(StringTable.LookupString427()).ToString
+                Dim DescripTemplate As String = row(StringTable.LookupString428()).ToString
                 Dim WhereFilterMarker As String = row(StringTable.LookupString429()).ToString
 
 
-                Dim ObjCat As EntityObject = New EntityObject(key_cat, StringTable.GetText002(), GlobalVars.ConfToken)
-                ObjectName = ObjCat.TableName
+                Dim ObjCat As EntityObject = New EntityObject(ObjectName, StringTable.GetText002(), GlobalVars.ConfToken)
+                TableName = ObjCat.TableName
 
 
                 If ObjCat.KeyCollection.Count > 0 Then
 
-                    For Each klm As KeyValuePair(Of String, Object) In ObjCat.KeyCollection
-                        arrKey.Add(klm.Key.ToString)
+                    For Each pair As KeyValuePair(Of String, Object) In ObjCat.KeyCollection
+                        arrKey.Add(pair.Key.ToString)
                     Next
 
                 End If
                 Dim canView As Boolean = ObjCat.CanView
                 Dim canEdit As Boolean = ObjCat.CanUpdate
 
-                SchedulerValues = buildMarker(key_cat, defValue, Start, [End], PrefixKey, arrKey, no_document, SchedulerValues, key_win, pageType, target, canView, canEdit, AdditionalWhere, ModuleInfo.ObjectName, ModuleInfo.ObjectFilter, ObjectName, ObjName, ObjectWhere, ModuleName, Filter, WhereFilterMarker, TooltipMarker, OnClickJSMarker)
+                SchedulerValues = buildMarker(ObjectName, ViewName, Start, [End], PrefixKey, arrKey, ColorField, SchedulerValues, DescripTemplate, pageType, target, canView, canEdit, AdditionalWhere, ModuleInfo.ObjectName, ModuleInfo.ObjectFilter, TableName, ObjName, ObjectWhere, ModuleName, Filter, WhereFilterMarker, TokenDefault, OnClickJSMarker)
             Next
 
 
@@ -117,32 +117,32 @@ Public Class SchedulerYear
     End Function
 
 
-    Private Shared Function buildMarker(ByVal ObjectName As String, ByVal DateObject As String,
+    Private Shared Function buildMarker(ByVal ObjectName As String, ByVal ViewName As String,
                                   ByVal Start As String, ByVal [End] As String,
                                   ByVal prefijo As String, ByVal arrKey As ArrayList,
-                                  ByVal viewName As String, ByVal Markers() As SchedulerYearResult, ByVal key_win As String, ByVal pageType As String, ByVal target As String,
+                                  ByVal ColorField As String, ByVal Markers() As SchedulerYearResult, ByVal DescripTemplate As String, ByVal pageType As String, ByVal target As String,
                                   ByVal view As Boolean, ByVal edit As Boolean,
-                                  ByVal AdditionalWhere As String, ByVal ObjectNameMod As String, ByVal ObjectFilterMod As String, ByVal ObjectOp As String,
+                                  ByVal AdditionalWhere As String, ByVal ObjectNameMod As String, ByVal ObjectFilterMod As String, ByVal TableName As String,
                                   ByVal ObjectNameProd As String, ByVal ObjectWhereProd As String, ByVal ModuleNameProd As String, ByVal CurrentFilter As String, ByVal WhereFilterMarker As String,
-                                  ByVal TooltipMarker As String, ByVal OnClickJSMarker As String) As SchedulerYearResult()
+                                  ByVal TokenDefault As String, ByVal OnClickJSMarker As String) As SchedulerYearResult()
 
         Try
 
 
             Dim DataViewCal As DataTable
-            Dim sDate As String
+            Dim WhereClause As String
             Dim objCollection As New OBRIVIA.Objects.EntityCollection(GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).ParentName, StringTable.GetText002(), GlobalVars.ConfToken)
-            Dim ObjectPks As String = StringTable.GetText002()
+            Dim FilterToken As String = StringTable.GetText002()
             Dim x As Integer = Markers.Length
 
-            sDate = prefijo & StringTable.LookupString435() & Replace(Start, "'", "''") & StringTable.LookupString434() & prefijo & StringTable.LookupString433() & Replace([End], "'", "''") & "'"
+            WhereClause = prefijo & StringTable.LookupString435() & Replace(Start, "'", "''") & StringTable.LookupString434() & prefijo & StringTable.LookupString433() & Replace([End], "'", "''") & "'"
 
             Dim currentObject As String = ObjectNameMod
 
             Dim translator As New Localization.Translator
 
-            If TooltipMarker <> StringTable.GetText002() Then
-                ObjectPks = GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(StringTable.GetText016() & TooltipMarker & StringTable.LookupString432())
+            If TokenDefault <> StringTable.GetText002() Then
+                FilterToken = GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(StringTable.GetText016() & TokenDefault & StringTable.LookupString432())
             End If
 
             If currentObject.ToLower = StringTable.GetText014() Then
@@ -159,31 +159,31 @@ Public Class SchedulerYear
             If ObjectName = currentObject Then
                 If Not Util.IsBlank(ObjectFilterMod) OrElse Not Util.IsBlank(ObjectWhereProd) Then
                     Utils.GetModuleInfo(ObjectNameProd, ObjectWhereProd, ModuleNameProd, StringTable.GetText002(), Nothing)
-                    sDate = sDate & StringTable.LookupString449() & ObjectWhereProd
+                    WhereClause = WhereClause & StringTable.LookupString449() & ObjectWhereProd
                 End If
             End If
 
             If WhereFilterMarker <> StringTable.GetText002() Then
                 If CurrentFilter <> StringTable.GetText002() Then
-                    sDate = sDate & StringTable.LookupString449() & WhereFilterMarker & StringTable.LookupString436() & Replace(CurrentFilter, "'", "''") & StringTable.LookupString437()
+                    WhereClause = WhereClause & StringTable.LookupString449() & WhereFilterMarker & StringTable.LookupString436() & Replace(CurrentFilter, "'", "''") & StringTable.LookupString437()
 
                 Else
-                    If ObjectPks <> StringTable.GetText002() Then
-                        sDate = sDate & StringTable.LookupString449() & WhereFilterMarker & StringTable.LookupString436() & ObjectPks & StringTable.LookupString437()
+                    If FilterToken <> StringTable.GetText002() Then
+                        WhereClause = WhereClause & StringTable.LookupString449() & WhereFilterMarker & StringTable.LookupString436() & FilterToken & StringTable.LookupString437()
                     End If
                 End If
             End If
             If Not Util.IsBlank(AdditionalWhere) Then
-                If Not Util.IsBlank(sDate) Then
-                    sDate = sDate & StringTable.LookupString449() & AdditionalWhere
+                If Not Util.IsBlank(WhereClause) Then
+                    WhereClause = WhereClause & StringTable.LookupString449() & AdditionalWhere
                 Else
-                    sDate = sDate & AdditionalWhere
+                    WhereClause = WhereClause & AdditionalWhere
                 End If
 
             End If
 
 
-            DataViewCal = objCollection.GetDataView(DateObject, 0, 5000, sDate, StringTable.GetText002())
+            DataViewCal = objCollection.GetDataView(ViewName, 0, 5000, WhereClause, StringTable.GetText002())
 
             For Each rowCal As DataRow In DataViewCal.Rows
 
@@ -191,8 +191,8 @@ Public Class SchedulerYear
                 Dim DateMarker As DateTime
                 DateMarker = DateTime.Parse(rowCal(prefijo).ToString)
 
-                For Each row As String In arrKey
-                    ID.Add(rowCal(row).ToString)
+                For Each key As String In arrKey
+                    ID.Add(rowCal(key).ToString)
                 Next
 
 
@@ -200,11 +200,11 @@ Public Class SchedulerYear
                 objMarker.calendar = ObjectName.ToString
                 objMarker.id = ID
                 objMarker.key = arrKey
-                objMarker.table = ObjectOp
-                objMarker.eventName = translator.TranslateMarker(key_win)
+                objMarker.table = TableName
+                objMarker.eventName = translator.TranslateMarker(DescripTemplate)
                 objMarker.Row = SQLUtilities.DataRowToList(rowCal, GlobalVars.ConfToken)
-                objMarker.Date = Format(DateMarker, "yyyy-MM-dd").ToString
-                objMarker.color = rowCal(viewName).ToString
+                objMarker.Date = Format(DateMarker, "yyyy-MM-dd")
+                objMarker.color = rowCal(ColorField).ToString
                 objMarker.pageType = pageType
                 objMarker.target = target
                 objMarker.canView = view
